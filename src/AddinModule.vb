@@ -460,7 +460,7 @@ Public Class AddinModule
       IsExcelGE2007 = True
     End If
     If Not IsEditMode() Then
-      Start(oxl)
+      WindRose.Start(oxl)
     End If
     oxl = Nothing
   End Sub

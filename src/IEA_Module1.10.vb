@@ -10,7 +10,6 @@ Imports Excel = Microsoft.Office.Interop.Excel
 
 
 Partial Module IEA_Module1
-    Private Const TimeStep As Double = 600.0         ' sec
 
     'Insert from Mod7
 

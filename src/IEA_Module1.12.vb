@@ -10,8 +10,6 @@ Partial Module IEA_Module1
     ''' Each array is passed by its first element, and np, nbin and the xu dimensions tell the
     ''' routine how many values follow.
     ''' </summary>
-    Public Declare Sub bin_xy Lib "CoreCalc.dll" (ByRef x As Single, ByRef u As Single, ByRef np As Integer, _
-            ByRef iCase As Integer, ByRef bin As Single, ByRef nbin As Integer, ByRef xu As Single, ByRef lxu As Integer)
 
     ''' <summary>
     ''' Bins the relative shear-exponent error (lidar against cup) by cup shear exponent and writes

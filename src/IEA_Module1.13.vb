@@ -8,7 +8,6 @@ Partial Module IEA_Module1
     ''' <summary>
     ''' Seconds per record. Hours per bin are Nu * 600 / 3600, so 18 records give 3 hours.
     ''' </summary>
-    Const TimeStep As Double = 600.0#
 
 
     Public Sub ShExperrorVsU(oxl As Object)

@@ -3,7 +3,6 @@ Option Explicit On
 Imports Excel = Microsoft.Office.Interop.Excel
 Partial Module IEA_Module1
 
-    Const TimeStep As Double = 10.0 * 60 ' 10 minutes
 
     Public Sub UrelerrorVsShearExp(ByVal oxl As Object)
         ' Nothing is written when the lidar shear column is not mapped.

@@ -4,10 +4,8 @@ Option Explicit On
 Imports Microsoft.Office.Interop
 Imports Microsoft.Office.Interop.Excel
 Partial Module IEA_Module1
-    Const TimeStep As Double = 10 * 60  'seconds
 
 
-    Public Declare Sub std_DIR_bin Lib "CoreCalc.dll" (ByRef s1 As Single, ByRef l1 As Integer, ByRef l2 As Integer, ByRef b1 As SByte, ByRef s2 As Single, ByRef l3 As Integer, ByRef l4 As Integer, ByRef s3 As Single, ByRef b2 As SByte)
 
 
     Sub TIRelerrorVsDir(oxl As Object)

@@ -8,7 +8,6 @@ Partial Module IEA_Module1
     ''' <summary>
     ''' One record covers 600 s, which the hours column relies on.
     ''' </summary>
-    Private Const TimeStep As Double = 10 * 60
 
     ' global variables
 
@@ -17,7 +16,6 @@ Partial Module IEA_Module1
     ''' values, the stats array nqStat by nUbins, the counts array nUbins, so every call is preceded
     ''' by ReDim to those sizes.
     ''' </summary>
-    Public Declare Sub std_U_bin Lib "CoreCalc.dll" (ByRef s1 As Single, ByRef l1 As Integer, ByRef l2 As Integer, ByRef b1 As SByte, ByRef s2 As Single, ByRef l3 As Integer, ByRef l4 As Integer, ByRef s3 As Single)
 
     ''' <summary>
     ''' Bins the lidar-minus-cup TI difference by wind speed and writes it to Sheet2 from row 440,

@@ -8,17 +8,12 @@ Imports Microsoft
 Imports System.Math
 
 Partial Module WindRose
-    Public Const InputTable6Col0% = 58 ' for monthly history, Column where Table6 is written in sheet 'TempData'
     '
     ' EXCEL™ Interops
     '
     ' variables related to Charts
     '
 
-    Public Const mPow% = 10
-    Public Const mCtrlB% = 13
-    Public Const mCtrlC% = 14
-    Public Const mTime% = 15
     Sub Prep_Diurnal()
         oxl.StatusBar = "Preparing Diurnal chart..."
         curSheet = oxl.Worksheets("Tempdata")

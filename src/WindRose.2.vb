@@ -1,6 +1,5 @@
 Partial Module WindRose
 
-    Public Const mRPM As Integer = 11
 
     Public Sub ReadTableWithPeriodsToExclude(ByVal NeedToExit As Boolean)
 

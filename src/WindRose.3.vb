@@ -10,7 +10,6 @@ Imports System.Environment
 Imports Excel = Microsoft.Office.Interop.Excel
 Partial Module WindRose
 
-    Public Const mRPM As Integer = 11, mTime As Integer = 15
 
     Sub PowerCurveCopy()
         Dim iPC As Integer

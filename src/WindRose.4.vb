@@ -1,7 +1,6 @@
-Imports Excel
+Imports Microsoft.Office.Interop.Excel
 Partial Module WindRose
 
-    Public Const mRPM As Integer = 11
 
 
 #Region "WTs ListBox Preparations"

@@ -3,7 +3,6 @@ Option Explicit On
 
 Partial Module WindRose
 
-    Public Const mRPM As Integer = 11
 
 
     Public Function NumRC(ByVal row As Integer, ByVal col As Integer) As String
