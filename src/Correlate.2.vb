@@ -166,8 +166,8 @@ Partial Module Correlate
         Dim tmpBool As Boolean
         Dim tStr As String
         Dim tDbl As Double
-        tInt = InStr(OneVariant.ToString(), BadDecSeparator, CompareMethod.Text)
-        tmpBool = Double.TryParse(OneVariant.ToString, tDbl)
+        tInt = InStr(CStr(OneVariant), BadDecSeparator, CompareMethod.Text)
+        tmpBool = Double.TryParse(CStr(OneVariant), tDbl)
         If tmpBool And tInt = 0 And DecSeparator = "." Then
             Value = tDbl
         ElseIf tmpBool And tInt = 0 And DecSeparator = "," Then
