@@ -6,7 +6,7 @@ Partial Module IEA_Module1
     ''' </summary>
     Sub RenameSheet(ByVal oxl As Object, ByVal oldName As String, ByVal newName As String)
         Try
-            oxl.Worksheets(newName)
+            Dim s As Object = oxl.Worksheets(newName)
             Exit Sub
         Catch
         End Try
@@ -21,7 +21,7 @@ Partial Module IEA_Module1
     ''' </summary>
     Sub CreateSheetIfNotExist(ByVal oxl As Object, ByVal name As String)
         Try
-            oxl.Worksheets(name)
+            Dim s As Object = oxl.Worksheets(name)
         Catch
             oxl.Worksheets.Add(After:=oxl.Worksheets(oxl.Worksheets.Count)).Name = name
         End Try

@@ -175,7 +175,7 @@ Partial Module IEA_Module1
         DataFile = e.Cells(1, 2).value
         ' Dir returns an empty string when no such file exists, so nothing is read or written in
         ' that case.
-        If Dir(DataFile, FileAttribute.Normal) = "" Then
+        If DataFile = "" OrElse Dir(DataFile, FileAttribute.Normal) = "" Then
             MsgBox(DataFile & " does NOT exists!", MsgBoxStyle.Critical)
         Else
             UrefColNumber = e.Cells(2, 2).value

@@ -1,0 +1,122 @@
+Imports System.Globalization
+Imports System.IO
+Imports System.Threading
+Imports Xunit
+
+' The "IEA RP15" job (RSD Verification group). The group shows only for a licensed code, so the
+' tests start behind it: TheMain with the handler's en-US culture, on a copy of "IEA RSD.xlsx".
+Public Class IEATests
+    Private Shared ReadOnly Inv As CultureInfo = CultureInfo.InvariantCulture
+
+    ''' <summary>"hh:mm:ss.00000 dd/MM/yyyy" in a 34-character field.</summary>
+    Friend Shared Function Stamp(t As Date) As String
+        Return (t.ToString("HH:mm:ss", Inv) & ".00000 " & t.ToString("dd/MM/yyyy", Inv)).PadRight(34)
+    End Function
+
+    ''' <summary>A sync file for the shipped Config columns: 10 lead lines, titles on line 11, then per
+    ''' 10-minute record DateTime1, cup, lidar, dir, σcup, σlidar, αcup, αlidar, temperature,
+    ''' DateTime2, four spare fields and a third time stamp.</summary>
+    Friend Shared Sub WriteSync(path As String, recs As IList(Of Double()))
+        Dim f = Function(s As String) s.PadRight(17)
+        Dim lines = Enumerable.Range(1, 10).Select(Function(i) "lead line " & i).ToList()
+        lines.Add("Time1".PadRight(34) & String.Concat({"Ucup", "Ulidar", "Dir", "SDcup", "SDlidar", "ShCup", "ShLidar", "Temp"}.Select(f)) &
+                  "Time2".PadRight(34) & String.Concat({"a", "b", "c", "d"}.Select(f)) & "Time3".PadRight(34))
+        For j = 0 To recs.Count - 1
+            Dim t = Stamp(#7/25/2012#.AddMinutes(10 * j))
+            lines.Add(t & String.Concat(recs(j).Select(Function(v) f(v.ToString("0.####", Inv)))) & t & String.Concat({"0", "0", "0", "0"}.Select(f)) & t)
+        Next
+        File.WriteAllLines(path, lines)
+    End Sub
+
+    ''' <summary>A record of cup speed u, lidar speed l and direction d.</summary>
+    Private Shared Function Rec(u As Double, l As Double, d As Double) As Double()
+        Return {u, l, d, 0.1 * u, 0.11 * u, 0.2, 0.22, 15}
+    End Function
+
+    ''' <summary>Opens a copy of the shipped workbook with Config!B1 at a sync file of recs.</summary>
+    Private Shared Function Open(recs As IList(Of Double())) As Host
+        Dim dir = Path.Combine(Path.GetTempPath(), "iea" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        File.Copy(Path.Combine(Host.Bin, "..", "..", "..", "..", "..", "src", "IEA RSD.xlsx"), Path.Combine(dir, "IEA RSD.xlsx"))
+        Dim h As New Host(Path.Combine(dir, "IEA RSD.xlsx"))
+        If recs IsNot Nothing Then
+            WriteSync(Path.Combine(dir, "site_sync.txt"), recs)
+            h.App.Worksheets("Config").Cells(1, 2).Value = Path.Combine(dir, "site_sync.txt")
+        End If
+        Return h
+    End Function
+
+    ''' <summary>As the RSD Verification button calls it: TheMain under en-US, answering every dialog.</summary>
+    Friend Shared Function RunMain(h As Host) As List(Of String)
+        Dim old = Thread.CurrentThread.CurrentCulture
+        Using d As New Dialogs()
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+            Try
+                WindRose.IEA_Module1.TheMain(h.App)
+            Finally
+                Thread.CurrentThread.CurrentCulture = old
+            End Try
+            Return d.Seen
+        End Using
+    End Function
+
+    ''' <summary>Sheet2 column c (P = 16) over rows r1..r2.</summary>
+    Private Shared Function Col(h As Host, c As Integer, r1 As Integer, r2 As Integer) As Double()
+        Return Enumerable.Range(r1, r2 - r1 + 1).Select(Function(r) CDbl(If(h.App.Worksheets("Sheet2").Cells(r, c).Value, 0.0))).ToArray()
+    End Function
+
+    ''' <summary>0-based speed bin as DefNumXXXBin draws it: [0, 3.75), then 0.5 m/s wide, the last open.</summary>
+    Private Shared Function UBin(u As Double) As Integer
+        Return If(u < 3.75, 0, Math.Min(45, CInt(Math.Floor((u - 3.75) / 0.5)) + 1))
+    End Function
+
+    <Fact>
+    Public Sub TheMainFillsDataTablesAndUncertainty()
+        Dim recs = Enumerable.Range(0, 300).Select(Function(j) Rec(2 + (j * 37 Mod 300) * 0.05, (2 + (j * 37 Mod 300) * 0.05) * 1.02 + 0.05 * (j Mod 5 - 2), 7 * j Mod 360)).ToList()
+        Dim h = Open(recs)
+        Assert.Contains("300 data (+ 1 title)", RunMain(h))
+
+        Dim s1 = h.App.Worksheets("Sheet1")
+        Assert.Equal({"DateTime1", "Ucup", "Ulidar", "Dir", "DateTime2", "(Ulidar-Ucup)/Ucup"}, {1, 2, 3, 4, 10, 12}.Select(Function(c) CStr(s1.Cells(1, c).Value)))
+        Assert.Equal(#7/27/2012 01:50:00#, CDate(s1.Cells(301, 1).Value))
+        Assert.Equal(recs(299)(0), CDbl(s1.Cells(301, 2).Value), 6)
+        Assert.Equal((recs(0)(1) - recs(0)(0)) / recs(0)(0), CDbl(s1.Cells(2, 12).Value), 6)
+
+        ' Per speed bin: count, mean, SDV, min, max and median of the cup speed (UdataDistr, from P1),
+        ' the mean lidar-cup difference (UerrorVsU, from P80) and the uncertainty table.
+        Dim cnt = Col(h, 18, 2, 47), ave = Col(h, 19, 2, 47), sdv = Col(h, 20, 2, 47), mn = Col(h, 21, 2, 47), mx = Col(h, 22, 2, 47), med = Col(h, 26, 2, 47)
+        Dim dU = Col(h, 19, 81, 126)
+        Dim ut = h.App.Worksheets("UncertTable")
+        For b = 0 To 45
+            Dim bin = b
+            Dim u = recs.Where(Function(r) UBin(r(0)) = bin).Select(Function(r) r(0)).OrderBy(Function(x) x).ToArray()
+            Assert.Equal(u.Length, CInt(cnt(b)))
+            If u.Length = 0 Then Continue For
+            Assert.Equal(u.Average(), ave(b), 4)
+            Assert.Equal(If(u.Length > 1, Math.Sqrt(u.Sum(Function(x) (x - u.Average()) ^ 2) / (u.Length - 1)), 0), sdv(b), 4)
+            Assert.Equal(u.First(), mn(b), 4)
+            Assert.Equal(u.Last(), mx(b), 4)
+            Assert.Equal((u((u.Length - 1) \ 2) + u(u.Length \ 2)) / 2, med(b), 4)
+            Assert.Equal(recs.Where(Function(r) UBin(r(0)) = bin).Average(Function(r) r(1) - r(0)), dU(b), 4)
+            Assert.Equal(u.Length, CInt(ut.Cells(b + 2, 3).Value))
+            Assert.Equal(u.Average(), CDbl(ut.Cells(b + 2, 1).Value), 4)
+        Next
+        ' Hours of data above 3.75 m/s by hour of day (P50), and the direction table (P180) keeps
+        ' the same records.
+        Dim hours = Col(h, 17, 51, 74)
+        For hr = 0 To 23
+            Dim hh = hr
+            Assert.Equal(Enumerable.Range(0, 300).Count(Function(j) (j \ 6) Mod 24 = hh AndAlso recs(j)(0) > 3.75), CInt(hours(hr)))
+        Next
+        Assert.Equal(recs.Where(Function(r) r(0) >= 3.75).Count(), CInt(Col(h, 18, 181, 252).Sum()))
+        Assert.StartsWith("Mean deviation: ", CStr(h.App.Worksheets("Graphs").ChartObjects("IEC1").Chart.TextBoxes("IEC1txtbox").Text))
+    End Sub
+
+    <Fact>
+    Public Sub EmptyDataPathEndsInMessage()
+        Dim h = Open(Nothing)
+        Dim seen = RunMain(h)
+        Assert.Equal({" does NOT exists!"}, seen)
+        Assert.Null(h.App.Worksheets("Sheet1").Cells(1, 1).Value)
+    End Sub
+End Class
