@@ -253,6 +253,7 @@ Partial Module IEA_Module1
                 DirOK(j) = IIf(IsValidDir(j), 1.0F, 0.0F)
             Next j
         Else
+            ReDim IsValidDir(np - 1), DirOK(np - 1)
             For j = 0 To np - 1
                 IsValidDir(j) = True
                 DirOK(j) = 1

@@ -198,6 +198,7 @@ Partial Module IEA_Module1
                     e.cells(12, 2).value = ValidDIRfrom1
                 End If
                 ValidDIRto1 = e.Cells(13, 2).value
+                DirInclRange1 = True
             Else
                 tempChar = e.cells(12, 2).value
                 ' The separator is " - " with a space on each side, so a leading minus is not

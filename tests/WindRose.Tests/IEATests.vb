@@ -84,7 +84,8 @@ Public Class IEATests
 
         ' Per speed bin: count, mean, SDV, min, max and median of the cup speed (UdataDistr, from P1),
         ' the mean lidar-cup difference (UerrorVsU, from P80) and the uncertainty table.
-        Dim cnt = Col(h, 18, 2, 47), ave = Col(h, 19, 2, 47), sdv = Col(h, 20, 2, 47), mn = Col(h, 21, 2, 47), mx = Col(h, 22, 2, 47), med = Col(h, 26, 2, 47)
+        Dim cnt = Col(h, 18, 2, 47), ave = Col(h, 19, 2, 47), sdv = Col(h, 20, 2, 47), mn = Col(h, 21, 2, 47), mx = Col(h, 22, 2, 47)
+        Dim pcts = Enumerable.Range(24, 5).Select(Function(c) Col(h, c, 2, 47)).ToArray()
         Dim dU = Col(h, 19, 81, 126)
         Dim ut = h.App.Worksheets("UncertTable")
         For b = 0 To 45
@@ -96,7 +97,11 @@ Public Class IEATests
             Assert.Equal(If(u.Length > 1, Math.Sqrt(u.Sum(Function(x) (x - u.Average()) ^ 2) / (u.Length - 1)), 0), sdv(b), 4)
             Assert.Equal(u.First(), mn(b), 4)
             Assert.Equal(u.Last(), mx(b), 4)
-            Assert.Equal((u((u.Length - 1) \ 2) + u(u.Length \ 2)) / 2, med(b), 4)
+            For k = 0 To 4
+                ' P5, P25, median, P75, P95 as Excel's PERCENTILE.INC.
+                Dim r = {0.05, 0.25, 0.5, 0.75, 0.95}(k) * (u.Length - 1), i = CInt(Math.Floor(r))
+                Assert.Equal(If(i + 1 < u.Length, u(i) + (r - i) * (u(i + 1) - u(i)), u(i)), pcts(k)(b), 4)
+            Next
             Assert.Equal(recs.Where(Function(r) UBin(r(0)) = bin).Average(Function(r) r(1) - r(0)), dU(b), 4)
             Assert.Equal(u.Length, CInt(ut.Cells(b + 2, 3).Value))
             Assert.Equal(u.Average(), CDbl(ut.Cells(b + 2, 1).Value), 4)
@@ -110,6 +115,55 @@ Public Class IEATests
         Next
         Assert.Equal(recs.Where(Function(r) r(0) >= 3.75).Count(), CInt(Col(h, 18, 181, 252).Sum()))
         Assert.StartsWith("Mean deviation: ", CStr(h.App.Worksheets("Graphs").ChartObjects("IEC1").Chart.TextBoxes("IEC1txtbox").Text))
+    End Sub
+
+    <Fact>
+    Public Sub SpeedBinEdgesAndNorthSector()
+        ' Edges are closed below and open above, 26.25 m/s and over share the last bin, and the
+        ' north sector [357.5, 2.5) wraps through 0.
+        Dim recs = {Rec(3.7, 3.8, 0), Rec(3.75, 3.8, 357.5), Rec(4.2499, 4.3, 2.4), Rec(4.25, 4.3, 2.5), Rec(26.25, 26, 359.9), Rec(30, 29, 180)}
+        Dim h = Open(recs)
+        RunMain(h)
+        Dim cnt = Col(h, 18, 2, 47)
+        Assert.Equal({1.0, 2, 1}, cnt.Take(3))
+        Assert.Equal(2.0, cnt(45))
+        Assert.Equal(30.0, Col(h, 22, 47, 47)(0), 4)
+        Dim sectors = Col(h, 18, 181, 252)
+        Assert.Equal({3.0, 1}, sectors.Take(2))
+        Assert.Equal(1.0, sectors(36))
+        Assert.Equal(5.0, sectors.Sum())
+        Assert.Equal(4.0, Col(h, 17, 51, 51)(0))
+    End Sub
+
+    <Fact>
+    Public Sub DirectionRangesMaskTheErrorTables()
+        Dim recs = Enumerable.Range(0, 200).Select(Function(j) Rec(5 + (j Mod 20) * 0.5, 5.1 + (j Mod 20) * 0.5, 7 * j Mod 360)).ToList()
+        Dim h = Open(recs)
+        Dim cfg = h.App.Worksheets("Config")
+        cfg.Cells(12, 2).Value = "0 to 360"
+        Assert.Equal({"Problem with Valid DIR ranges"}, RunMain(h))
+        ' One numeric range: from B12 to B13.
+        cfg.Cells(12, 2).Value = 90
+        cfg.Cells(13, 2).Value = 180
+        RunMain(h)
+        Assert.Equal(200.0, Col(h, 18, 2, 47).Sum())
+        Assert.Equal(recs.Where(Function(r) r(2) >= 90 AndAlso r(2) < 180).Count(), CInt(Col(h, 18, 81, 126).Sum()))
+        Assert.Equal(0.0, Col(h, 18, 181, 198).Sum() + Col(h, 18, 218, 252).Sum())
+        ' A "from - to" text range through north; a negative start is written back plus 360.
+        cfg.Cells(12, 2).Value = "-30 - 30"
+        cfg.Cells(13, 2).Value = ""
+        RunMain(h)
+        Assert.Equal(" 330 -  30", cfg.Cells(12, 2).Value)
+        Assert.Equal(recs.Where(Function(r) r(2) >= 330 OrElse r(2) < 30).Count(), CInt(Col(h, 18, 81, 126).Sum()))
+    End Sub
+
+    <Fact>
+    Public Sub NoDirectionColumnKeepsEveryRecord()
+        Dim h = Open(Enumerable.Range(0, 400).Select(Function(j) Rec(5 + j * 0.01, 5.2 + j * 0.01, 0)).ToList())
+        h.App.Worksheets("Config").Cells(4, 2).Value = 0
+        RunMain(h)
+        Assert.Equal(400.0, Col(h, 18, 81, 126).Sum())
+        Assert.Null(h.App.Worksheets("Sheet2").Cells(180, 16).Value)
     End Sub
 
     <Fact>
