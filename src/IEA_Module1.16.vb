@@ -2,7 +2,7 @@ Imports System.IO
 Imports Microsoft.Office.Interop
 Partial Module IEA_Module1
 
-    Public Sub ReadSTAFiles(ByVal oxl As Object)
+    Public Sub ProcessRAWfilesDev1(ByVal oxl As Object)
         Dim records As Integer, cellCount As Integer, iTotalRecords As Integer
         Dim aVectors(1000) As Date
         Dim aYears(1000, 18) As Single

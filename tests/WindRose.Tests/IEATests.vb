@@ -34,7 +34,7 @@ Public Class IEATests
     End Function
 
     ''' <summary>Opens a copy of the shipped workbook with Config!B1 at a sync file of recs.</summary>
-    Private Shared Function Open(recs As IList(Of Double())) As Host
+    Friend Shared Function Open(recs As IList(Of Double())) As Host
         Dim dir = Path.Combine(Path.GetTempPath(), "iea" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         File.Copy(Path.Combine(Host.Bin, "..", "..", "..", "..", "..", "src", "IEA RSD.xlsx"), Path.Combine(dir, "IEA RSD.xlsx"))
@@ -61,7 +61,7 @@ Public Class IEATests
     End Function
 
     ''' <summary>Sheet2 column c (P = 16) over rows r1..r2.</summary>
-    Private Shared Function Col(h As Host, c As Integer, r1 As Integer, r2 As Integer) As Double()
+    Friend Shared Function Col(h As Host, c As Integer, r1 As Integer, r2 As Integer) As Double()
         Return Enumerable.Range(r1, r2 - r1 + 1).Select(Function(r) CDbl(If(h.App.Worksheets("Sheet2").Cells(r, c).Value, 0.0))).ToArray()
     End Function
 
