@@ -175,7 +175,7 @@ Partial Module IEA_Module1
         DataFile = e.Cells(1, 2).value
         ' Dir returns an empty string when no such file exists, so nothing is read or written in
         ' that case.
-        If Dir(DataFile, FileAttribute.Normal) = "" Then
+        If DataFile = "" OrElse Dir(DataFile, FileAttribute.Normal) = "" Then
             MsgBox(DataFile & " does NOT exists!", MsgBoxStyle.Critical)
         Else
             UrefColNumber = e.Cells(2, 2).value
@@ -198,6 +198,7 @@ Partial Module IEA_Module1
                     e.cells(12, 2).value = ValidDIRfrom1
                 End If
                 ValidDIRto1 = e.Cells(13, 2).value
+                DirInclRange1 = True
             Else
                 tempChar = e.cells(12, 2).value
                 ' The separator is " - " with a space on each side, so a leading minus is not
