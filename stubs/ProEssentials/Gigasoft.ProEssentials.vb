@@ -22,7 +22,7 @@ Namespace Gigasoft.ProEssentials.Enums
     Public Enum TimeLabelType : ShortTimeBest : End Enum
     Public Enum MultiAxisStyle : GroupAllAxes : End Enum
     Public Enum ForceGridLines : Major : End Enum
-    Public Enum AllowZooming : Horizontal = 1 : End Enum
+    Public Enum AllowZooming : Horizontal = 1 : HorzAndVert = 3 : End Enum
     Public Enum ZoomStyle : Ro2Not = 1 : End Enum
     Public Enum DataShadows : None : End Enum
     Public Enum MinimumPointSize : Small = 1 : End Enum ' the code assigns 1
@@ -347,6 +347,11 @@ Namespace Gigasoft.ProEssentials.Parts
             If lo > hi Then Return
             If c.ManualScaleControlY <> ManualScaleControl.Min Then c.ManualMinY = lo
             c.ManualMaxY = hi
+        End Sub
+
+        ' Rescale and redraw after a change: here only the rescale.
+        Public Sub ReinitializeResetImage()
+            Reinitialize()
         End Sub
     End Class
 
