@@ -262,10 +262,10 @@ Partial Public Class UserForm2
             'Prepare general net options 
             .PeGrid.WorkingAxis = 0
             With .PePlot
-                ' The threshold is in days. Two time steps of TimeStep minutes give
-                ' 2*TimeStep/1440. For example, 10 minutes gives 0.0139 days, so gaps longer than
+                ' The threshold is in days. Two time steps of TimeStep seconds give
+                ' 2*TimeStep/86400. For example, 10 minutes gives 0.0139 days, so gaps longer than
                 ' 20 minutes break the line.
-                .Option.NullDataGaps = True : .Option.LineGapThreshold = 2 * TimeStep * (1 / 1440)
+                .Option.NullDataGaps = True : .Option.LineGapThreshold = 2 * TimeStep * (1 / 86400)
                 'Prepare specific subset options 
                 For i = 0 To Nall - 1
                     If Skip2(i + 1) Then
