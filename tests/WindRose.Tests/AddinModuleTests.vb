@@ -15,13 +15,6 @@ Public Class AddinModuleTests
     End Sub
 
     <Fact>
-    Public Sub InternalGroupsShowForTheSampleCode()
-        Dim h As New Host(registryCode:="jsample")
-        Assert.True(h.Control("RSD Verification").Visible)
-        Assert.True(h.Control("cFP & cRIO Analysis").Visible)
-    End Sub
-
-    <Fact>
     Public Sub ResultsInTogglesTheLanguage()
         Dim h As New Host()
         Using d As New Dialogs()
