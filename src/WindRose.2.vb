@@ -1,7 +1,7 @@
 Partial Module WindRose
 
 
-    Public Sub ReadTableWithPeriodsToExclude(ByVal NeedToExit As Boolean)
+    Public Sub ReadTableWithPeriodsToExclude(ByRef NeedToExit As Boolean)
 
         Dim TempWs2Excel As Object
         Dim TempWs2Excel2 As Object

@@ -1,0 +1,267 @@
+Imports System.Globalization
+
+Partial Module WindRose
+
+    ''' <summary>
+    ''' Statistics by direction sector (reference vane) and speed bin (reference anemometer): the
+    ''' 64-sector shares and speeds, Weibull k and C, the shear exponent and speed-up tables, the
+    ''' vane rotations, and the result files rose.hou, rose.12m, rose.bar, rose.12s,
+    ''' U_bin_stats.txt, monthly_days_for_crane_works.txt, 12dd.txt (when all 12 months have
+    ''' data) and Wasp.tab, each in the layout its reader parses.
+    ''' </summary>
+    Private Sub SectorStatistics()
+        Dim rU As Integer = RefInstr(mU), rD As Integer = RefInstr(mDir), r, s, b, mo, h, v, k, s64 As Integer
+        Dim u, d, x As Single, t As Date, cum, lo, hi, prev As Double, have As Boolean
+        Dim Cnt(12, NT), En(12, NT), C64(12, 64), E64(12, 64), Cls(NT, 4) As Double, Cnt12(12, NT, nbin), Bd(12, nbin) As Integer
+        Dim U64(12, 64), UB(NT, nbin), UBb(nbin), UBs(NT), W(NT + 1, 12, ni + 1), UM(12), HU(12, 23), HE(12, 23) As Acc
+        Dim WS(NT, nbin, 23, 12), WSh(NT, nbin, 23), WSud(NT, nbin), WSd(NT), WSu(nbin), SU(NT, nbin) As Acc
+        Dim G64(12, 64) As Single, Days As New Dictionary(Of Date, Integer())
+        Dim Dirs1(65), GrDirs1(65) As String
+        WindDirSectorNames(64, wd64, wdc64, Dirs1, GrDirs1, False)
+        NP = 0 : rot_plus = 0 : rot_minus = 0
+        For r = 1 To RecN
+            t = RecTime(r) : mo = t.Month : h = t.Hour
+            u = RecVal(mU, rU, r) : d = RecVal(mDir, rD, r)
+            For Each v In Enumerable.Range(1, nInstr(mU)).Concat({ni + 1})
+                x = If(v > ni, RecUhub(r), RecVal(mU, v, r))
+                If Single.IsNaN(x) Then Continue For
+                W(NT + 1, 0, v).Add(x, False) : W(NT + 1, mo, v).Add(x, False)
+                If Single.IsNaN(d) Then Continue For
+                W(SectorOf(d, NT), 0, v).Add(x, False) : W(SectorOf(d, NT), mo, v).Add(x, False)
+            Next
+            If Not Single.IsNaN(u) Then
+                b = BinOf(u)
+                Bd(0, b) += 1 : Bd(mo, b) += 1 : UM(0).Add(u, False) : UM(mo).Add(u, False)
+                HU(0, h).Add(u, False) : HU(mo, h).Add(u, False)
+                If Not Single.IsNaN(RecWTE(r)) Then HE(0, h).Add(RecWTE(r), False) : HE(mo, h).Add(RecWTE(r), False)
+            End If
+            If Not Single.IsNaN(RecUhub(r)) AndAlso t.TimeOfDay >= TimeSpan.FromHours(7) AndAlso t.TimeOfDay <= TimeSpan.FromHours(17) Then
+                If Not Days.ContainsKey(t.Date) Then Days(t.Date) = {0, 0}
+                Days(t.Date)(0) += 1
+                If RecUhub(r) >= 5.5 Then Days(t.Date)(1) += 1
+            End If
+            If Not Single.IsNaN(d) Then
+                ' Net turns of the vane: clockwise counts up.
+                If have Then cum += ((d - prev) Mod 360 + 540) Mod 360 - 180
+                prev = d : have = True : lo = Math.Min(lo, cum) : hi = Math.Max(hi, cum)
+                rot_plus = Math.Max(rot_plus, Math.Floor((cum - lo) / 360)) : rot_minus = Math.Min(rot_minus, -Math.Floor((hi - cum) / 360))
+            End If
+            If Single.IsNaN(u) Or Single.IsNaN(d) Then Continue For
+            NP += 1
+            s = SectorOf(d, NT) : s64 = SectorOf(d, 64) : b = BinOf(u)
+            For Each z In {0, mo}
+                Cnt(z, s) += 1 : En(z, s) += u ^ 3 : C64(z, s64) += 1 : E64(z, s64) += u ^ 3 : U64(z, s64).Add(u, False)
+                G64(z, s64) = Math.Max(G64(z, s64), If(Single.IsNaN(RecVal(mUgust, rU, r)), 0, RecVal(mUgust, rU, r)))
+                Cnt12(z, s, b) += 1
+            Next
+            ' Shares of the sector's data from the calm threshold to 5, 5 to 10, 10 to 15 and above 15 m/s.
+            If u >= Ucalm Then Cls(s, If(u < 5, 1, If(u < 10, 2, If(u < 15, 3, 4)))) += 1
+            UB(s, b).Add(u, False) : UBb(b).Add(u, False) : UBs(s).Add(u, False)
+            If Not Single.IsNaN(RecAlpha(r)) Then
+                x = RecAlpha(r)
+                WS(s, b, h, mo).Add(x, False) : WSh(s, b, h).Add(x, False) : WSud(s, b).Add(x, False) : WSd(s).Add(x, False) : WSu(b).Add(x, False)
+            End If
+            If u > 0 And Not Single.IsNaN(RecUhub(r)) Then SU(s, b).Add(RecUhub(r) / u, False)
+        Next
+
+        ' 64 sectors: 0 all data, 1-12 months, 13 the average of the months with data.
+        Dim nm As Integer = Enumerable.Range(1, 12).Count(Function(z) Enumerable.Range(1, 64).Sum(Function(y) C64(z, y)) > 0)
+        For k = 1 To 64
+            For mo = 0 To 12
+                St64(mo, k) = Share(C64, mo, k, 64) : Se64(mo, k) = Share(E64, mo, k, 64)
+                Umean64(mo, k) = U64(mo, k).Stat(1, False) : Umax64(mo, k) = U64(mo, k).Stat(4, False) : Ugust64(mo, k) = G64(mo, k)
+                If mo > 0 Then St64(13, k) += St64(mo, k) / Math.Max(1, nm) : Se64(13, k) += Se64(mo, k) / Math.Max(1, nm)
+            Next
+        Next
+        ' Weibull k and C by moments; 13 is the composite year (each month's moments weighted alike).
+        For s = 1 To NT + 1
+            For v = 1 To ni + 1
+                Dim nmo, m1, m2 As Double
+                nmo = 0 : m1 = 0 : m2 = 0
+                For mo = 0 To 12
+                    Dim a As Acc = W(s, mo, v)
+                    WeibullFit(a.n, a.s / Math.Max(1, a.n), a.s2 / Math.Max(1, a.n), wbl(s, mo, v, 1), wbl(s, mo, v, 2))
+                    If mo > 0 And a.n > 0 Then nmo += 1 : m1 += a.s / a.n : m2 += a.s2 / a.n
+                Next
+                If nmo > 0 Then WeibullFit(W(s, 0, v).n, m1 / nmo, m2 / nmo, wbl(s, 13, v, 1), wbl(s, 13, v, 2))
+            Next
+        Next
+        For s = 1 To NT
+            For b = 1 To nbin
+                For h = 0 To 23
+                    For mo = 1 To 12
+                        nwsbin_udhm(s, b, h, mo) = WS(s, b, h, mo).n
+                        For k = 1 To 5 : wsbin_udhm(s, b, h, mo, k) = WS(s, b, h, mo).Stat(k, False) : Next
+                    Next
+                    nwsbin_udh(s, b, h) = WSh(s, b, h).n
+                    For k = 1 To 5 : wsbin_udh(s, b, h, k) = WSh(s, b, h).Stat(k, False) : Next
+                Next
+                nwsbin_ud(s, b) = WSud(s, b).n : ispeedup(s, b) = SU(s, b).n
+                For k = 1 To 5 : wsbin_ud(s, b, k) = WSud(s, b).Stat(k, False) : speedup(s, b, k) = SU(s, b).Stat(k, False) : Next
+            Next
+            nwsbin_d(s) = WSd(s).n
+            For k = 1 To 5 : wsbin_d(s, k) = WSd(s).Stat(k, False) : Next
+        Next
+        For b = 1 To nbin
+            nwsbin_u(b) = WSu(b).n
+            For k = 1 To 5 : wsbin_u(b, k) = WSu(b).Stat(k, False) : Next
+        Next
+
+        Dim Avail(12) As Double, Complete As Boolean = True
+        For mo = 1 To 12
+            Avail(mo) = 100 * UM(mo).n / Math.Max(1, Expected(mo))
+            Complete = Complete And Avail(mo) >= zz(249)
+        Next
+        Avail(0) = 100 * UM(0).n / ((DateOfLastData - DateOf1stData).TotalSeconds / TimeStep + 1)
+        Ok12mois = Complete
+
+        Using f As New IO.StreamWriter("rose.hou")
+            For h = 0 To 23
+                f.WriteLine(Fx(h, 3, 0) & Fx(HU(0, h).Stat(1, False), 8, 2) & " " & Fx(HE(0, h).Stat(1, False) * 3600 / TimeStep, 14, 2))
+            Next
+        End Using
+        Using f As New IO.StreamWriter("rose.12m")
+            For mo = 1 To 12
+                For h = 0 To 23
+                    f.WriteLine(Fx(mo, 3, 0) & Fx(h, 3, 0) & Fx(HU(mo, h).Stat(1, False), 8, 2) & Fx(HE(mo, h).Stat(1, False) * 3600 / TimeStep, 14, 2))
+                Next
+            Next
+        End Using
+        Using f As New IO.StreamWriter("rose.bar")
+            For s = 1 To NT
+                f.WriteLine(Fx(s, 4, 0) & "   " & Lbl(s) & Fx((s - 1) * 360 / NT, 10, 1) & Fx(Share(En, 0, s, NT), 10, 5) & Fx(Share(Cnt, 0, s, NT), 10, 5) &
+                            String.Concat(Enumerable.Range(1, 4).Select(Function(c) Fx(Cls(s, c) / Math.Max(1, Cnt(0, s)), 10, 5))))
+            Next
+        End Using
+        Using f As New IO.StreamWriter("rose.12s")
+            For mo = 1 To 12
+                For s = 1 To NT
+                    f.WriteLine(Fx(mo, 3, 0) & " " & Lbl(s) & Fx(Share(Cnt, mo, s, NT), 14, 5) & " " & Fx(Share(En, mo, s, NT), 14, 5))
+                Next
+            Next
+        End Using
+        Using f As New IO.StreamWriter("U_bin_stats.txt")
+            For s = 1 To NT
+                For b = 1 To nbin
+                    f.WriteLine(Fx(UB(s, b).Stat(1, False), 10, 3) & Fx(UB(s, b).Stat(2, False), 10, 3) & Fx(UB(s, b).n, 10, 0))
+                Next
+            Next
+            For b = 1 To nbin
+                f.WriteLine(Fx(UBb(b).Stat(1, False), 10, 3) & Fx(UBb(b).Stat(2, False), 10, 3) & Fx(UBb(b).n, 10, 0))
+            Next
+            For s = 1 To NT
+                f.WriteLine(Fx(UBs(s).Stat(1, False), 10, 3) & Fx(UBs(s).Stat(2, False), 10, 3) & Fx(UBs(s).n, 10, 0))
+            Next
+        End Using
+        ' A day suits crane works when all its hub-height speeds from 07:00 to 17:00 stay below
+        ' Beaufort 4 (5.5 m/s); only days with that whole period measured are counted.
+        Using f As New IO.StreamWriter("monthly_days_for_crane_works.txt")
+            For mo = 1 To 12
+                Dim Full = Days.Where(Function(z) z.Key.Month = mo And z.Value(0) >= 36000 \ TimeStep).ToList()
+                Dim Ndx As Integer = Full.Where(Function(z) z.Value(1) = 0).Count()
+                f.WriteLine(mo & "," & Ndx & "," & Full.Count & "," & If(Avail(mo) >= zz(249), 1, 0) & "," & Fx(Ndx / Math.Max(1, Full.Count), 0, 3))
+            Next
+        End Using
+        If Enumerable.Range(1, 12).All(Function(z) UM(z).n > 0) Then
+            Using f As New IO.StreamWriter("12dd.txt")
+                Dim Mn() As String = {"", "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec"}
+                f.WriteLine("m/s " & Fx9("All") & Fx9("12month") & String.Concat(Mn.Skip(1).Select(AddressOf Fx9)))
+                For b = 1 To nbin
+                    Dim fr = Enumerable.Range(0, 13).Select(Function(z) Bd(z, b) / Math.Max(1, UM(z).n)).ToArray()
+                    f.WriteLine(Fx(Ubin(b), 4, 0) & Row12(fr, 4))
+                Next
+                f.WriteLine(New String("-"c, 130)) : f.WriteLine("")
+                f.WriteLine("Um  " & Row12(Enumerable.Range(0, 13).Select(Function(z) CDbl(UM(z).Stat(1, False))).ToArray(), 3))
+                f.WriteLine("k   " & Fx(wbl(NT + 1, 0, rU, 1), 9, 3) & Fx(wbl(NT + 1, 13, rU, 1), 9, 3) & String.Concat(Enumerable.Range(1, 12).Select(Function(z) Fx(wbl(NT + 1, z, rU, 1), 9, 3))))
+                f.WriteLine("C   " & Fx(wbl(NT + 1, 0, rU, 2), 9, 2) & Fx(wbl(NT + 1, 13, rU, 2), 9, 2) & String.Concat(Enumerable.Range(1, 12).Select(Function(z) Fx(wbl(NT + 1, z, rU, 2), 9, 2))))
+                f.WriteLine("Av. " & Row12(Avail, 2))
+                For mo = 1 To 12
+                    f.WriteLine("") : f.WriteLine("Month " & Mn(mo))
+                    f.WriteLine("m/s " & String.Concat(Enumerable.Range(1, NT).Select(Function(z) Lbl(z).PadLeft(6))) & "   Tot")
+                    ' Counts per bin and sector with the bin totals, then the sector totals.
+                    For b = 1 To nbin + 1
+                        Dim Row As String = If(b > nbin, "Tot ", Fx(Ubin(b), 4, 0)), tot As Integer = 0
+                        For s = 1 To NT
+                            Dim c As Integer = 0
+                            For y = If(b > nbin, 1, b) To If(b > nbin, nbin, b) : c += Cnt12(mo, s, y) : Next
+                            Row &= Fx(c, 6, 0) : tot += c
+                        Next
+                        f.WriteLine(Row & Fx(tot, 6, 0))
+                    Next
+                Next
+            End Using
+        End If
+        ' WAsP TAB: title; position and height; sectors, speed factor and direction offset;
+        ' sector frequencies [%]; then per bin its upper speed and the per-mille of each sector.
+        Using f As New IO.StreamWriter("Wasp.tab")
+            f.WriteLine(SiteName & " - " & Trim(Str(Hagl(rU))) & " m")
+            f.WriteLine(Fx(0, 8, 2) & Fx(0, 8, 2) & Fx(Hagl(rU), 8, 1))
+            f.WriteLine(Fx(NT, 4, 0) & Fx(1, 8, 2) & Fx(0, 8, 2))
+            f.WriteLine(New String(" "c, 6) & String.Concat(Enumerable.Range(1, NT).Select(Function(z) Fx(100 * Share(Cnt, 0, z, NT), 8, 2))))
+            For b = 1 To nbin
+                f.WriteLine(Fx(Ubin(b + 1), 6, 1) & String.Concat(Enumerable.Range(1, NT).Select(Function(z) Fx(1000 * Cnt12(0, z, b) / Math.Max(1, Cnt(0, z)), 8, 1))))
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Sector 1..n of direction a, sector 1 centred on north (as SectorIndex with wd).
+    ''' </summary>
+    Private Function SectorOf(ByVal a As Single, ByVal n As Integer) As Integer
+        Return CInt(Math.Floor((a + 180.0 / n) / (360.0 / n))) Mod n + 1
+    End Function
+
+    Private Function BinOf(ByVal u As Single) As Integer
+        Return Math.Max(1, Math.Min(nbin, CInt(Math.Floor((u - Ubin(1)) / dubin)) + 1))
+    End Function
+
+    ' Share of sector k in row z of a count or energy table.
+    Private Function Share(ByVal a(,) As Double, ByVal z As Integer, ByVal k As Integer, ByVal n As Integer) As Double
+        Dim tot As Double = Enumerable.Range(1, n).Sum(Function(j) a(z, j))
+        Return If(tot > 0, a(z, k) / tot, 0)
+    End Function
+
+    ' Data expected in calendar month mo of the analysis period, at one per time step.
+    Private Function Expected(ByVal mo As Integer) As Double
+        For y = ifd1 To ifd2
+            If New Date(y, mo, 1) <= DateOfLastData And New Date(y, mo, 1).AddMonths(1) > DateOf1stData Then Expected += Date.DaysInMonth(y, mo) * 86400.0 / TimeStep
+        Next
+    End Function
+
+    ''' <summary>
+    ''' Weibull k and C from the mean m1 and the mean square m2 of n speeds (method of moments).
+    ''' </summary>
+    Private Sub WeibullFit(ByVal n As Integer, ByVal m1 As Double, ByVal m2 As Double, ByRef k As Single, ByRef c As Single)
+        Dim sd As Double = Math.Sqrt(Math.Max(0, m2 - m1 * m1))
+        k = 0 : c = 0
+        If n < 2 Or sd <= 0 Or m1 <= 0 Then Exit Sub
+        k = (sd / m1) ^ -1.086
+        c = m1 / GammaFn(1 + 1 / k)
+    End Sub
+
+    ' Gamma function (Lanczos, g = 7), for x >= 1.
+    Private Function GammaFn(ByVal x As Double) As Double
+        Dim g() As Double = {0.99999999999980993, 676.5203681218851, -1259.1392167224028, 771.32342877765313, -176.61502916214059, 12.507343278686905, -0.13857109526572012, 0.0000099843695780195716, 0.00000015056327351493116}
+        Dim a As Double = g(0), t As Double = x - 1 + 7.5
+        For i = 1 To 8 : a += g(i) / (x - 1 + i) : Next
+        Return Math.Sqrt(2 * Math.PI) * t ^ (x - 0.5) * Math.Exp(-t) * a
+    End Function
+
+    ' The sector's centre as a 3-character label.
+    Private Function Lbl(ByVal s As Integer) As String
+        Return Format((s - 1) * 360 / NT, "0").PadLeft(3)
+    End Function
+
+    Private Function Fx(ByVal v As Double, ByVal w As Integer, ByVal dec As Integer) As String
+        Return v.ToString("F" & dec, CultureInfo.InvariantCulture).PadLeft(w)
+    End Function
+
+    Private Function Fx9(ByVal s As String) As String
+        Return s.PadLeft(9)
+    End Function
+
+    ' The 14 fields of a 12dd.txt line: all data, the 12-month average (of the months), Jan..Dec.
+    Private Function Row12(ByVal a() As Double, ByVal dec As Integer) As String
+        Return Fx(a(0), 9, dec) & Fx(Enumerable.Range(1, 12).Average(Function(z) a(z)), 9, dec) & String.Concat(Enumerable.Range(1, 12).Select(Function(z) Fx(a(z), 9, dec)))
+    End Function
+End Module
