@@ -139,6 +139,7 @@ Partial Module WindRose
             RefInstr(m) = Math.Min(1, nInstr(m))
             ColDesc(m) = CStr(ws.Cells(2, m + 1).Value)
         Next
+        SameNumUDIRHeights = (nInstr(mU) = nInstr(mDir))
 
         SiteName = CStr(ws.Cells(3, 21).Value)
         CoordXY = CStr(ws.Cells(4, 21).Value)

@@ -67,6 +67,7 @@ Partial Module WindRose
         ' 64 sectors: 0 all data, 1-12 months, 13 the average of the months with data.
         Dim nm As Integer = Enumerable.Range(1, 12).Count(Function(z) Enumerable.Range(1, 64).Sum(Function(y) C64(z, y)) > 0)
         For k = 1 To 64
+            St64(13, k) = 0 : Se64(13, k) = 0
             For mo = 0 To 12
                 St64(mo, k) = Share(C64, mo, k, 64) : Se64(mo, k) = Share(E64, mo, k, 64)
                 Umean64(mo, k) = U64(mo, k).Stat(1, False) : Umax64(mo, k) = U64(mo, k).Stat(4, False) : Ugust64(mo, k) = G64(mo, k)
