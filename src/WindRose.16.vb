@@ -68,7 +68,13 @@ Partial Module WindRose
         Prep_DailyHistory()
         Prep_MonthlyHistoryPerYear()
         Prep_PerYearValues()
-        ' Prep_Shear, Prep_AnnexK, Prep_TI, Prep_FlIncl and the time-series viewer go here.
+        If ReadInstr(mU) And nInstr(mU) > 1 Then
+            Prep_Shear()
+            Prep_AnnexK()
+        End If
+        If qUsdv > 0 Then Prep_TI()
+        If ReadInstr(mIncl) Then Prep_FlIncl()
+        ' The time-series viewer goes here.
         If ReadInstr(mU) Then
             Prep_ALL_Umean_per_hour()
             Prep_XhourG(qU, mU, "UhourG", 30, "TimeCharts")

@@ -57,6 +57,7 @@ Partial Module WindRose
         e = RecordDerivates() : If e <> 0 Then Return e
         QuantityStatistics()
         SectorStatistics()
+        ShearTIAnnexKFiles()
         WriteDLLcall()
         Return 0
     End Function

@@ -1,0 +1,75 @@
+Imports System.Globalization
+Imports Xunit
+
+Public Class ShearTests
+    Private ReadOnly Dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "ShearTests" & Guid.NewGuid().ToString("N"))
+
+    ' Speed at 70 m of record k, 4 to 12 m/s.
+    Private Shared Function U70(k As Integer) As Double
+        Return 4 + k Mod 9
+    End Function
+
+    ' A direction in sector (day Mod 12) + 1 of 12 all day, with a few degrees of jitter.
+    Private Shared Function DayDir(k As Integer) As Double
+        Return (30 * (k \ 144 Mod 12) + k Mod 7 - 3 + 360) Mod 360
+    End Function
+
+    ' A copy of the shipped workbook reading one data file of n 10-minute records from 1 Jan 2024:
+    ' date, time, then one column per function of cols; cells holds address/value pairs for Input
+    ' (Table 1 row 3, heights, options).
+    Private Function Workbook(n As Integer, cols As Func(Of Integer, Double)(), ParamArray cells As Object()) As Host
+        IO.Directory.CreateDirectory(Dir)
+        Dim ic = CultureInfo.InvariantCulture, p = IO.Path.Combine(Dir, "data.txt"), wb = IO.Path.Combine(Dir, "WindRose.xlsx")
+        IO.File.WriteAllLines(p, {"date" & vbTab & "time"}.Concat(Enumerable.Range(0, n).Select(
+            Function(k) New Date(2024, 1, 1).AddMinutes(10 * k).ToString("yyyy-MM-dd" & vbTab & "HH:mm", ic) & String.Concat(cols.Select(Function(c) vbTab & c(k).ToString("R", ic))))))
+        IO.File.Copy(IO.Path.Combine(Host.Bin, "..", "..", "..", "..", "..", "src", "WindRose.xlsx"), wb, True)
+        Dim h As New Host(wb), ws = h.App.Worksheets("Input")
+        ws.Range("A3").Value = p
+        ws.Range("P3:R3").Value = New Object() {2, 1, 1}
+        For i = 0 To cells.Length - 1 Step 2
+            ws.Range(cells(i)).Value = cells(i + 1)
+        Next
+        Return h
+    End Function
+
+    Private Shared Function Run(h As Host, ParamArray answers As String()) As List(Of String)
+        Using d As New Dialogs(answers)
+            h.Click("Run wind data analysis")
+            Return d.Seen
+        End Using
+    End Function
+
+    Private Shared Function Cell(h As Host, sheet As String, r As Integer, c As Integer) As Object
+        Return h.App.ActiveWorkbook.Worksheets(sheet).Cells(r, c).Value
+    End Function
+
+    Private Shared Function Sheets(h As Host) As List(Of String)
+        Dim l As New List(Of String)
+        For Each s In h.App.ActiveWorkbook.Worksheets
+            l.Add(s.Name)
+        Next
+        Return l
+    End Function
+
+    <Fact>
+    Public Sub RunMakesShearTIFlowInclAndAnnexKSheetsFromTheData()
+        ' Anemometers at 70, 50 and 30 m on a power law of exponent 0.2, Usdv 10 % of the speed,
+        ' inclination 2.5°; the hub of the shipped turbine is at 80 m.
+        Dim cols As Func(Of Integer, Double)() = {AddressOf U70, Function(k) U70(k) * (5 / 7) ^ 0.2, Function(k) U70(k) * (3 / 7) ^ 0.2, AddressOf DayDir,
+                                                 Function(k) 0.1 * U70(k), Function(k) 0.1 * U70(k) * (5 / 7) ^ 0.2, Function(k) 0.1 * U70(k) * (3 / 7) ^ 0.2, Function(k) 2.5}
+        Dim h = Workbook(31 * 144, cols, "B3", "3;4;5", "C3", 6, "D3", "7;8;9", "J3", 10, "U14", "70;50;30")
+        Assert.Equal({"DEMO version limited to analysis of 1 month data"}, Run(h))
+        Assert.Subset(Sheets(h).ToHashSet(), {"Shear", "AnnexK", "TI", "FlowIncl"}.ToHashSet())
+        ' Shear: the exponent's weighted mean, all of it within the R² limit, the hub-height mean speed.
+        Assert.Equal(0.2, CDbl(Cell(h, "Shear", 57, 16)), 4)
+        Assert.Equal(1.0, CDbl(Cell(h, "Shear", 63, 16)), 4)
+        Assert.Equal(Enumerable.Range(0, 31 * 144).Average(AddressOf U70) * (8 / 7) ^ 0.2, CDbl(Cell(h, "Shear", 15, 12)), 3)
+        ' TI at the reference height and at the hub (the reference Usdv over the hub speed), flow inclination.
+        Assert.Equal(10.0, CDbl(Cell(h, "TI", 55, 14)), 3)
+        Assert.Equal(10 * (7 / 8) ^ 0.2, CDbl(Cell(h, "TI", 148, 14)), 3)
+        Assert.Equal(2.5, CDbl(Cell(h, "FlowIncl", 28, 14)), 3)
+        ' Annex K, 30 m against 70 m: the reference is (7/3)^0.2 times the control.
+        Assert.Equal((7 / 3) ^ 0.2, CDbl(Cell(h, "AnnexK", 12, 10)), 4)
+        Assert.Equal(1.0, CDbl(Cell(h, "AnnexK", 12, 14)), 4)
+    End Sub
+End Class
