@@ -72,4 +72,52 @@ Public Class ShearTests
         Assert.Equal((7 / 3) ^ 0.2, CDbl(Cell(h, "AnnexK", 12, 10)), 4)
         Assert.Equal(1.0, CDbl(Cell(h, "AnnexK", 12, 14)), 4)
     End Sub
+
+    <Fact>
+    Public Sub OneAnemometerMakesNoShearOrAnnexKSheet()
+        Dim cols As Func(Of Integer, Double)() = {AddressOf U70, AddressOf DayDir, Function(k) 0.1 * U70(k)}
+        Dim h = Workbook(2 * 144, cols, "B3", 3, "C3", 4, "D3", 5, "U14", 70)
+        Assert.Equal({"DEMO version limited to analysis of 1 month data"}, Run(h))
+        Dim l = Sheets(h)
+        Assert.Contains("TI", l)
+        Assert.DoesNotContain("Shear", l)
+        Assert.DoesNotContain("AnnexK", l)
+        Assert.DoesNotContain("FlowIncl", l)
+    End Sub
+
+    <Fact>
+    Public Sub ExponentsOfProfilesBelowTheR2LimitAreLeftOut()
+        ' Odd records read the 70 m speed at 50 m too: a profile with R² 0.85, below the 0.95 of the options.
+        Dim cols As Func(Of Integer, Double)() = {AddressOf U70, Function(k) U70(k) * If(k Mod 2 = 1, 1, (5 / 7) ^ 0.2), Function(k) U70(k) * (3 / 7) ^ 0.2, AddressOf DayDir}
+        Dim h = Workbook(31 * 144, cols, "B3", "3;4;5", "C3", 6, "U14", "70;50;30")
+        Assert.Equal({"DEMO version limited to analysis of 1 month data"}, Run(h))
+        Assert.Equal(0.2, CDbl(Cell(h, "Shear", 57, 16)), 4)
+        Assert.Equal(0.5, CDbl(Cell(h, "Shear", 63, 16)), 4)
+        ' Sector 1 (every 12th day) above 5 m/s.
+        Dim s1 = Enumerable.Range(0, 31 * 144).Where(Function(k) k \ 144 Mod 12 = 0 And U70(k) > 5)
+        Assert.Equal(s1.Count(Function(k) k Mod 2 = 0) / s1.Count(), CDbl(Cell(h, "Shear", 63, 4)), 4)
+    End Sub
+
+    <Fact>
+    Public Sub AnnexKComparesTheEvaluationAndApplicationPeriodsBinByBin()
+        ' Control at 50 m = 0.9 × reference + 0.3; the reference reads 0.2 m/s more over the last 5 of
+        ' 20 days; the direction is 10° or 190° by hour. Options: 0° to 180°, periods of 5 days.
+        Dim n = 20 * 144, Dir10 = Function(k As Integer) (k \ 6) Mod 2 = 0
+        Dim cols As Func(Of Integer, Double)() = {Function(k) U70(k) + If(k >= n - 720, 0.2, 0), Function(k) 0.9 * U70(k) + 0.3, Function(k) 10 + 180 * ((k \ 6) Mod 2) + k Mod 7}
+        Dim h = Workbook(n, cols, "B3", "3;4", "C3", 5, "U14", "70;50", "BC64", 0, "BC65", 0, "BC66", 180, "BC67", 5, "BC68", 5)
+        Assert.Equal(2, Run(h, "OK", "OK").Count)
+        ' Bin j (j to j+1 m/s from 4) holds the records with k Mod 9 = j, of the first and of the last 5 days.
+        Dim Ev = Enumerable.Range(1, 8).Select(Function(j) Enumerable.Range(0, 721).Count(Function(k) Dir10(k) And k Mod 9 = j))
+        Dim Ap = Enumerable.Range(1, 8).Select(Function(j) Enumerable.Range(n - 721, 721).Count(Function(k) Dir10(k) And k Mod 9 = j))
+        Assert.Equal(Ev.Select(Function(c) CDbl(c)), Enumerable.Range(4, 8).Select(Function(r) CDbl(Cell(h, "AnnexK", r, 11))))
+        Assert.Equal(Ap.Select(Function(c) CDbl(c)), Enumerable.Range(17, 8).Select(Function(r) CDbl(Cell(h, "AnnexK", r, 11))))
+        Assert.StartsWith(Str(Ev.Sum()) & " filtered data", CStr(Cell(h, "AnnexK", 2, 9)))
+        ' Regression of the reference on the control; the drift is each bin's systematic deviation.
+        Assert.Equal(1 / 0.9, CDbl(Cell(h, "AnnexK", 12, 10)), 4)
+        Assert.Equal(-0.3 / 0.9, CDbl(Cell(h, "AnnexK", 12, 12)), 4)
+        For r = 17 To 24
+            Assert.Equal(0.2, CDbl(Cell(h, "AnnexK", r, 13)), 4)
+            Assert.Equal(0.2, CDbl(Cell(h, "AnnexK", r, 15)), 4)
+        Next
+    End Sub
 End Class
