@@ -185,9 +185,10 @@ Partial Module Prep_Sheets
                     End If
                     PNGrow = PNGrow + 18 'next pair of images one under the other
                 Next
+                ' PE_DirSDVvsU draws one per Control Signal A instrument, none without one.
                 For i = 1 To nInstr(2)
                     InsertPictureInRange(xNewPageTSc.Name, "SigDirVsU" & Format(i, "0") & ".png", oxl.Range("B" & Format(PNGrow, "0")), False)
-                    If EraseFiles Then Kill("SigDirVsU" & Format(i, "0") & ".png")
+                    If EraseFiles And Dir("SigDirVsU" & Format(i, "0") & ".png") <> "" Then Kill("SigDirVsU" & Format(i, "0") & ".png")
                     PNGrow = PNGrow + 16 'images are a little more than a row high
                 Next
             End If

@@ -69,6 +69,9 @@ Partial Module WindRose
         Prep_MonthlyHistoryPerYear()
         Prep_PerYearValues()
         ' Prep_Shear, Prep_AnnexK, Prep_TI, Prep_FlIncl and the time-series viewer go here.
+        WriteViewerFiles()
+        If Load_TimeSeries_Viewer Then Dim f As New UserForm2 : f.Show() : f.TimeSeriesViewer()
+        Prep_TScheck()
         If ReadInstr(mU) Then
             Prep_ALL_Umean_per_hour()
             Prep_XhourG(qU, mU, "UhourG", 30, "TimeCharts")
