@@ -100,7 +100,8 @@ Partial Module WindRose
             If EraseFiles = True Then Kill("tube" & Format(i, "0") & ".png")
             If EraseFiles = True Then Kill("bfl" & Format(i, "0") & ".png")
             If qUsdv > 0 Then
-                If EraseFiles = True Then Kill("ti_ratio" & Format(i, "0") & ".png")
+                ' PE_Graphs draws ti_ratio files only with two speed SDVs or more, one per non-reference SDV.
+                If EraseFiles And Dir("ti_ratio" & Format(i, "0") & ".png") <> "" Then Kill("ti_ratio" & Format(i, "0") & ".png")
             End If
         Next i
 
