@@ -65,7 +65,7 @@ Partial Module WindRose
                 If Single.IsNaN(d) Or Not u > zz(300) Then Continue For
                 w.Write(d) : w.Write(CSng(SectorOf(d, NT))) : w.Write(u)
                 For i = 1 To nInstr(mU) : w.Write(Rt(RecVal(mU, i, r), u)) : Next
-                If nInstr(mUsdv) >= 2 Then
+                If qUsdv > 0 And nInstr(mUsdv) >= 2 Then
                     For i = 1 To nInstr(mUsdv) : w.Write(Rt(TIof(i, r), TIof(RefInstr(mUsdv), r))) : Next
                 End If
             Next
