@@ -74,7 +74,9 @@ Partial Module WindRose
         End If
         If qUsdv > 0 Then Prep_TI()
         If ReadInstr(mIncl) Then Prep_FlIncl()
-        ' The time-series viewer goes here.
+        WriteViewerFiles()
+        If Load_TimeSeries_Viewer Then Dim f As New UserForm2 : f.Show() : f.TimeSeriesViewer()
+        Prep_TScheck()
         If ReadInstr(mU) Then
             Prep_ALL_Umean_per_hour()
             Prep_XhourG(qU, mU, "UhourG", 30, "TimeCharts")
