@@ -45,7 +45,6 @@ Public Class StartTests
             ws.Range("P" & (3 + i) & ":R" & (3 + i)).Value = New Object() {2, 1, 1}
         Next
         ws.Cells(14, 21).Value = "80;60"
-        ViewerTests.ShearSheet(h)
         Return h
     End Function
 
