@@ -11,23 +11,10 @@ Partial Module Correlate
         Dim abort As Boolean, i, k, s As Integer
         Dim c(18) As Object, col1(5), col2(5) As Integer
 
-        ' The run's environment: the working folder, and the decimal separators Value and WrongDecSep read.
-        If Dir(Environ("TEMP") & "\WindRose", vbHidden Or vbDirectory) = "" Then MkDir(Environ("TEMP") & "\WindRose")
-        WrkDir = Environ("TEMP") & "\WindRose\"
-        DecSeparator = oxl.International(Excel.XlApplicationInternational.xlDecimalSeparator)
-        BadDecSeparator = IIf(DecSeparator = ".", ",", ".")
-
-        ' The licence check as CheckRegistration makes it: demo until ProgramCode clears the flags.
-        ' demo_corr stays set for a key that unlocks the analysis only, so it gates the correlation.
-        demo = True : demo_corr = True : IsCodeWanted = False
-        kleidi = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\WindRose", "Code", "")
-        Try
-            ProgramCode()
-        Catch ex As Exception
-            buyer = ""
-        End Try
-        kleidi = ""
-        PathChangeToWrkDir()
+        ' The licence check as the analysis makes it. demo_corr stays set for a key that unlocks the
+        ' analysis only, so it gates the correlation. Then the working folder and separators.
+        CheckLicence()
+        SetWorkingFolder(oxl)
         If demo_corr Then MsgBox("You are using the DEMO version: the correlation is limited to 1 month of data of each series.", MsgBoxStyle.Exclamation, "WindRose - DEMO")
 
         zz(16) = 0

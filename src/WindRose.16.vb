@@ -9,27 +9,14 @@ Partial Module WindRose
         WindRose.oxl = oxl
 
         ' Licence: demo until ProgramCode accepts the stored code. A demo run analyses one month.
-        demo = True : demo_corr = True : buyer = ""
-        kleidi = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\WindRose", "Code", "")
-        Try
-            ProgramCode()
-        Catch ex As Exception
-            buyer = ""
-        End Try
-        kleidi = ""
+        CheckLicence()
         If demo Then MsgBox("DEMO version limited to analysis of 1 month data", MsgBoxStyle.Exclamation, "WindRose")
 
         ' Working folder: the engine's files are read and written there by bare name.
-        If Dir(Environ("TEMP") & "\WindRose", vbHidden Or vbDirectory) = "" Then MkDir(Environ("TEMP") & "\WindRose")
-        WrkDir = Environ("TEMP") & "\WindRose\"
-        PathChangeToWrkDir()
+        SetWorkingFolder(oxl)
         MaxSheetRows = oxl.Worksheets("Input").Rows.Count
         MaxSheetCols = oxl.Worksheets("Input").Columns.Count
         EraseFiles = Not IsInIDE()
-        DecSeparator = oxl.International(Excel.XlApplicationInternational.xlDecimalSeparator)
-        ThSeparator = oxl.International(Excel.XlApplicationInternational.xlThousandsSeparator)
-        BadDecSeparator = If(DecSeparator = ",", ".", ",")
-        BadThSeparator = If(ThSeparator = ",", ".", ",")
 
         FixDropDownButtonsNames()
         PowerCurveCopy()
@@ -107,6 +94,35 @@ Partial Module WindRose
             Prep_XhourG(qIncl, mIncl, "InclhourG", 73, "DIRhourT")
         End If
         oxl.StatusBar = False
+    End Sub
+
+    ''' <summary>
+    ''' The licence check as CheckRegistration makes it: demo until ProgramCode accepts the code
+    ''' stored in the registry.
+    ''' </summary>
+    Sub CheckLicence()
+        demo = True : demo_corr = True : buyer = "" : IsCodeWanted = False
+        kleidi = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\WindRose", "Code", "")
+        Try
+            ProgramCode()
+        Catch ex As Exception
+            buyer = ""
+        End Try
+        kleidi = ""
+    End Sub
+
+    ''' <summary>
+    ''' Makes %TEMP%\WindRose (created if missing) the working folder WrkDir, and takes Excel's
+    ''' decimal and thousands separators, which Value and WrongDecSep read.
+    ''' </summary>
+    Sub SetWorkingFolder(ByVal oxl As Excel.Application)
+        If Dir(Environ("TEMP") & "\WindRose", vbHidden Or vbDirectory) = "" Then MkDir(Environ("TEMP") & "\WindRose")
+        WrkDir = Environ("TEMP") & "\WindRose\"
+        PathChangeToWrkDir()
+        DecSeparator = oxl.International(Excel.XlApplicationInternational.xlDecimalSeparator)
+        ThSeparator = oxl.International(Excel.XlApplicationInternational.xlThousandsSeparator)
+        BadDecSeparator = If(DecSeparator = ",", ".", ",")
+        BadThSeparator = If(ThSeparator = ",", ".", ",")
     End Sub
 
     ''' <summary>
