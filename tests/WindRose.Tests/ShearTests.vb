@@ -1,3 +1,4 @@
+Imports WindRoseTests.StartTests
 Imports System.Globalization
 Imports Xunit
 
@@ -30,17 +31,6 @@ Public Class ShearTests
             ws.Range(cells(i)).Value = cells(i + 1)
         Next
         Return h
-    End Function
-
-    Private Shared Function Run(h As Host, ParamArray answers As String()) As List(Of String)
-        Using d As New Dialogs(answers)
-            h.Click("Run wind data analysis")
-            Return d.Seen
-        End Using
-    End Function
-
-    Private Shared Function Cell(h As Host, sheet As String, r As Integer, c As Integer) As Object
-        Return h.App.ActiveWorkbook.Worksheets(sheet).Cells(r, c).Value
     End Function
 
     Private Shared Function Sheets(h As Host) As List(Of String)

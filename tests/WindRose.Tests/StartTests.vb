@@ -48,14 +48,14 @@ Public Class StartTests
         Return h
     End Function
 
-    Private Shared Function Run(h As Host, ParamArray answers As String()) As List(Of String)
+    Friend Shared Function Run(h As Host, ParamArray answers As String()) As List(Of String)
         Using d As New Dialogs(answers)
             h.Click("Run wind data analysis")
             Return d.Seen
         End Using
     End Function
 
-    Private Shared Function Cell(h As Host, sheet As String, r As Integer, c As Integer) As Object
+    Friend Shared Function Cell(h As Host, sheet As String, r As Integer, c As Integer) As Object
         Return h.App.ActiveWorkbook.Worksheets(sheet).Cells(r, c).Value
     End Function
 
