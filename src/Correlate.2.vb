@@ -171,8 +171,7 @@ Partial Module Correlate
         If tmpBool And tInt = 0 And DecSeparator = "." Then
             Value = tDbl
         ElseIf tmpBool And tInt = 0 And DecSeparator = "," Then
-            tStr = Replace(OneVariant.ToString, ",", ".")
-            Value = CDbl(tStr)
+            Value = tDbl
         Else
             Value = 0
         End If

@@ -11,10 +11,10 @@ Partial Module Correlate
         Dim abort As Boolean, i, k, s As Integer
         Dim c(18) As Object, col1(5), col2(5) As Integer
 
-        ' The licence check as the analysis makes it. demo_corr stays set for a key that unlocks the
-        ' analysis only, so it gates the correlation. Then the working folder and separators.
-        CheckLicence()
+        ' The working folder and separators, then the licence check as the analysis makes it.
+        ' demo_corr stays set for a key that unlocks the analysis only, so it gates the correlation.
         SetWorkingFolder(oxl)
+        CheckLicence()
         If demo_corr Then MsgBox("You are using the DEMO version: the correlation is limited to 1 month of data of each series.", MsgBoxStyle.Exclamation, "WindRose - DEMO")
 
         zz(16) = 0

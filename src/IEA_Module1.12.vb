@@ -6,10 +6,6 @@ Partial Module IEA_Module1
 
     'array for analysis
 
-    ''' <summary>
-    ''' Each array is passed by its first element, and np, nbin and the xu dimensions tell the
-    ''' routine how many values follow.
-    ''' </summary>
 
     ''' <summary>
     ''' Bins the relative shear-exponent error (lidar against cup) by cup shear exponent and writes

@@ -5,9 +5,6 @@ Imports Excel = Microsoft.Office.Interop.Excel
 
 Partial Module IEA_Module1
 
-    ''' <summary>
-    ''' Seconds per record. Hours per bin are Nu * 600 / 3600, so 18 records give 3 hours.
-    ''' </summary>
 
 
     Public Sub ShExperrorVsU(oxl As Object)

@@ -5,17 +5,9 @@ Partial Module IEA_Module1
 
     ' Parameters
     Private Const nqStat As Integer = 10
-    ''' <summary>
-    ''' One record covers 600 s, which the hours column relies on.
-    ''' </summary>
 
     ' global variables
 
-    ''' <summary>
-    ''' Each ByRef first element hands the native routine the start of its array. wrk must hold np
-    ''' values, the stats array nqStat by nUbins, the counts array nUbins, so every call is preceded
-    ''' by ReDim to those sizes.
-    ''' </summary>
 
     ''' <summary>
     ''' Bins the lidar-minus-cup TI difference by wind speed and writes it to Sheet2 from row 440,

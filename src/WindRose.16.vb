@@ -8,12 +8,11 @@ Partial Module WindRose
         Dim Abort, FromWindCorr, NeedToExit As Boolean
         WindRose.oxl = oxl
 
+        ' Working folder: the engine's files are read and written there by bare name.
+        SetWorkingFolder(oxl)
         ' Licence: demo until ProgramCode accepts the stored code. A demo run analyses one month.
         CheckLicence()
         If demo Then MsgBox("DEMO version limited to analysis of 1 month data", MsgBoxStyle.Exclamation, "WindRose")
-
-        ' Working folder: the engine's files are read and written there by bare name.
-        SetWorkingFolder(oxl)
         MaxSheetRows = oxl.Worksheets("Input").Rows.Count
         MaxSheetCols = oxl.Worksheets("Input").Columns.Count
         EraseFiles = Not IsInIDE()
@@ -55,12 +54,11 @@ Partial Module WindRose
         Prep_DailyHistory()
         Prep_MonthlyHistoryPerYear()
         Prep_PerYearValues()
-        If ReadInstr(mU) And nInstr(mU) > 1 Then
-            Prep_Shear()
-            Prep_AnnexK()
-        End If
-        If qUsdv > 0 Then Prep_TI()
-        If ReadInstr(mIncl) Then Prep_FlIncl()
+        ' Each of these first deletes the sheet of an earlier run, then checks its own data.
+        If ReadInstr(mU) Then Prep_Shear()
+        Prep_AnnexK()
+        Prep_TI()
+        Prep_FlIncl()
         WriteViewerFiles()
         If Load_TimeSeries_Viewer Then Dim f As New UserForm2 : f.Show() : f.TimeSeriesViewer()
         Prep_TScheck()
@@ -98,17 +96,20 @@ Partial Module WindRose
 
     ''' <summary>
     ''' The licence check as CheckRegistration makes it: demo until ProgramCode accepts the code
-    ''' stored in the registry.
+    ''' stored in the registry. It runs in the working folder, which it leaves current.
     ''' </summary>
     Sub CheckLicence()
         demo = True : demo_corr = True : buyer = "" : IsCodeWanted = False
         kleidi = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\WindRose", "Code", "")
-        Try
-            ProgramCode()
-        Catch ex As Exception
-            buyer = ""
-        End Try
+        If kleidi <> "" Then
+            Try
+                ProgramCode()
+            Catch ex As Exception
+                buyer = ""
+            End Try
+        End If
         kleidi = ""
+        PathChangeToWrkDir()
     End Sub
 
     ''' <summary>

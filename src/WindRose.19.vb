@@ -141,9 +141,9 @@ Partial Module WindRose
         If A0 < DateOf1stData Then A0 = DateOf1stData
         Using f As New IO.StreamWriter("AnnexK.txt")
             f.WriteLine(Fx(d1, 10, 1) & Fx(d2, 10, 1) & Fx(zz(300), 10, 1) & Fx(zz(301), 10, 1) & Fx(zz(302), 10, 0) & Fx(rU, 10, 0) & Fx(nb, 10, 0))
-            f.WriteLine(" " & E0.ToString("dd/MM/yyyy HH:mm:ss") & E1.ToString("dd/MM/yyyy HH:mm:ss"))
+            f.WriteLine(" " & E0.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & E1.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
             f.WriteLine("Evaluation period")
-            f.WriteLine(" " & A0.ToString("dd/MM/yyyy HH:mm:ss") & A1.ToString("dd/MM/yyyy HH:mm:ss"))
+            f.WriteLine(" " & A0.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & A1.ToString("dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture))
             f.WriteLine("Application period")
             For i = 1 To nInstr(mU)
                 If i = rU Then Continue For

@@ -109,4 +109,17 @@ Public Class CorrelateTests
         Assert.Null(Result("All", 7))
         Assert.Null(Registry.GetValue("HKEY_CURRENT_USER\Software\WindRose", "ControlParameters", Nothing))
     End Sub
+
+    <Fact>
+    Public Sub ValueReadsNumbersUnderACommaDecimalCulture()
+        Dim was = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            WindRose.DecSeparator = "," : WindRose.BadDecSeparator = "."
+            Assert.Equal(2.5, WindRose.Value(2.5))
+            Assert.Equal(0.0, WindRose.Value("2.5"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = was
+        End Try
+    End Sub
 End Class

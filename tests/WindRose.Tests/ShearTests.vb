@@ -64,9 +64,13 @@ Public Class ShearTests
     End Sub
 
     <Fact>
-    Public Sub OneAnemometerMakesNoShearOrAnnexKSheet()
+    Public Sub OneAnemometerLeavesNoShearAnnexKOrFlowInclSheet()
         Dim cols As Func(Of Integer, Double)() = {AddressOf U70, AddressOf DayDir, Function(k) 0.1 * U70(k)}
         Dim h = Workbook(2 * 144, cols, "B3", 3, "C3", 4, "D3", 5, "U14", 70)
+        ' The sheets an earlier run with more instruments left.
+        For Each name In {"Shear", "AnnexK", "FlowIncl"}
+            h.App.ActiveWorkbook.Worksheets.Add().Name = name
+        Next
         Assert.Equal({"DEMO version limited to analysis of 1 month data"}, Run(h))
         Dim l = Sheets(h)
         Assert.Contains("TI", l)
