@@ -27,11 +27,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return ActiveBook
             End Get
         End Property
-        Public ReadOnly Property ActiveSheet As Object
-            Get
-                Return ActiveBook?.Active
-            End Get
-        End Property
         Public ReadOnly Property ActiveWindow As Window
             Get
                 Return If(ActiveBook Is Nothing, Nothing, Win)
@@ -62,7 +57,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property StatusBar As Object = False
         Public Property DisplayAlerts As Boolean = True
-        Public Property ScreenUpdating As Boolean = True
         Public Property Visible As Boolean
         Public ReadOnly Property Version As String
             Get
@@ -97,10 +91,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return Nothing
             End Get
         End Property
-
-        Public Sub Quit()
-            For Each b In Books.L.ToList() : b.Close(False) : Next
-        End Sub
     End Class
 
     Public Class Application

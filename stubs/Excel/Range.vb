@@ -163,16 +163,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return New Range(Sheet, 1, C1, MaxR, C2, 2)
             End Get
         End Property
-        Public ReadOnly Property Row As Integer
-            Get
-                Return R1
-            End Get
-        End Property
-        Public ReadOnly Property Column As Integer
-            Get
-                Return C1
-            End Get
-        End Property
         Public ReadOnly Property Count As Integer
             Get
                 Return If(Kind = 1, R2 - R1 + 1, If(Kind = 2, C2 - C1 + 1, (R2 - R1 + 1) * (C2 - C1 + 1)))

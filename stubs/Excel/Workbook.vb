@@ -40,17 +40,9 @@ Namespace Microsoft.Office.Interop.Excel
                 Return mNames
             End Get
         End Property
-        Public ReadOnly Property ActiveSheet As Object
-            Get
-                Return Active
-            End Get
-        End Property
 
         Public Sub Activate()
             App.ActiveBook = DirectCast(Me, Workbook)
-        End Sub
-        Public Sub Save()
-            SaveAs(FullName)
         End Sub
         ' Saves .xlsx (the extension is added when missing); the workbook then takes the new name.
         Public Sub SaveAs(Optional Filename As Object = Nothing, Optional FileFormat As Object = Nothing)
@@ -62,7 +54,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
         Public Sub Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing, Optional RouteWorkbook As Object = Nothing)
             If Xl.Given(SaveChanges) AndAlso CBool(SaveChanges) Then
-                If Xl.Given(Filename) Then SaveAs(Filename) Else Save()
+                SaveAs(If(Xl.Given(Filename), Filename, FullName))
             End If
             App.Books.L.Remove(DirectCast(Me, Workbook))
             If App.ActiveBook Is Me Then App.ActiveBook = App.Books.L.LastOrDefault()

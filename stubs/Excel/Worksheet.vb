@@ -26,16 +26,6 @@ Namespace Microsoft.Office.Interop.Excel
                 XS.Name = v
             End Set
         End Property
-        Public ReadOnly Property Index As Integer
-            Get
-                Return XS.Position
-            End Get
-        End Property
-        Public ReadOnly Property Parent As Object
-            Get
-                Return Book
-            End Get
-        End Property
 
         Public ReadOnly Property Cells As Range
             Get
