@@ -250,10 +250,7 @@ Partial Module WindRose
     ''' </summary>
     Public Sub InsertPictureInRange(ByVal SheetName As String, ByVal PictureFile As String, ByVal Target As Excel.Range, ByVal LinkToFile As Boolean)
         If Dir(PictureFile) = "" Then Exit Sub
-        Dim pic As System.Drawing.Image = System.Drawing.Image.FromFile(IO.Path.GetFullPath(PictureFile))
-        Dim w As Single = pic.Width * 72.0F / pic.HorizontalResolution
-        Dim h As Single = pic.Height * 72.0F / pic.VerticalResolution
-        pic.Dispose()
-        oxl.ActiveWorkbook.Worksheets(SheetName).Shapes.AddPicture(IO.Path.GetFullPath(PictureFile), LinkToFile, True, Target.Left, Target.Top, w, h)
+        ' Width and height -1 keep the picture's own size.
+        oxl.ActiveWorkbook.Worksheets(SheetName).Shapes.AddPicture(IO.Path.GetFullPath(PictureFile), LinkToFile, True, Target.Left, Target.Top, -1, -1)
     End Sub
 End Module
