@@ -1,6 +1,5 @@
 Imports System.Globalization
 Imports System.IO
-Imports System.Threading
 Imports Xunit
 
 ' The "IEA RP15" job (RSD Verification group). The group shows only for a licensed code, so the
@@ -48,16 +47,7 @@ Public Class IEATests
 
     ''' <summary>As the RSD Verification button calls it: TheMain under en-US, answering every dialog.</summary>
     Friend Shared Function RunMain(h As Host) As List(Of String)
-        Dim old = Thread.CurrentThread.CurrentCulture
-        Using d As New Dialogs()
-            Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
-            Try
-                WindRose.IEA_Module1.TheMain(h.App)
-            Finally
-                Thread.CurrentThread.CurrentCulture = old
-            End Try
-            Return d.Seen
-        End Using
+        Return RawDataTests.Run(Sub() WindRose.IEA_Module1.TheMain(h.App))
     End Function
 
     ''' <summary>Sheet2 column c (P = 16) over rows r1..r2.</summary>

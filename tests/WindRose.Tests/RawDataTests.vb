@@ -12,7 +12,7 @@ Public Class RawDataTests
                                                                             String.Join(vbTab, r.v.Select(Function(x) x.ToString(CultureInfo.InvariantCulture))))))
     End Sub
 
-    Private Shared Function Run(job As Action, ParamArray answers As String()) As List(Of String)
+    Friend Shared Function Run(job As Action, ParamArray answers As String()) As List(Of String)
         Dim old = Thread.CurrentThread.CurrentCulture
         Using d As New Dialogs(answers)
             Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
