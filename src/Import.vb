@@ -54,8 +54,9 @@ Public Class Import
 
         ' Workbooks() is indexed by file name, not full path, so the folder part is dropped. For
         ' "C:\data\site.xlsx" InStrRev gives 8, Len is 17, and Right keeps 9 characters, giving
-        ' "site.xlsx". With no backslash InStrRev gives 0 and the whole string is kept.
-        tempVar = InStrRev(WindRoseFile, "\")
+        ' "site.xlsx". The separator is the platform's ("\" on Windows, "/" elsewhere); with none
+        ' InStrRev gives 0 and the whole string is kept.
+        tempVar = InStrRev(WindRoseFile, IO.Path.DirectorySeparatorChar)
         WindRoseFile = Strings.Right(WindRoseFile, Len(WindRoseFile) - tempVar)
 
 
@@ -949,6 +950,8 @@ Public Class Import
         oxl.Workbooks(WindRoseFile).Close(False)
         oxl.Workbooks(NewWindRoseFile).Activate()
 
+        ' The elevation is read through Correlate.Value, which needs Excel's separators.
+        SetWorkingFolder(oxl)
         PowerCurveCopy()
 
         ' Only settings were copied. Result sheets still hold the previous analysis until WindRose

@@ -29,9 +29,8 @@ Public Class ImportTests
         Return path
     End Function
 
-    ' What the Browse button does with the chosen file (a Windows path, as its dialog gives it).
+    ' What the Browse button does with the chosen file (the path as its dialog gives it here).
     Private Shared Function Import(f As WindRose.Import, path As String) As List(Of String)
-        path = path.Replace("/", "\")
         Using d As New Dialogs()
             f.TextBox1.Text = path
             GetType(WindRose.Import).GetField("WindRoseFile", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(f, path)
@@ -115,14 +114,17 @@ Public Class ImportTests
                                 For r = 5 To 8 : p.Cells(r, 1).Value = r : p.Cells(r, 2).Value = 10 * r : Next
                             End Sub, "Input", "PowerCurve")
         f.CheckBox1.Checked = False : f.CheckBox2.Checked = False : f.CheckBox3.Checked = True
+        ' The site's elevation, with the separators unread as in a fresh Excel session.
+        h.App.Workbooks(1).Worksheets("Input").Cells(15, 21).Value = 650
+        WindRose.WindRose.DecSeparator = Nothing : WindRose.WindRose.BadDecSeparator = Nothing
         Assert.StartsWith("Import Successful!", Import(f, src).Single())
         Dim pc As Excel.Worksheet = h.App.ActiveWorkbook.Worksheets("PowerCurve")
         Assert.Equal({"Old pitch", 50.0, "diameter(m):", "pitch", "U", 5.0, 80.0, Nothing}, {pc.Cells(1, 1).Value, pc.Cells(2, 2).Value, pc.Cells(3, 1).Value, pc.Cells(4, 2).Value, pc.Cells(5, 1).Value, pc.Cells(6, 1).Value, pc.Cells(9, 2).Value, pc.Cells(10, 1).Value})
         Assert.Equal("diameter(m):", pc.Cells(3, 255).Value)
-        ' Pitch: the speeds move by (density ratio)^(-1/3); Method 1 at sea level gives 1.226/1.225.
+        ' Pitch: the speeds move by (density ratio)^(-1/3); Method 1 at 650 m gives 1.226 e^(-0.0000310898 * 650) / 1.225.
         Dim tmp As Excel.Worksheet = h.App.ActiveWorkbook.Worksheets("TempData")
         For r = 2 To 5
-            Assert.Equal((r + 3) * (1.226 / 1.225) ^ (-1 / 3), CDbl(tmp.Cells(r, 34).Value), 4)
+            Assert.Equal((r + 3) * (1.226 * Math.Exp(-0.0000310898 * 650) / 1.225) ^ (-1 / 3), CDbl(tmp.Cells(r, 34).Value), 4)
             Assert.Equal(10.0 * (r + 3), tmp.Cells(r, 35).Value)
         Next
     End Sub
