@@ -54,10 +54,10 @@ Partial Module IEA_Module1
             End If
         Next I
 
-        Call basicstats(DevCup(0), jj - 1, tmp1, tmp2, tmp3, tmp3, tmp3)
+        Call basicstats(DevCup(0), jj, tmp1, tmp2, tmp3, tmp3, tmp3)
         tmp1 = tmp1 * 100.0
         tmp2 = tmp2 * 100.0
-        Call basicstats(DevRSD(0), jj - 1, tmp4, tmp5, tmp3, tmp3, tmp3)
+        Call basicstats(DevRSD(0), jj, tmp4, tmp5, tmp3, tmp3, tmp3)
         DevRSD = Nothing
         DevCup = Nothing
         Tmp = "Mean deviation: " & Format(tmp1, "#0.00") & "%  " & Format(tmp4, "#0.00") & "m/s" & vbCrLf & "SDV of deviations: " & Format(tmp2, "#0.00") & "%  " & Format(tmp5, "#0.00") & "m/s"

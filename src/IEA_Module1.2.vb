@@ -90,9 +90,7 @@ Partial Module IEA_Module1
                         End If
                     Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
                         MsgBox("Line " & ex.Message & "is not valid and will be skipped.")
-                        ' This returns before anything is written, so Sheet1 stays empty after a
-                        ' malformed line.
-                        Exit Sub
+                        ' The line is skipped and the read goes on with the next one.
                     End Try
                 End While
                 .Close()

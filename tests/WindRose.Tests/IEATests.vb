@@ -157,6 +157,28 @@ Public Class IEATests
     End Sub
 
     <Fact>
+    Public Sub TextBoxStatisticsTakeTheLastKeptRecord()
+        ' Ten records in 4..16 m/s: nine 1 % over the cup, the last 20 % over: mean 2.90 %.
+        Dim recs = Enumerable.Range(0, 10).Select(Function(j) Rec(5 + j, (5 + j) * If(j = 9, 1.2, 1.01), 180)).ToList()
+        Dim h = Open(recs)
+        RunMain(h)
+        Assert.StartsWith("Mean deviation: 2.90%", CStr(h.App.Worksheets("Graphs").ChartObjects("IEC1").Chart.TextBoxes("IEC1txtbox").Text))
+    End Sub
+
+    <Fact>
+    Public Sub MalformedSyncLineIsSkipped()
+        Dim recs = Enumerable.Range(0, 20).Select(Function(j) Rec(5 + j * 0.5, 5.1 + j * 0.5, 180)).ToList()
+        Dim h = Open(recs)
+        Dim file = CStr(h.App.Worksheets("Config").Cells(1, 2).Value), lines = IO.File.ReadAllLines(file).ToList()
+        lines(15) = "short line"
+        IO.File.WriteAllLines(file, lines)
+        Dim seen = RunMain(h)
+        Assert.Contains("19 data (+ 1 title)", seen)
+        Assert.Equal(recs(19)(0), CDbl(h.App.Worksheets("Sheet1").Cells(20, 2).Value), 6)
+        Assert.Equal(19.0, Col(h, 18, 2, 47).Sum())
+    End Sub
+
+    <Fact>
     Public Sub EmptyDataPathEndsInMessage()
         Dim h = Open(Nothing)
         Dim seen = RunMain(h)
