@@ -44,8 +44,9 @@ Partial Public Class UserForm2
     End Sub
 
     ' A click toggles HorizOnly, which switches the zoom between the time axis only and both axes.
+    ' Mono's RadioButton flips Checked itself on a click with AutoCheck off; .NET's does not.
     Private Sub HorizOnly_Click(sender As Object, e As EventArgs) Handles HorizOnly.Click
-        HorizOnly.Checked = Not HorizOnly.Checked
+        If Type.GetType("Mono.Runtime") Is Nothing Then HorizOnly.Checked = Not HorizOnly.Checked
     End Sub
     Private Sub HorizOnly_CheckedChanged(sender As Object, e As EventArgs) Handles HorizOnly.CheckedChanged
         Pesgo2.PeUserInterface.Allow.Zooming = IIf(HorizOnly.Checked, AllowZooming.Horizontal, AllowZooming.HorzAndVert)

@@ -185,6 +185,8 @@ Partial Module WindRose
             Ubin(i) = (i - 1) * dubin
         Next
         Coeffa = CellNum(ws.Cells(22, 21).Value)
+        ' "Wind speed range: low" and "high": the speed range of the shear-vs-direction chart.
+        zz(377) = CellNum(ws.Cells(25, 21).Value) : zz(378) = CellNum(ws.Cells(26, 21).Value)
     End Sub
 
     Private Function CellNum(ByVal v As Object) As Double
