@@ -15,32 +15,39 @@ Partial Module WindRose
     Private QtyOfQ(nqMax + 1) As Integer
 
     ''' <summary>
-    ''' Running sums of one statistics cell.
+    ''' Adds v to the running sums S of one statistics cell: 0 count, 1 sum, 2 sum of squares,
+    ''' 3 min, 4 max and, for directions, 5 and 6 the sums of their cosines and sines. A cell is
+    ''' Nothing until its first value.
     ''' </summary>
-    Private Structure Acc
-        Dim n As Integer, s, s2, mn, mx, c, sn As Double
-        Sub Add(ByVal v As Double, ByVal IsDir As Boolean)
-            If n = 0 OrElse v < mn Then mn = v
-            If n = 0 OrElse v > mx Then mx = v
-            n += 1 : s += v : s2 += v * v
-            If IsDir Then c += Math.Cos(v * Math.PI / 180) : sn += Math.Sin(v * Math.PI / 180)
-        End Sub
-        ''' <summary>
-        ''' 1 ave, 2 sdv, 3 min, 4 max, 5 sum. Directions are averaged as unit vectors and their
-        ''' sdv is Yamartino's.
-        ''' </summary>
-        Function Stat(ByVal k As Integer, ByVal IsDir As Boolean) As Single
-            If n = 0 Then Return 0
-            Dim e As Double = Math.Sqrt(Math.Max(0, 1 - (c * c + sn * sn) / n / n))
-            Select Case k
-                Case 1 : Return If(IsDir, (Math.Atan2(sn, c) * 180 / Math.PI + 360) Mod 360, s / n)
-                Case 2 : Return If(IsDir, Math.Asin(e) * (1 + 0.1547 * e ^ 3) * 180 / Math.PI, Math.Sqrt(Math.Max(0, s2 / n - (s / n) ^ 2)))
-                Case 3 : Return mn
-                Case 4 : Return mx
-            End Select
-            Return s
-        End Function
-    End Structure
+    Private Sub StatAdd(ByRef S() As Double, ByVal v As Double, ByVal IsDir As Boolean)
+        If S Is Nothing Then ReDim S(6)
+        If S(0) = 0 OrElse v < S(3) Then S(3) = v
+        If S(0) = 0 OrElse v > S(4) Then S(4) = v
+        S(0) += 1 : S(1) += v : S(2) += v * v
+        If IsDir Then S(5) += Math.Cos(v * Math.PI / 180) : S(6) += Math.Sin(v * Math.PI / 180)
+    End Sub
+
+    Private Function StatCount(ByVal S() As Double) As Integer
+        If S Is Nothing Then Return 0
+        Return CInt(S(0))
+    End Function
+
+    ''' <summary>
+    ''' Statistic k of a cell: 1 ave, 2 sdv, 3 min, 4 max, 5 sum; 0 for an empty cell. Directions
+    ''' are averaged as unit vectors and their sdv is Yamartino's.
+    ''' </summary>
+    Private Function StatOf(ByVal S() As Double, ByVal k As Integer, ByVal IsDir As Boolean) As Single
+        Dim n As Integer = StatCount(S)
+        If n = 0 Then Return 0
+        Dim e As Double = Math.Sqrt(Math.Max(0, 1 - (S(5) * S(5) + S(6) * S(6)) / n / n))
+        Select Case k
+            Case 1 : Return If(IsDir, (Math.Atan2(S(6), S(5)) * 180 / Math.PI + 360) Mod 360, S(1) / n)
+            Case 2 : Return If(IsDir, Math.Asin(e) * (1 + 0.1547 * e ^ 3) * 180 / Math.PI, Math.Sqrt(Math.Max(0, S(2) / n - (S(1) / n) ^ 2)))
+            Case 3 : Return S(3)
+            Case 4 : Return S(4)
+        End Select
+        Return S(1)
+    End Function
 
     ''' <summary>
     ''' The analysis engine: reads the data files of Table 1, keeps the records of the analysis
@@ -399,46 +406,46 @@ Partial Module WindRose
         For q = 1 To nq
             m = QtyOfQ(q) : IsDir = (q = qDir)
             For i = 1 To If(q = qWTE, 1, nInstr(m))
-                Dim A(23, 31, 12, Y), D1(31, 12, Y), M1(12, Y), Y1(Y), A12(23, 31, 12), D12(31, 12), M12(12), Y12(0) As Acc
+                Dim A(23, 31, 12, Y)(), D1(31, 12, Y)(), M1(12, Y)(), Y1(Y)(), A12(23, 31, 12)(), D12(31, 12)(), M12(12)(), Y12(0)() As Double
                 For r = 1 To RecN
                     v = If(q = qWTE, RecWTE(r), RecVal(m, i, r))
                     If Single.IsNaN(v) Then Continue For
                     t = RecTime(r) : h = t.Hour : d = t.Day : mo = t.Month : yi = t.Year - ifd1
-                    A(h, d, mo, yi).Add(v, IsDir) : D1(d, mo, yi).Add(v, IsDir) : M1(mo, yi).Add(v, IsDir) : Y1(yi).Add(v, IsDir)
-                    A12(h, d, mo).Add(v, IsDir) : D12(d, mo).Add(v, IsDir) : M12(mo).Add(v, IsDir) : Y12(0).Add(v, IsDir)
+                    StatAdd(A(h, d, mo, yi), v, IsDir) : StatAdd(D1(d, mo, yi), v, IsDir) : StatAdd(M1(mo, yi), v, IsDir) : StatAdd(Y1(yi), v, IsDir)
+                    StatAdd(A12(h, d, mo), v, IsDir) : StatAdd(D12(d, mo), v, IsDir) : StatAdd(M12(mo), v, IsDir) : StatAdd(Y12(0), v, IsDir)
                 Next
-                nq12y(q, i) = Y12(0).n
-                For k = 1 To 5 : q12y(q, i, k) = Y12(0).Stat(k, IsDir) : Next
+                nq12y(q, i) = StatCount(Y12(0))
+                For k = 1 To 5 : q12y(q, i, k) = StatOf(Y12(0), k, IsDir) : Next
                 For yi = 0 To Y
-                    nqy(q, i, yi) = Y1(yi).n
-                    For k = 1 To 5 : qy(q, i, k, yi) = Y1(yi).Stat(k, IsDir) : Next
+                    nqy(q, i, yi) = StatCount(Y1(yi))
+                    For k = 1 To 5 : qy(q, i, k, yi) = StatOf(Y1(yi), k, IsDir) : Next
                 Next
                 For mo = 1 To 12
-                    nq12m(q, i, mo) = M12(mo).n
-                    For k = 1 To 5 : q12m(q, i, k, mo) = M12(mo).Stat(k, IsDir) : Next
+                    nq12m(q, i, mo) = StatCount(M12(mo))
+                    For k = 1 To 5 : q12m(q, i, k, mo) = StatOf(M12(mo), k, IsDir) : Next
                     For yi = 0 To Y
-                        nqm(q, i, mo, yi) = M1(mo, yi).n
-                        For k = 1 To 5 : qm(q, i, k, mo, yi) = M1(mo, yi).Stat(k, IsDir) : Next
+                        nqm(q, i, mo, yi) = StatCount(M1(mo, yi))
+                        For k = 1 To 5 : qm(q, i, k, mo, yi) = StatOf(M1(mo, yi), k, IsDir) : Next
                     Next
                     For d = 1 To 31
-                        nq12d(q, i, d, mo) = D12(d, mo).n
-                        For k = 1 To 5 : q12d(q, i, k, d, mo) = D12(d, mo).Stat(k, IsDir) : Next
+                        nq12d(q, i, d, mo) = StatCount(D12(d, mo))
+                        For k = 1 To 5 : q12d(q, i, k, d, mo) = StatOf(D12(d, mo), k, IsDir) : Next
                         For yi = 0 To Y
-                            nqd(q, i, d, mo, yi) = D1(d, mo, yi).n
-                            For k = 1 To 5 : qd(q, i, k, d, mo, yi) = D1(d, mo, yi).Stat(k, IsDir) : Next
+                            nqd(q, i, d, mo, yi) = StatCount(D1(d, mo, yi))
+                            For k = 1 To 5 : qd(q, i, k, d, mo, yi) = StatOf(D1(d, mo, yi), k, IsDir) : Next
                         Next
                         For h = 0 To 23
-                            nq12h(q, i, h, d, mo) = A12(h, d, mo).n
-                            For k = 1 To 5 : q12h(q, i, k, h, d, mo) = A12(h, d, mo).Stat(k, IsDir) : Next
+                            nq12h(q, i, h, d, mo) = StatCount(A12(h, d, mo))
+                            For k = 1 To 5 : q12h(q, i, k, h, d, mo) = StatOf(A12(h, d, mo), k, IsDir) : Next
                             For yi = 0 To Y
-                                nqh(q, i, h, d, mo, yi) = A(h, d, mo, yi).n
-                                For k = 1 To 5 : qh(q, i, k, h, d, mo, yi) = A(h, d, mo, yi).Stat(k, IsDir) : Next
+                                nqh(q, i, h, d, mo, yi) = StatCount(A(h, d, mo, yi))
+                                For k = 1 To 5 : qh(q, i, k, h, d, mo, yi) = StatOf(A(h, d, mo, yi), k, IsDir) : Next
                             Next
                         Next
                     Next
                 Next
-                If RemSeasBias And Not IsDir AndAlso Enumerable.Range(1, 12).All(Function(z) M12(z).n > 0) Then
-                    q12y(q, i, 1) = Enumerable.Range(1, 12).Average(Function(z) M12(z).Stat(1, False))
+                If RemSeasBias And Not IsDir AndAlso Enumerable.Range(1, 12).All(Function(z) StatCount(M12(z)) > 0) Then
+                    q12y(q, i, 1) = Enumerable.Range(1, 12).Average(Function(z) StatOf(M12(z), 1, False))
                 End If
             Next
         Next

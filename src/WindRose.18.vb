@@ -13,8 +13,8 @@ Partial Module WindRose
         Dim rU As Integer = RefInstr(mU), rD As Integer = RefInstr(mDir), r, s, b, mo, h, v, k, s64 As Integer
         Dim u, d, x As Single, t As Date, cum, lo, hi, prev As Double, have As Boolean
         Dim Cnt(12, NT), En(12, NT), C64(12, 64), E64(12, 64), Cls(NT, 4) As Double, Cnt12(12, NT, nbin), Bd(12, nbin) As Integer
-        Dim U64(12, 64), UB(NT, nbin), UBb(nbin), UBs(NT), W(NT + 1, 12, ni + 1), UM(12), HU(12, 23), HE(12, 23) As Acc
-        Dim WS(NT, nbin, 23, 12), WSh(NT, nbin, 23), WSud(NT, nbin), WSd(NT), WSu(nbin), SU(NT, nbin) As Acc
+        Dim U64(12, 64)(), UB(NT, nbin)(), UBb(nbin)(), UBs(NT)(), W(NT + 1, 12, ni + 1)(), UM(12)(), HU(12, 23)(), HE(12, 23)() As Double
+        Dim WS(NT, nbin, 23, 12)(), WSh(NT, nbin, 23)(), WSud(NT, nbin)(), WSd(NT)(), WSu(nbin)(), SU(NT, nbin)() As Double
         Dim G64(12, 64) As Single, Days As New Dictionary(Of Date, Integer())
         Dim Dirs1(65), GrDirs1(65) As String
         WindDirSectorNames(64, wd64, wdc64, Dirs1, GrDirs1, False)
@@ -25,15 +25,15 @@ Partial Module WindRose
             For Each v In Enumerable.Range(1, nInstr(mU)).Concat({ni + 1})
                 x = If(v > ni, RecUhub(r), RecVal(mU, v, r))
                 If Single.IsNaN(x) Then Continue For
-                W(NT + 1, 0, v).Add(x, False) : W(NT + 1, mo, v).Add(x, False)
+                StatAdd(W(NT + 1, 0, v), x, False) : StatAdd(W(NT + 1, mo, v), x, False)
                 If Single.IsNaN(d) Then Continue For
-                W(SectorOf(d, NT), 0, v).Add(x, False) : W(SectorOf(d, NT), mo, v).Add(x, False)
+                StatAdd(W(SectorOf(d, NT), 0, v), x, False) : StatAdd(W(SectorOf(d, NT), mo, v), x, False)
             Next
             If Not Single.IsNaN(u) Then
                 b = BinOf(u)
-                Bd(0, b) += 1 : Bd(mo, b) += 1 : UM(0).Add(u, False) : UM(mo).Add(u, False)
-                HU(0, h).Add(u, False) : HU(mo, h).Add(u, False)
-                If Not Single.IsNaN(RecWTE(r)) Then HE(0, h).Add(RecWTE(r), False) : HE(mo, h).Add(RecWTE(r), False)
+                Bd(0, b) += 1 : Bd(mo, b) += 1 : StatAdd(UM(0), u, False) : StatAdd(UM(mo), u, False)
+                StatAdd(HU(0, h), u, False) : StatAdd(HU(mo, h), u, False)
+                If Not Single.IsNaN(RecWTE(r)) Then StatAdd(HE(0, h), RecWTE(r), False) : StatAdd(HE(mo, h), RecWTE(r), False)
             End If
             If Not Single.IsNaN(RecUhub(r)) AndAlso t.TimeOfDay >= TimeSpan.FromHours(7) AndAlso t.TimeOfDay <= TimeSpan.FromHours(17) Then
                 If Not Days.ContainsKey(t.Date) Then Days(t.Date) = {0, 0}
@@ -50,18 +50,18 @@ Partial Module WindRose
             NP += 1
             s = SectorOf(d, NT) : s64 = SectorOf(d, 64) : b = BinOf(u)
             For Each z In {0, mo}
-                Cnt(z, s) += 1 : En(z, s) += u ^ 3 : C64(z, s64) += 1 : E64(z, s64) += u ^ 3 : U64(z, s64).Add(u, False)
+                Cnt(z, s) += 1 : En(z, s) += u ^ 3 : C64(z, s64) += 1 : E64(z, s64) += u ^ 3 : StatAdd(U64(z, s64), u, False)
                 G64(z, s64) = Math.Max(G64(z, s64), If(Single.IsNaN(RecVal(mUgust, rU, r)), 0, RecVal(mUgust, rU, r)))
                 Cnt12(z, s, b) += 1
             Next
             ' Shares of the sector's data from the calm threshold to 5, 5 to 10, 10 to 15 and above 15 m/s.
             If u >= Ucalm Then Cls(s, If(u < 5, 1, If(u < 10, 2, If(u < 15, 3, 4)))) += 1
-            UB(s, b).Add(u, False) : UBb(b).Add(u, False) : UBs(s).Add(u, False)
+            StatAdd(UB(s, b), u, False) : StatAdd(UBb(b), u, False) : StatAdd(UBs(s), u, False)
             If Not Single.IsNaN(RecAlpha(r)) Then
                 x = RecAlpha(r)
-                WS(s, b, h, mo).Add(x, False) : WSh(s, b, h).Add(x, False) : WSud(s, b).Add(x, False) : WSd(s).Add(x, False) : WSu(b).Add(x, False)
+                StatAdd(WS(s, b, h, mo), x, False) : StatAdd(WSh(s, b, h), x, False) : StatAdd(WSud(s, b), x, False) : StatAdd(WSd(s), x, False) : StatAdd(WSu(b), x, False)
             End If
-            If u > 0 And Not Single.IsNaN(RecUhub(r)) Then SU(s, b).Add(RecUhub(r) / u, False)
+            If u > 0 And Not Single.IsNaN(RecUhub(r)) Then StatAdd(SU(s, b), RecUhub(r) / u, False)
         Next
 
         ' 64 sectors: 0 all data, 1-12 months, 13 the average of the months with data.
@@ -70,7 +70,7 @@ Partial Module WindRose
             St64(13, k) = 0 : Se64(13, k) = 0
             For mo = 0 To 12
                 St64(mo, k) = Share(C64, mo, k, 64) : Se64(mo, k) = Share(E64, mo, k, 64)
-                Umean64(mo, k) = U64(mo, k).Stat(1, False) : Umax64(mo, k) = U64(mo, k).Stat(4, False) : Ugust64(mo, k) = G64(mo, k)
+                Umean64(mo, k) = StatOf(U64(mo, k), 1, False) : Umax64(mo, k) = StatOf(U64(mo, k), 4, False) : Ugust64(mo, k) = G64(mo, k)
                 If mo > 0 Then St64(13, k) += St64(mo, k) / Math.Max(1, nm) : Se64(13, k) += Se64(mo, k) / Math.Max(1, nm)
             Next
         Next
@@ -80,51 +80,52 @@ Partial Module WindRose
                 Dim nmo, m1, m2 As Double
                 nmo = 0 : m1 = 0 : m2 = 0
                 For mo = 0 To 12
-                    Dim a As Acc = W(s, mo, v)
-                    WeibullFit(a.n, a.s / Math.Max(1, a.n), a.s2 / Math.Max(1, a.n), wbl(s, mo, v, 1), wbl(s, mo, v, 2))
-                    If mo > 0 And a.n > 0 Then nmo += 1 : m1 += a.s / a.n : m2 += a.s2 / a.n
+                    Dim a() As Double = W(s, mo, v), n As Integer = StatCount(a)
+                    If a Is Nothing Then ReDim a(6)
+                    WeibullFit(n, a(1) / Math.Max(1, n), a(2) / Math.Max(1, n), wbl(s, mo, v, 1), wbl(s, mo, v, 2))
+                    If mo > 0 And n > 0 Then nmo += 1 : m1 += a(1) / n : m2 += a(2) / n
                 Next
-                If nmo > 0 Then WeibullFit(W(s, 0, v).n, m1 / nmo, m2 / nmo, wbl(s, 13, v, 1), wbl(s, 13, v, 2))
+                If nmo > 0 Then WeibullFit(StatCount(W(s, 0, v)), m1 / nmo, m2 / nmo, wbl(s, 13, v, 1), wbl(s, 13, v, 2))
             Next
         Next
         For s = 1 To NT
             For b = 1 To nbin
                 For h = 0 To 23
                     For mo = 1 To 12
-                        nwsbin_udhm(s, b, h, mo) = WS(s, b, h, mo).n
-                        For k = 1 To 5 : wsbin_udhm(s, b, h, mo, k) = WS(s, b, h, mo).Stat(k, False) : Next
+                        nwsbin_udhm(s, b, h, mo) = StatCount(WS(s, b, h, mo))
+                        For k = 1 To 5 : wsbin_udhm(s, b, h, mo, k) = StatOf(WS(s, b, h, mo), k, False) : Next
                     Next
-                    nwsbin_udh(s, b, h) = WSh(s, b, h).n
-                    For k = 1 To 5 : wsbin_udh(s, b, h, k) = WSh(s, b, h).Stat(k, False) : Next
+                    nwsbin_udh(s, b, h) = StatCount(WSh(s, b, h))
+                    For k = 1 To 5 : wsbin_udh(s, b, h, k) = StatOf(WSh(s, b, h), k, False) : Next
                 Next
-                nwsbin_ud(s, b) = WSud(s, b).n : ispeedup(s, b) = SU(s, b).n
-                For k = 1 To 5 : wsbin_ud(s, b, k) = WSud(s, b).Stat(k, False) : speedup(s, b, k) = SU(s, b).Stat(k, False) : Next
+                nwsbin_ud(s, b) = StatCount(WSud(s, b)) : ispeedup(s, b) = StatCount(SU(s, b))
+                For k = 1 To 5 : wsbin_ud(s, b, k) = StatOf(WSud(s, b), k, False) : speedup(s, b, k) = StatOf(SU(s, b), k, False) : Next
             Next
-            nwsbin_d(s) = WSd(s).n
-            For k = 1 To 5 : wsbin_d(s, k) = WSd(s).Stat(k, False) : Next
+            nwsbin_d(s) = StatCount(WSd(s))
+            For k = 1 To 5 : wsbin_d(s, k) = StatOf(WSd(s), k, False) : Next
         Next
         For b = 1 To nbin
-            nwsbin_u(b) = WSu(b).n
-            For k = 1 To 5 : wsbin_u(b, k) = WSu(b).Stat(k, False) : Next
+            nwsbin_u(b) = StatCount(WSu(b))
+            For k = 1 To 5 : wsbin_u(b, k) = StatOf(WSu(b), k, False) : Next
         Next
 
         Dim Avail(12) As Double, Complete As Boolean = True
         For mo = 1 To 12
-            Avail(mo) = 100 * UM(mo).n / Math.Max(1, Expected(mo))
+            Avail(mo) = 100 * StatCount(UM(mo)) / Math.Max(1, Expected(mo))
             Complete = Complete And Avail(mo) >= zz(249)
         Next
-        Avail(0) = 100 * UM(0).n / ((DateOfLastData - DateOf1stData).TotalSeconds / TimeStep + 1)
+        Avail(0) = 100 * StatCount(UM(0)) / ((DateOfLastData - DateOf1stData).TotalSeconds / TimeStep + 1)
         Ok12mois = Complete
 
         Using f As New IO.StreamWriter("rose.hou")
             For h = 0 To 23
-                f.WriteLine(Fx(h, 3, 0) & Fx(HU(0, h).Stat(1, False), 8, 2) & " " & Fx(HE(0, h).Stat(1, False) * 3600 / TimeStep, 14, 2))
+                f.WriteLine(Fx(h, 3, 0) & Fx(StatOf(HU(0, h), 1, False), 8, 2) & " " & Fx(StatOf(HE(0, h), 1, False) * 3600 / TimeStep, 14, 2))
             Next
         End Using
         Using f As New IO.StreamWriter("rose.12m")
             For mo = 1 To 12
                 For h = 0 To 23
-                    f.WriteLine(Fx(mo, 3, 0) & Fx(h, 3, 0) & Fx(HU(mo, h).Stat(1, False), 8, 2) & Fx(HE(mo, h).Stat(1, False) * 3600 / TimeStep, 14, 2))
+                    f.WriteLine(Fx(mo, 3, 0) & Fx(h, 3, 0) & Fx(StatOf(HU(mo, h), 1, False), 8, 2) & Fx(StatOf(HE(mo, h), 1, False) * 3600 / TimeStep, 14, 2))
                 Next
             Next
         End Using
@@ -144,14 +145,14 @@ Partial Module WindRose
         Using f As New IO.StreamWriter("U_bin_stats.txt")
             For s = 1 To NT
                 For b = 1 To nbin
-                    f.WriteLine(Fx(UB(s, b).Stat(1, False), 10, 3) & Fx(UB(s, b).Stat(2, False), 10, 3) & Fx(UB(s, b).n, 10, 0))
+                    f.WriteLine(Fx(StatOf(UB(s, b), 1, False), 10, 3) & Fx(StatOf(UB(s, b), 2, False), 10, 3) & Fx(StatCount(UB(s, b)), 10, 0))
                 Next
             Next
             For b = 1 To nbin
-                f.WriteLine(Fx(UBb(b).Stat(1, False), 10, 3) & Fx(UBb(b).Stat(2, False), 10, 3) & Fx(UBb(b).n, 10, 0))
+                f.WriteLine(Fx(StatOf(UBb(b), 1, False), 10, 3) & Fx(StatOf(UBb(b), 2, False), 10, 3) & Fx(StatCount(UBb(b)), 10, 0))
             Next
             For s = 1 To NT
-                f.WriteLine(Fx(UBs(s).Stat(1, False), 10, 3) & Fx(UBs(s).Stat(2, False), 10, 3) & Fx(UBs(s).n, 10, 0))
+                f.WriteLine(Fx(StatOf(UBs(s), 1, False), 10, 3) & Fx(StatOf(UBs(s), 2, False), 10, 3) & Fx(StatCount(UBs(s)), 10, 0))
             Next
         End Using
         ' A day suits crane works when all its hub-height speeds from 07:00 to 17:00 stay below
@@ -163,16 +164,16 @@ Partial Module WindRose
                 f.WriteLine(mo & "," & Ndx & "," & Full.Count & "," & If(Avail(mo) >= zz(249), 1, 0) & "," & Fx(Ndx / Math.Max(1, Full.Count), 0, 3))
             Next
         End Using
-        If Enumerable.Range(1, 12).All(Function(z) UM(z).n > 0) Then
+        If Enumerable.Range(1, 12).All(Function(z) StatCount(UM(z)) > 0) Then
             Using f As New IO.StreamWriter("12dd.txt")
                 Dim Mn() As String = {"", "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec"}
                 f.WriteLine("m/s " & Fx9("All") & Fx9("12month") & String.Concat(Mn.Skip(1).Select(AddressOf Fx9)))
                 For b = 1 To nbin
-                    Dim fr = Enumerable.Range(0, 13).Select(Function(z) Bd(z, b) / Math.Max(1, UM(z).n)).ToArray()
+                    Dim fr = Enumerable.Range(0, 13).Select(Function(z) Bd(z, b) / Math.Max(1, StatCount(UM(z)))).ToArray()
                     f.WriteLine(Fx(Ubin(b), 4, 0) & Row12(fr, 4))
                 Next
                 f.WriteLine(New String("-"c, 130)) : f.WriteLine("")
-                f.WriteLine("Um  " & Row12(Enumerable.Range(0, 13).Select(Function(z) CDbl(UM(z).Stat(1, False))).ToArray(), 3))
+                f.WriteLine("Um  " & Row12(Enumerable.Range(0, 13).Select(Function(z) CDbl(StatOf(UM(z), 1, False))).ToArray(), 3))
                 f.WriteLine("k   " & Fx(wbl(NT + 1, 0, rU, 1), 9, 3) & Fx(wbl(NT + 1, 13, rU, 1), 9, 3) & String.Concat(Enumerable.Range(1, 12).Select(Function(z) Fx(wbl(NT + 1, z, rU, 1), 9, 3))))
                 f.WriteLine("C   " & Fx(wbl(NT + 1, 0, rU, 2), 9, 2) & Fx(wbl(NT + 1, 13, rU, 2), 9, 2) & String.Concat(Enumerable.Range(1, 12).Select(Function(z) Fx(wbl(NT + 1, z, rU, 2), 9, 2))))
                 f.WriteLine("Av. " & Row12(Avail, 2))

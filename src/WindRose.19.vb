@@ -10,28 +10,28 @@ Partial Module WindRose
     ''' </summary>
     Private Sub ShearTIAnnexKFiles()
         Dim rU As Integer = RefInstr(mU), rD As Integer = RefInstr(mDir), nU As Integer = nInstr(mU), r, s, b, v, nv As Integer, u, d, x As Single
-        Dim HubD(NT), HubAll, HgtD(ni, NT), SL(nbin), CONS(nbin), TH(nU + 1, NT) As Acc, PLn(NT), PLa(NT) As Integer
+        Dim HubD(NT)(), HubAll(), HgtD(ni, NT)(), SL(nbin)(), CONS(nbin)(), TH(nU + 1, NT)() As Double, PLn(NT), PLa(NT) As Integer
         zz(59) = If(HubHeight > 0, 1, 0)
         HighestHeight = Enumerable.Range(1, nU).Max(Function(i) Hagl(i))
         LowestHeight = Enumerable.Range(1, nU).Min(Function(i) Hagl(i))
         u10 = 10 : du10 = dubin / 2
         For r = 1 To RecN
             u = RecUhub(r) : d = RecVal(mDir, rD, r) : x = RecVal(mU, rU, r)
-            If Not Single.IsNaN(u) Then HubAll.Add(u, False)
-            If Not Single.IsNaN(u) And Not Single.IsNaN(x) Then SL(BinOf(x)).Add(x, False) : CONS(BinOf(x)).Add(u, False)
+            If Not Single.IsNaN(u) Then StatAdd(HubAll, u, False)
+            If Not Single.IsNaN(u) And Not Single.IsNaN(x) Then StatAdd(SL(BinOf(x)), x, False) : StatAdd(CONS(BinOf(x)), u, False)
             ' TI per height in the window, height nU+1 the hub (the reference Usdv over the hub speed).
             For v = 1 To nU + 1
                 u = If(v > nU, RecUhub(r), RecVal(mU, v, r))
                 x = TIof(RecVal(mUsdv, If(v > nU, rU, v), r), u)
                 If Single.IsNaN(x) OrElse Math.Abs(u - u10) > du10 Then Continue For
-                TH(v, 0).Add(x, False)
-                If Not Single.IsNaN(d) Then TH(v, SectorOf(d, NT)).Add(x, False)
+                StatAdd(TH(v, 0), x, False)
+                If Not Single.IsNaN(d) Then StatAdd(TH(v, SectorOf(d, NT)), x, False)
             Next
             If Single.IsNaN(d) Then Continue For
             s = SectorOf(d, NT)
-            If Not Single.IsNaN(RecUhub(r)) Then HubD(s).Add(RecUhub(r), False)
+            If Not Single.IsNaN(RecUhub(r)) Then StatAdd(HubD(s), RecUhub(r), False)
             For v = 1 To ni
-                If Not Single.IsNaN(RecVal(mU, v, r)) Then HgtD(v, s).Add(RecVal(mU, v, r), False)
+                If Not Single.IsNaN(RecVal(mU, v, r)) Then StatAdd(HgtD(v, s), RecVal(mU, v, r), False)
             Next
             ' Share of the records above 5 m/s with two anemometers whose α passed the R² limit.
             nv = Enumerable.Range(1, nU).Count(Function(i) RecVal(mU, i, r) > 0 And Hagl(i) > 0)
@@ -40,7 +40,7 @@ Partial Module WindRose
                 If Not Single.IsNaN(RecAlpha(r)) Then PLa(s) += 1
             End If
         Next
-        zz(141) = HubAll.Stat(1, False) : zz(200) = HubAll.Stat(4, False)
+        zz(141) = StatOf(HubAll, 1, False) : zz(200) = StatOf(HubAll, 4, False)
 
         If nU > 1 Then
             ' Per sector at hub height, per height and sector, then per bin the mean reference and hub speeds.
@@ -50,7 +50,7 @@ Partial Module WindRose
                     For s = 1 To NT : f.WriteLine(Fx(s, 8, 0) & Stat4(HgtD(v, s))) : Next
                 Next
                 For b = 1 To nbin
-                    f.WriteLine(Fx(b, 8, 0) & Fx(SL(b).n, 8, 0) & Fx(SL(b).Stat(1, False), 12, 4) & Fx(CONS(b).Stat(1, False), 12, 4))
+                    f.WriteLine(Fx(b, 8, 0) & Fx(StatCount(SL(b)), 8, 0) & Fx(StatOf(SL(b), 1, False), 12, 4) & Fx(StatOf(CONS(b), 1, False), 12, 4))
                 Next
             End Using
             Using f As New IO.StreamWriter("PowerLaw.txt")
@@ -63,7 +63,7 @@ Partial Module WindRose
                     For v = 1 To nU + CInt(zz(59))
                         f.WriteLine("Height" & Fx(If(v > nU, HubHeight, Hagl(v)), 8, 1) & " m, TI [%] at" & Fx(u10, 6, 1) & " +/-" & Fx(du10, 5, 2) & " m/s")
                         For s = 0 To NT
-                            f.WriteLine(Fx(s, 3, 0) & Fx(TH(v, s).n, 9, 0) & String.Concat({1, 2, 3, 4}.Select(Function(k) Fx(TH(v, s).Stat(k, False), 8, 2))))
+                            f.WriteLine(Fx(s, 3, 0) & Fx(StatCount(TH(v, s)), 9, 0) & String.Concat({1, 2, 3, 4}.Select(Function(k) Fx(StatOf(TH(v, s), k, False), 8, 2))))
                         Next
                     Next
                 End Using
@@ -83,8 +83,8 @@ Partial Module WindRose
     End Function
 
     ' N, mean, sdv, min and max in the columns 9-16, 17-28, 29-40, 41-52 and 53-64 of Uhub_d.txt.
-    Private Function Stat4(ByVal a As Acc) As String
-        Return Fx(a.n, 8, 0) & String.Concat({1, 2, 3, 4}.Select(Function(k) Fx(a.Stat(k, False), 12, 4)))
+    Private Function Stat4(ByVal a() As Double) As String
+        Return Fx(StatCount(a), 8, 0) & String.Concat({1, 2, 3, 4}.Select(Function(k) Fx(StatOf(a, k, False), 12, 4)))
     End Function
 
     ''' <summary>
@@ -93,24 +93,24 @@ Partial Module WindRose
     ''' (led by the bin's mean speed when WithSpeed); NT lines over all bins.
     ''' </summary>
     Private Sub BinStatsFile(ByVal FileName As String, ByVal At As Func(Of Integer, Single), ByVal Spd As Func(Of Integer, Single), ByVal WithSpeed As Boolean)
-        Dim A(NT, nbin), B(nbin), C(NT), Ub(nbin) As Acc, x, u, d As Single, s, n As Integer
+        Dim A(NT, nbin)(), B(nbin)(), C(NT)(), Ub(nbin)() As Double, x, u, d As Single, s, n As Integer
         For r = 1 To RecN
             x = At(r) : u = Spd(r) : d = RecVal(mDir, RefInstr(mDir), r)
             If Single.IsNaN(x) Or Single.IsNaN(u) Or Single.IsNaN(d) Then Continue For
             s = SectorOf(d, NT) : n = BinOf(u)
-            A(s, n).Add(x, False) : B(n).Add(x, False) : C(s).Add(x, False) : Ub(n).Add(u, False)
+            StatAdd(A(s, n), x, False) : StatAdd(B(n), x, False) : StatAdd(C(s), x, False) : StatAdd(Ub(n), u, False)
         Next
         Using f As New IO.StreamWriter(FileName)
             For s = 1 To NT
                 For n = 1 To nbin : f.WriteLine(Stat3(A(s, n))) : Next
             Next
-            For n = 1 To nbin : f.WriteLine(If(WithSpeed, Fx(Ub(n).Stat(1, False), 10, 3), "") & Stat3(B(n))) : Next
+            For n = 1 To nbin : f.WriteLine(If(WithSpeed, Fx(StatOf(Ub(n), 1, False), 10, 3), "") & Stat3(B(n))) : Next
             For s = 1 To NT : f.WriteLine(Stat3(C(s))) : Next
         End Using
     End Sub
 
-    Private Function Stat3(ByVal a As Acc) As String
-        Return Fx(a.Stat(1, False), 10, 3) & Fx(a.Stat(2, False), 10, 3) & Fx(a.n, 10, 0)
+    Private Function Stat3(ByVal a() As Double) As String
+        Return Fx(StatOf(a, 1, False), 10, 3) & Fx(StatOf(a, 2, False), 10, 3) & Fx(StatCount(a), 10, 0)
     End Function
 
     ''' <summary>

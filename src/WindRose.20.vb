@@ -125,17 +125,17 @@ Partial Module WindRose
     ''' </summary>
     Private Sub WriteSigmaDir()
         Dim k, b, s, r As Integer, u, d As Single, Tot(NT) As Integer
-        Dim S1(nInstr(mCtrlA), nbin, NT), S2(nInstr(mCtrlA), nbin, NT), M1(nInstr(mCtrlA), nbin, NT), M2(nInstr(mCtrlA), nbin, NT) As Acc
+        Dim S1(nInstr(mCtrlA), nbin, NT)(), S2(nInstr(mCtrlA), nbin, NT)(), M1(nInstr(mCtrlA), nbin, NT)(), M2(nInstr(mCtrlA), nbin, NT)() As Double
         For r = 1 To RecN
             u = RecVal(mU, RefInstr(mU), r) : d = RecVal(mDir, RefInstr(mDir), r)
             If Single.IsNaN(u) Or Single.IsNaN(d) Then Continue For
             s = SectorOf(d, NT) : b = BinOf(u) : Tot(s) += 1
             For k = 1 To nInstr(mCtrlA)
                 If Single.IsNaN(RecVal(mCtrlA, k, r)) Then Continue For
-                S1(k, b, s).Add(RecVal(mCtrlA, k, r), False)
-                If Not Single.IsNaN(RecVal(mCtrlA, RefInstr(mCtrlA), r)) Then S2(k, b, s).Add(RecVal(mCtrlA, RefInstr(mCtrlA), r), False)
-                If Not Single.IsNaN(RecVal(mDir, k, r)) Then M1(k, b, s).Add(RecVal(mDir, k, r), True)
-                M2(k, b, s).Add(d, True)
+                StatAdd(S1(k, b, s), RecVal(mCtrlA, k, r), False)
+                If Not Single.IsNaN(RecVal(mCtrlA, RefInstr(mCtrlA), r)) Then StatAdd(S2(k, b, s), RecVal(mCtrlA, RefInstr(mCtrlA), r), False)
+                If Not Single.IsNaN(RecVal(mDir, k, r)) Then StatAdd(M1(k, b, s), RecVal(mDir, k, r), True)
+                StatAdd(M2(k, b, s), d, True)
             Next
         Next
         Dim L = Function(f As Func(Of Integer, Double)) String.Join(",", Enumerable.Range(1, NT).Select(Function(z) Fx(f(z), 0, 3)))
@@ -147,12 +147,12 @@ Partial Module WindRose
             For k = 1 To nInstr(mCtrlA)
                 For b = 1 To nbin
                     Dim kk As Integer = k, bb As Integer = b
-                    o.WriteLine(Enumerable.Range(1, NT).Sum(Function(z) S1(kk, bb, z).n) & "," & NT & "," & Fx(Ubin(b), 0, 3) & "," & Fx(Ubin(b + 1), 0, 3))
-                    o.WriteLine(L(Function(z) S1(kk, bb, z).n))
-                    o.WriteLine(L(Function(z) S1(kk, bb, z).Stat(1, False)))
-                    o.WriteLine(L(Function(z) S2(kk, bb, z).Stat(1, False)))
-                    o.WriteLine(L(Function(z) M1(kk, bb, z).Stat(1, True)))
-                    o.WriteLine(L(Function(z) M2(kk, bb, z).Stat(1, True)))
+                    o.WriteLine(Enumerable.Range(1, NT).Sum(Function(z) StatCount(S1(kk, bb, z))) & "," & NT & "," & Fx(Ubin(b), 0, 3) & "," & Fx(Ubin(b + 1), 0, 3))
+                    o.WriteLine(L(Function(z) StatCount(S1(kk, bb, z))))
+                    o.WriteLine(L(Function(z) StatOf(S1(kk, bb, z), 1, False)))
+                    o.WriteLine(L(Function(z) StatOf(S2(kk, bb, z), 1, False)))
+                    o.WriteLine(L(Function(z) StatOf(M1(kk, bb, z), 1, True)))
+                    o.WriteLine(L(Function(z) StatOf(M2(kk, bb, z), 1, True)))
                 Next
             Next
         End Using
