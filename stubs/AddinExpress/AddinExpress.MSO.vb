@@ -6,7 +6,7 @@ Imports System.Windows.Forms
 Namespace AddinExpress.MSO
 
     <Flags> Public Enum ADXRibbons : None = 0 : End Enum
-    Public Enum ADXRibbonXControlSize : Regular : Large : End Enum
+    Public Enum ADXRibbonXControlSize : Large = 1 : End Enum
     Public Enum ADXOfficeHostApp : ohaExcel : End Enum
     Public Interface IRibbonControl
     End Interface

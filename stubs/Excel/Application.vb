@@ -57,7 +57,6 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property StatusBar As Object = False
         Public Property DisplayAlerts As Boolean = True
-        Public Property Visible As Boolean
         Public ReadOnly Property Version As String
             Get
                 Return "16.0"
@@ -85,8 +84,6 @@ Namespace Microsoft.Office.Interop.Excel
                     Case XlApplicationInternational.xlDecimalSeparator : Return c.NumberFormat.NumberDecimalSeparator
                     Case XlApplicationInternational.xlThousandsSeparator : Return c.NumberFormat.NumberGroupSeparator
                     Case XlApplicationInternational.xlListSeparator : Return c.TextInfo.ListSeparator
-                    Case XlApplicationInternational.xlDateSeparator : Return c.DateTimeFormat.DateSeparator
-                    Case XlApplicationInternational.xlTimeSeparator : Return c.DateTimeFormat.TimeSeparator
                 End Select
                 Return Nothing
             End Get
@@ -100,7 +97,6 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Workbooks
-        Implements IEnumerable
         Friend App As _Application, L As New List(Of Workbook), Seq As Integer
 
         ' By name (with or without extension, case-insensitive) or 1-based position; a missing one throws.
@@ -140,9 +136,6 @@ Namespace Microsoft.Office.Interop.Excel
             Seq += 1
             Dim b As New Workbook : b.Init(App, x, Nothing, "Book" & Seq) : L.Add(b)
             b.Activate() : Return b
-        End Function
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.GetEnumerator()
         End Function
     End Class
 End Namespace

@@ -1,11 +1,7 @@
 ' Stand-in for Excel's object model (Excel cannot be had here): the enumerations the add-in uses, with Excel's values.
 Namespace Microsoft.Office.Core
     Public Enum MsoTriState
-        msoTrue = -1
         msoFalse = 0
-        msoCTrue = 1
-        msoTriStateMixed = -2
-        msoTriStateToggle = -3
     End Enum
 End Namespace
 
@@ -76,7 +72,6 @@ Namespace Microsoft.Office.Interop.Excel
     End Enum
     Public Enum XlPageOrientation
         xlPortrait = 1
-        xlLandscape = 2
     End Enum
     Public Enum XlCategoryType
         xlAutomaticScale = -4105
@@ -93,7 +88,5 @@ Namespace Microsoft.Office.Interop.Excel
         xlDecimalSeparator = 3
         xlThousandsSeparator = 4
         xlListSeparator = 5
-        xlDateSeparator = 17
-        xlTimeSeparator = 18
     End Enum
 End Namespace

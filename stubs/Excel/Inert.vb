@@ -37,7 +37,7 @@ Namespace Microsoft.Office.Interop.Excel
                     While a IsNot Nothing AndAlso a.Kind <> "ChartObject" : a = a.Parent : End While
                     Return If(a Is Nothing, 0.0, a.GetV(n))
                 Case "TOP", "LEFT", "COLOR", "MAXIMUMSCALE", "MINIMUMSCALE", "MAJORUNIT", "MINORUNIT" : Return 0.0
-                Case "BOLD", "ITALIC", "SUPERSCRIPT", "SUBSCRIPT" : Return False
+                Case "BOLD", "SUPERSCRIPT" : Return False
                 Case "SIZE" : Return 10.0
                 Case "COLORINDEX" : Return -4105
                 Case "NAME", "TEXT", "CAPTION" : Return ""

@@ -168,11 +168,6 @@ Namespace Microsoft.Office.Interop.Excel
                 Return If(Kind = 1, R2 - R1 + 1, If(Kind = 2, C2 - C1 + 1, (R2 - R1 + 1) * (C2 - C1 + 1)))
             End Get
         End Property
-        Public ReadOnly Property Worksheet As Worksheet
-            Get
-                Return DirectCast(Sheet, Worksheet)
-            End Get
-        End Property
 
         ' Formats: number formats, row heights, column widths and hiding go to the workbook; the rest is kept per address.
         Private Function Styl() As IXLStyle
@@ -241,16 +236,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Left As Object
             Get
                 Return Pts(1, C1 - 1, False)
-            End Get
-        End Property
-        Public ReadOnly Property Width As Object
-            Get
-                Return Pts(C1, C2, False)
-            End Get
-        End Property
-        Public ReadOnly Property Height As Object
-            Get
-                Return Pts(R1, R2, True)
             End Get
         End Property
 

@@ -153,10 +153,5 @@ Namespace Microsoft.Office.Interop.Excel
             r.P("Name") = n : r.P("RefersTo") = "=" & f
             Return r
         End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Book.XB.DefinedNames.Count()
-            End Get
-        End Property
     End Class
 End Namespace

@@ -125,22 +125,6 @@ Namespace Microsoft.Office.Interop.Excel
             End If
             L.Add(s) : Return s
         End Function
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
-        Default Public ReadOnly Property Item(Index As Object) As Shape
-            Get
-                If TypeOf Index Is String Then
-                    Dim s = L.Find(Function(x) String.Equals(x.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                    If s Is Nothing Then Throw Xl.Err("The item with the specified name wasn't found.")
-                    Return s
-                End If
-                If CInt(Index) < 1 OrElse CInt(Index) > L.Count Then Throw Xl.Err("The index into the specified collection is out of bounds.")
-                Return L(CInt(Index) - 1)
-            End Get
-        End Property
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return L.GetEnumerator()
         End Function
@@ -167,9 +151,5 @@ Namespace Microsoft.Office.Interop.Excel
                 Return File
             End Get
         End Property
-        Public Sub Delete()
-            Sheet.L.Remove(Me)
-            If Pic IsNot Nothing Then Pic.Delete()
-        End Sub
     End Class
 End Namespace

@@ -16,7 +16,7 @@ Namespace Gigasoft.ProEssentials.Enums
     Public Enum LegendLocation : Top = 0 : Bottom = 1 : End Enum
     Public Enum SimpleLegendStyle : OneLine : End Enum
     Public Enum LegendStyle : TwoLine = 0 : OneLine = 1 : End Enum
-    Public Enum PointSize : Small = 0 : Large = 2 : Micro = 3 : End Enum ' the code also assigns 3
+    Public Enum PointSize : Small = 0 : Large = 2 : End Enum
     Public Enum PointType : DotSolid = 3 : SquareSolid = 5 : End Enum
     Public Enum LineType : ThinSolid = 0 : MediumDash = 20 : End Enum ' the code also assigns 0
     Public Enum TimeLabelType : ShortTimeBest : End Enum
