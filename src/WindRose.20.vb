@@ -15,8 +15,19 @@ Partial Module WindRose
         If qUsdv > 0 Then WriteTIpolar()
         If qU <> 0 And qDir <> 0 And qCtrlA <> 0 And Is_CtrlA_DIRsdv Then WriteSigmaDir()
         If IsMe Then
-            IO.File.WriteAllLines("VertProf.txt", {CStr(nInstr(mU))}.Concat(Enumerable.Range(1, nInstr(mU)).Select(
-                Function(i) Fx(Hagl(i), 0, 2) & ", " & Fx(Enumerable.Range(1, RecN).Select(Function(r) RecVal(mU, i, r)).Where(Function(u) Not Single.IsNaN(u)).DefaultIfEmpty(0.0F).Average(), 0, 3))))
+            ' VertProf.txt: the number of anemometers, then per anemometer its height and mean speed.
+            Dim Lines(nInstr(mU)) As String, i, r, n As Integer, Usum As Double, Umean As Single
+            Lines(0) = CStr(nInstr(mU))
+            For i = 1 To nInstr(mU)
+                Usum = 0 : n = 0
+                For r = 1 To RecN
+                    If Not Single.IsNaN(RecVal(mU, i, r)) Then Usum += RecVal(mU, i, r) : n += 1
+                Next
+                ' the mean of the records with a speed, summed as Double and kept as Single; 0 without any
+                If n > 0 Then Umean = CSng(Usum / n) Else Umean = 0
+                Lines(i) = Fx(Hagl(i), 0, 2) & ", " & Fx(Umean, 0, 3)
+            Next
+            IO.File.WriteAllLines("VertProf.txt", Lines)
         End If
     End Sub
 
@@ -27,7 +38,7 @@ Partial Module WindRose
     ''' every series (quantities 1 to 14, instruments 1 to nInstr), one value per record.
     ''' </summary>
     Private Sub WriteTsv()
-        Dim t(RecN) As Integer, ier, q, m, i, r As Integer
+        Dim t(RecN) As Integer, ier, q, m, i, r, nSeries As Integer
         PathChangeToAppData()
         For r = 1 To RecN
             With RecTime(r)
@@ -35,8 +46,11 @@ Partial Module WindRose
             End With
         Next
         PathChangeToWrkDir()
+        ' the series: the instruments of quantities 1 to mCtrlC
+        nSeries = 0
+        For m = 1 To mCtrlC : nSeries += nInstr(m) : Next
         Using w As New IO.BinaryWriter(IO.File.Create("WindRose.tsv"))
-            w.Write(-999.0F) : w.Write(RecN) : w.Write(Enumerable.Range(1, mCtrlC).Sum(Function(z) nInstr(z))) : w.Write(TimeStep) : w.Write(nq)
+            w.Write(-999.0F) : w.Write(RecN) : w.Write(nSeries) : w.Write(TimeStep) : w.Write(nq)
             w.Write(Ucalm) : w.Write(HubHeight)
             For q = 1 To nq : w.Write(QtyOfQ(q)) : Next
             For q = 1 To nq : w.Write(If(QtyOfQ(q) = 0, 1, nInstr(QtyOfQ(q)))) : Next
@@ -44,7 +58,7 @@ Partial Module WindRose
             For r = 1 To RecN : w.Write(t(r)) : Next
             For m = 1 To mCtrlC
                 For i = 1 To nInstr(m)
-                    For r = 1 To RecN : w.Write(Rt(RecVal(m, i, r), 1)) : Next
+                    For r = 1 To RecN : w.Write(RatioOrMissing(RecVal(m, i, r), 1)) : Next
                 Next
             Next
         End Using
@@ -64,9 +78,9 @@ Partial Module WindRose
                 u = RecVal(mU, rU, r) : d = RecVal(mDir, RefInstr(mDir), r)
                 If Single.IsNaN(d) Or Not u > zz(300) Then Continue For
                 w.Write(d) : w.Write(CSng(SectorOf(d, NT))) : w.Write(u)
-                For i = 1 To nInstr(mU) : w.Write(Rt(RecVal(mU, i, r), u)) : Next
+                For i = 1 To nInstr(mU) : w.Write(RatioOrMissing(RecVal(mU, i, r), u)) : Next
                 If qUsdv > 0 And nInstr(mUsdv) >= 2 Then
-                    For i = 1 To nInstr(mUsdv) : w.Write(Rt(TIof(i, r), TIof(RefInstr(mUsdv), r))) : Next
+                    For i = 1 To nInstr(mUsdv) : w.Write(RatioOrMissing(TIratio(i, r), TIratio(RefInstr(mUsdv), r))) : Next
                 End If
             Next
         End Using
@@ -98,16 +112,19 @@ Partial Module WindRose
     ''' gives each sector's start, as its reader adds half a sector.
     ''' </summary>
     Private Sub TIBlock(ByVal w As IO.BinaryWriter, ByVal id As Integer, ByVal NH As Integer, ByVal lo As Single, ByVal hi As Single, ByVal i As Integer, ByVal ratio As Boolean)
-        Dim n(NT), su(NT), ss(NT), ru(NT), rs(NT), mi(NT) As Double, s, rR As Integer, u, x, y As Single
+        Dim n(NT), su(NT), ss(NT), ru(NT), rs(NT), mi(NT), nUsed As Double, s, rR As Integer, u, x, y As Single
         rR = RefInstr(mUsdv)
         For r = 1 To RecN
-            u = RecVal(mU, RefInstr(mU), r) : x = TIof(i, r) : y = If(ratio, TIof(rR, r), 1)
+            u = RecVal(mU, RefInstr(mU), r) : x = TIratio(i, r) : y = If(ratio, TIratio(rR, r), 1)
             If Single.IsNaN(RecVal(mDir, RefInstr(mDir), r)) Or Not (u >= lo And u < hi) Or Single.IsNaN(x) Or Not y > 0 Then Continue For
             s = SectorOf(RecVal(mDir, RefInstr(mDir), r), NT)
             n(s) += 1 : su(s) += RecVal(mU, i, r) : ss(s) += RecVal(mUsdv, i, r) : mi(s) += x / y
             If ratio Then ru(s) += RecVal(mU, rR, r) : rs(s) += RecVal(mUsdv, rR, r)
         Next
-        w.Write(id) : w.Write(NH) : w.Write(NT) : w.Write(lo) : w.Write(hi) : w.Write(CInt(n.Sum()))
+        ' the records used, all sectors' (from 0) in a Double sum
+        nUsed = 0
+        For s = 0 To NT : nUsed += n(s) : Next
+        w.Write(id) : w.Write(NH) : w.Write(NT) : w.Write(lo) : w.Write(hi) : w.Write(CInt(nUsed))
         For s = 1 To NT : w.Write(CSng((s - 1) * 360 / NT - If(ratio, 180 / NT, 0))) : Next
         For s = 1 To NT : w.Write(CInt(n(s))) : Next
         For s = 1 To NT : w.Write(CSng(If(n(s) = 0, 0, ss(s) / su(s) / If(ratio, rs(s) / ru(s), 1)))) : Next
@@ -124,7 +141,7 @@ Partial Module WindRose
     ''' (Mean1) and of the reference vane (Mean2).
     ''' </summary>
     Private Sub WriteSigmaDir()
-        Dim k, b, s, r As Integer, u, d As Single, Tot(NT) As Integer
+        Dim k, b, s, r, nTot, nRec As Integer, u, d As Single, Tot(NT) As Integer, v(NT) As Double
         Dim S1(nInstr(mCtrlA), nbin, NT)(), S2(nInstr(mCtrlA), nbin, NT)(), M1(nInstr(mCtrlA), nbin, NT)(), M2(nInstr(mCtrlA), nbin, NT)() As Double
         For r = 1 To RecN
             u = RecVal(mU, RefInstr(mU), r) : d = RecVal(mDir, RefInstr(mDir), r)
@@ -138,33 +155,49 @@ Partial Module WindRose
                 StatAdd(M2(k, b, s), d, True)
             Next
         Next
-        Dim L = Function(f As Func(Of Integer, Double)) String.Join(",", Enumerable.Range(1, NT).Select(Function(z) Fx(f(z), 0, 3)))
+        ' the records, all sectors' (from 0) in an Integer sum
+        nTot = 0
+        For s = 0 To NT : nTot += Tot(s) : Next
         Using o As New IO.StreamWriter("SigmaDir.txt")
-            o.WriteLine(Tot.Sum() & "," & NT & ",1," & nbin & "," & Fx(dubin, 0, 3))
+            o.WriteLine(nTot & "," & NT & ",1," & nbin & "," & Fx(dubin, 0, 3))
             o.WriteLine("Records per direction sector") : o.WriteLine("")
-            o.WriteLine(L(Function(z) Tot(z)))
+            For s = 1 To NT : v(s) = Tot(s) : Next
+            o.WriteLine(SectorValuesCsv(v))
             o.WriteLine("Per Control Signal A instrument and speed bin: records, SDV1, SDV2, Mean1, Mean2 per sector") : o.WriteLine("")
             For k = 1 To nInstr(mCtrlA)
                 For b = 1 To nbin
-                    Dim kk As Integer = k, bb As Integer = b
-                    o.WriteLine(Enumerable.Range(1, NT).Sum(Function(z) StatCount(S1(kk, bb, z))) & "," & NT & "," & Fx(Ubin(b), 0, 3) & "," & Fx(Ubin(b + 1), 0, 3))
-                    o.WriteLine(L(Function(z) StatCount(S1(kk, bb, z))))
-                    o.WriteLine(L(Function(z) StatOf(S1(kk, bb, z), 1, False)))
-                    o.WriteLine(L(Function(z) StatOf(S2(kk, bb, z), 1, False)))
-                    o.WriteLine(L(Function(z) StatOf(M1(kk, bb, z), 1, True)))
-                    o.WriteLine(L(Function(z) StatOf(M2(kk, bb, z), 1, True)))
+                    nRec = 0
+                    For s = 1 To NT : nRec += StatCount(S1(k, b, s)) : Next
+                    o.WriteLine(nRec & "," & NT & "," & Fx(Ubin(b), 0, 3) & "," & Fx(Ubin(b + 1), 0, 3))
+                    For s = 1 To NT : v(s) = StatCount(S1(k, b, s)) : Next
+                    o.WriteLine(SectorValuesCsv(v))
+                    For s = 1 To NT : v(s) = StatOf(S1(k, b, s), 1, False) : Next
+                    o.WriteLine(SectorValuesCsv(v))
+                    For s = 1 To NT : v(s) = StatOf(S2(k, b, s), 1, False) : Next
+                    o.WriteLine(SectorValuesCsv(v))
+                    For s = 1 To NT : v(s) = StatOf(M1(k, b, s), 1, True) : Next
+                    o.WriteLine(SectorValuesCsv(v))
+                    For s = 1 To NT : v(s) = StatOf(M2(k, b, s), 1, True) : Next
+                    o.WriteLine(SectorValuesCsv(v))
                 Next
             Next
         End Using
     End Sub
 
-    ' Turbulence intensity Usdv/U of instrument i in record r; NaN unless U > 0.
-    Private Function TIof(ByVal i As Integer, ByVal r As Integer) As Single
+    ' The values v(1) to v(NT) as one line of comma-separated fields with 3 decimals.
+    Private Function SectorValuesCsv(ByVal v() As Double) As String
+        Dim Fields(NT - 1) As String, s As Integer
+        For s = 1 To NT : Fields(s - 1) = Fx(v(s), 0, 3) : Next
+        Return String.Join(",", Fields)
+    End Function
+
+    ' Turbulence intensity as a ratio Usdv/U of instrument i in record r; NaN unless U > 0.
+    Private Function TIratio(ByVal i As Integer, ByVal r As Integer) As Single
         Return If(RecVal(mU, i, r) > 0, RecVal(mUsdv, i, r) / RecVal(mU, i, r), Single.NaN)
     End Function
 
-    ' a / b, or -999 when a is missing or b not positive.
-    Private Function Rt(ByVal a As Single, ByVal b As Single) As Single
+    ' a / b, or -999 (the missing-value mark) when a is missing or b not positive.
+    Private Function RatioOrMissing(ByVal a As Single, ByVal b As Single) As Single
         Return If(Single.IsNaN(a) Or Not b > 0, -999, a / b)
     End Function
 End Module
