@@ -206,7 +206,13 @@ Partial Module WindRose
     ''' </summary>
     Private Function ListValues(ByVal v As Object) As Double()
         If v Is Nothing Then Return New Double() {}
-        Return Split(Replace(CStr(v), " ", ";"), ";").Where(Function(s) Trim(s) <> "").Select(Function(s) Correlate.Value(CObj(Trim(s)))).ToArray()
+        Dim parts() As String = Split(Replace(CStr(v), " ", ";"), ";")
+        Dim vals(UBound(parts)) As Double, n As Integer = 0
+        For i As Integer = 0 To UBound(parts)
+            If Trim(parts(i)) <> "" Then vals(n) = Correlate.Value(CObj(Trim(parts(i)))) : n += 1
+        Next
+        ReDim Preserve vals(n - 1)
+        Return vals
     End Function
 
     ''' <summary>
