@@ -75,8 +75,8 @@ Partial Module WindRose
     ''' tolerance) to the previous one is rejected or, if that option is off, stops the run.
     ''' </summary>
     Private Function ReadRecords() As Integer
-        Dim T As New List(Of Date), Vals As New List(Of Single(,)), Excl As New List(Of Date())
-        Dim f, ln, m, i, c, e, r As Integer, lines(), fl(), p() As String, t1 As Date, x As Single, first As Boolean
+        Dim T(0) As Date, Vals(0)(,) As Single, nT As Integer, ExclFrom(0), ExclTo(0) As Date, nExcl As Integer
+        Dim f, ln, m, i, c, e, r, k, j, nIdx, nKeep As Integer, lines(), fl(), p() As String, t1 As Date, x As Single, first As Boolean
         ni = 1
         For m = 1 To mCtrlC : ni = Math.Max(ni, nInstr(m)) : Next
         If toDate < fromDate Then Return 2
@@ -87,6 +87,8 @@ Partial Module WindRose
             Catch ex As Exception
                 Return 19
             End Try
+            ' Room for every line of the file; T(1..nT) and Vals(1..nT) hold the records read.
+            ReDim Preserve T(nT + lines.Length), Vals(nT + lines.Length)
             first = True
             For ln = skiplines(f) To lines.Length - 1
                 zz(1) = ln + 1
@@ -101,37 +103,65 @@ Partial Module WindRose
                         v(m, i) = If(c >= 1 AndAlso c <= fl.Length AndAlso Single.TryParse(fl(c - 1), NumberStyles.Float, CultureInfo.InvariantCulture, x), x * sCols(m, mMult, i, f) + sCols(m, mOff, i, f), Single.NaN)
                     Next
                 Next
-                T.Add(t1) : Vals.Add(v) : first = False
+                nT += 1 : T(nT) = t1 : Vals(nT) = v : first = False
             Next
         Next
-        If T.Count = 0 Then Return 5
-        If fromDate = Date.MinValue Then fromDate = T.Min()
-        If toDate = Date.MaxValue Then toDate = T.Max()
+        If nT = 0 Then Return 5
+        If fromDate = Date.MinValue Then
+            fromDate = T(1)
+            For k = 2 To nT
+                If T(k) < fromDate Then fromDate = T(k)
+            Next
+        End If
+        If toDate = Date.MaxValue Then
+            toDate = T(1)
+            For k = 2 To nT
+                If T(k) > toDate Then toDate = T(k)
+            Next
+        End If
 
         ' Lines 3 on of the file ReadTableWithPeriodsToExclude writes: "FROM - TO", both included.
         If Dir(WrkDir & "PeriodsToExclude.txt") <> "" Then
-            For Each s In IO.File.ReadAllLines(WrkDir & "PeriodsToExclude.txt").Skip(2)
-                p = s.Trim(""""c).Split(New String() {" - "}, StringSplitOptions.None)
-                If p.Length = 2 Then Excl.Add({Date.ParseExact(p(0), "dd/MM/yyyy HH:mm:ss", CultureInfo.CurrentCulture), Date.ParseExact(p(1), "dd/MM/yyyy HH:mm:ss", CultureInfo.CurrentCulture)})
+            lines = IO.File.ReadAllLines(WrkDir & "PeriodsToExclude.txt")
+            ReDim ExclFrom(lines.Length), ExclTo(lines.Length)
+            For ln = 2 To lines.Length - 1
+                p = lines(ln).Trim(""""c).Split(New String() {" - "}, StringSplitOptions.None)
+                If p.Length = 2 Then
+                    nExcl += 1
+                    ExclFrom(nExcl) = Date.ParseExact(p(0), "dd/MM/yyyy HH:mm:ss", CultureInfo.CurrentCulture)
+                    ExclTo(nExcl) = Date.ParseExact(p(1), "dd/MM/yyyy HH:mm:ss", CultureInfo.CurrentCulture)
+                End If
             Next
         End If
-        Dim idx = Enumerable.Range(0, T.Count).Where(Function(k) T(k) >= fromDate AndAlso T(k) <= toDate AndAlso Not Excl.Any(Function(q) T(k) >= q(0) AndAlso T(k) <= q(1))).OrderBy(Function(k) T(k)).ToList()
-        If demo AndAlso idx.Count > 0 Then
-            Dim Lim As Date = T(idx(0)).AddMonths(1)
-            idx = idx.Where(Function(k) T(k) < Lim).ToList()
+        ' The records of the analysis period outside the excluded ones, in time order.
+        Dim Idx(nT) As Integer, IdxTime(nT) As Date
+        For k = 1 To nT
+            If T(k) >= fromDate AndAlso T(k) <= toDate AndAlso Not InPeriods(T(k), ExclFrom, ExclTo, nExcl) Then
+                nIdx += 1 : Idx(nIdx) = k : IdxTime(nIdx) = T(k)
+            End If
+        Next
+        SortRecordsByTime(IdxTime, Idx, nIdx)
+        If demo AndAlso nIdx > 0 Then
+            Dim Lim As Date = T(Idx(1)).AddMonths(1)
+            j = 0
+            For k = 1 To nIdx
+                If T(Idx(k)) < Lim Then j += 1 : Idx(j) = Idx(k)
+            Next
+            nIdx = j
         End If
-        Dim keep As New List(Of Integer)
-        For Each k In idx
-            If keep.Count > 0 AndAlso (T(k) - T(keep(keep.Count - 1))).TotalSeconds < TimeStep * (1 - zz(292) / 100) Then
+        Dim Keep(nIdx) As Integer
+        For j = 1 To nIdx
+            k = Idx(j)
+            If nKeep > 0 AndAlso (T(k) - T(Keep(nKeep))).TotalSeconds < TimeStep * (1 - zz(292) / 100) Then
                 If zz(346) = 1 Then Continue For
-                StampToZZ(T(k), 145) : StampToZZ(T(keep(keep.Count - 1)), 150)
+                StampToZZ(T(k), 145) : StampToZZ(T(Keep(nKeep)), 150)
                 Return 21
             End If
-            keep.Add(k)
+            nKeep += 1 : Keep(nKeep) = k
         Next
-        If keep.Count < 2 Then Return 5
+        If nKeep < 2 Then Return 5
 
-        RecN = keep.Count
+        RecN = nKeep
         ReDim RecTime(RecN), RecVal(mCtrlC, ni, RecN)
         For m = 0 To mCtrlC
             For i = 0 To ni
@@ -139,15 +169,41 @@ Partial Module WindRose
             Next
         Next
         For r = 1 To RecN
-            RecTime(r) = T(keep(r - 1))
+            RecTime(r) = T(Keep(r))
             For m = 0 To mCtrlC
                 For i = 0 To ni
-                    RecVal(m, i, r) = Vals(keep(r - 1))(m, i)
+                    RecVal(m, i, r) = Vals(Keep(r))(m, i)
                 Next
             Next
         Next
         Return 0
     End Function
+
+    ' Time t within one of the n periods PFrom(k) to PTo(k), both included.
+    Private Function InPeriods(ByVal t As Date, ByVal PFrom() As Date, ByVal PTo() As Date, ByVal n As Integer) As Boolean
+        For k = 1 To n
+            If t >= PFrom(k) AndAlso t <= PTo(k) Then Return True
+        Next
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Sorts the record numbers Rec(1..n) by their times Tm(1..n); records of the same time keep
+    ''' the order in which they were read (ascending number).
+    ''' </summary>
+    Private Sub SortRecordsByTime(ByVal Tm() As Date, ByVal Rec() As Integer, ByVal n As Integer)
+        Dim a, b As Integer
+        Array.Sort(Tm, Rec, 1, n)
+        a = 1
+        Do While a <= n
+            b = a
+            Do While b < n AndAlso Tm(b + 1) = Tm(a)
+                b += 1
+            Loop
+            If b > a Then Array.Sort(Rec, a, b - a + 1)
+            a = b + 1
+        Loop
+    End Sub
 
     Private Sub StampToZZ(ByVal t As Date, ByVal k As Integer)
         zz(k) = t.Year : zz(k + 1) = t.Month : zz(k + 2) = t.Day : zz(k + 3) = t.Hour : zz(k + 4) = t.Minute
@@ -157,8 +213,13 @@ Partial Module WindRose
     ''' Fields of a data line: tab-, semicolon- or comma-separated, else separated by spaces.
     ''' </summary>
     Private Function SplitFields(ByVal s As String) As String()
+        Dim fl() As String
         For Each sep In {vbTab, ";", ","}
-            If s.Contains(sep) Then Return s.Split(sep(0)).Select(Function(x) x.Trim()).ToArray()
+            If s.Contains(sep) Then
+                fl = s.Split(sep(0))
+                For k = 0 To fl.Length - 1 : fl(k) = fl(k).Trim() : Next
+                Return fl
+            End If
         Next
         Return s.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
     End Function
@@ -179,10 +240,10 @@ Partial Module WindRose
             sd = If(p.Length > 0, p(0), "") : st = If(p.Length > 1, p(1), "")
         End If
         p = sd.Split("/"c, "-"c, "."c)
-        If p.Length = 3 AndAlso p.All(Function(z) z <> "" And IsNumeric(z)) Then
+        If p.Length = 3 AndAlso AllNumeric(p) Then
             If p(0).Length = 4 Then y = p(0) : mo = p(1) : d = p(2) Else d = p(0) : mo = p(1) : y = p(2)
             If y < 100 Then y += 2000
-        ElseIf sd.Length >= 6 And sd.All(AddressOf Char.IsDigit) Then
+        ElseIf sd.Length >= 6 And AllDigits(sd) Then
             If sd.Length = 8 Then
                 y = Mid(sd, 1, 4) : mo = Mid(sd, 5, 2) : d = Mid(sd, 7, 2)
             ElseIf sd.Length = 6 Then
@@ -197,9 +258,9 @@ Partial Module WindRose
         If y < 1970 Then Return 15
         If d < 1 Or d > Date.DaysInMonth(y, mo) Then Return 16
         p = st.Split(":"c)
-        If p.Length >= 2 AndAlso p.All(Function(z) z <> "" And IsNumeric(z)) Then
+        If p.Length >= 2 AndAlso AllNumeric(p) Then
             h = p(0) : mi = p(1) : s = If(p.Length > 2, Int(Val(p(2))), 0)
-        ElseIf st <> "" And st.Length <= 6 And st.All(AddressOf Char.IsDigit) Then
+        ElseIf st <> "" And st.Length <= 6 And AllDigits(st) Then
             st = st.PadLeft(If(st.Length > 4, 6, 4), "0"c)
             h = Mid(st, 1, 2) : mi = Mid(st, 3, 2) : s = If(st.Length = 6, CInt(Mid(st, 5, 2)), 0)
         Else
@@ -212,6 +273,22 @@ Partial Module WindRose
         Return 0
     End Function
 
+    ' True when every part is a number (and none is empty).
+    Private Function AllNumeric(ByVal p() As String) As Boolean
+        For k = 0 To p.Length - 1
+            If p(k) = "" Or Not IsNumeric(p(k)) Then Return False
+        Next
+        Return True
+    End Function
+
+    ' True when every character of s is a digit.
+    Private Function AllDigits(ByVal s As String) As Boolean
+        For k = 0 To s.Length - 1
+            If Not Char.IsDigit(s(k)) Then Return False
+        Next
+        Return True
+    End Function
+
     ''' <summary>
     ''' The Advanced Options rejections (zz slots of ConnectStringWithInputValues), each as its
     ''' description reads: a rejected value becomes NaN. "Successive" and "peak" compare a record
@@ -221,10 +298,11 @@ Partial Module WindRose
     ''' </summary>
     Private Sub RejectRecords()
         Dim r, i As Integer, u, u0, g, sd, x, fr As Single, rU As Integer = RefInstr(mU), rD As Integer = RefInstr(mDir)
-        Dim Bad As New List(Of Integer())
+        ' Values to reject at the end of a pass, so that its checks see them all.
+        Dim Bad(mCtrlC, ni, RecN) As Boolean
         If zz(366) = 1 Then
-            Outside(mU, zz(220), zz(221)) : Outside(mDir, zz(222), zz(223)) : Outside(mUgust, zz(224), zz(225))
-            Outside(mTemp, zz(229), zz(230)) : Outside(mCtrlA, zz(293), zz(294)) : Outside(mCtrlB, zz(296), zz(297)) : Outside(mCtrlC, zz(298), zz(299))
+            RejectOutside(mU, zz(220), zz(221)) : RejectOutside(mDir, zz(222), zz(223)) : RejectOutside(mUgust, zz(224), zz(225))
+            RejectOutside(mTemp, zz(229), zz(230)) : RejectOutside(mCtrlA, zz(293), zz(294)) : RejectOutside(mCtrlB, zz(296), zz(297)) : RejectOutside(mCtrlC, zz(298), zz(299))
             For r = 1 To RecN
                 For i = 1 To ni
                     u = RecVal(mU, i, r) : g = RecVal(mUgust, i, r) : sd = RecVal(mUsdv, i, r)
@@ -232,15 +310,15 @@ Partial Module WindRose
                     ' Turbulence intensity 100·Usdv/U.
                     If u > 0 AndAlso (100 * sd / u < zz(227) Or 100 * sd / u > zz(228)) Then RecVal(mUsdv, i, r) = Single.NaN
                     ' Identical to the previous speed with Usdv = 0; with a temperature, only above the given one.
-                    If zz(288) = 1 And r > 1 AndAlso u = RecVal(mU, i, r - 1) And sd = 0 And Not RecVal(mTemp, RefInstr(mTemp), r) <= zz(352) Then Bad.Add({mU, i, r})
+                    If zz(288) = 1 And r > 1 AndAlso u = RecVal(mU, i, r - 1) And sd = 0 And Not RecVal(mTemp, RefInstr(mTemp), r) <= zz(352) Then Bad(mU, i, r) = True
                     ' (Umax-Umin)/Usdv above calms: Umax is the gust, Umin Control Signal B when it holds it.
                     If Is_CtrlB_Umin And u > Ucalm And sd > 0 Then
                         x = (g - RecVal(mCtrlB, i, r)) / sd
-                        If x < zz(333) Or x > zz(334) Then Bad.Add({mU, i, r})
+                        If x < zz(333) Or x > zz(334) Then Bad(mU, i, r) = True
                     End If
                     ' The same direction in 3 successive records: all three.
                     If zz(287) = 1 And r > 2 AndAlso RecVal(mDir, i, r) = RecVal(mDir, i, r - 1) AndAlso RecVal(mDir, i, r) = RecVal(mDir, i, r - 2) Then
-                        Bad.Add({mDir, i, r}) : Bad.Add({mDir, i, r - 1}) : Bad.Add({mDir, i, r - 2})
+                        Bad(mDir, i, r) = True : Bad(mDir, i, r - 1) = True : Bad(mDir, i, r - 2) = True
                     End If
                 Next
                 ' Icing after Measnet: temperature below 2 °C while the humidity is above 80 %.
@@ -250,17 +328,17 @@ Partial Module WindRose
                     Next
                 End If
             Next
-            RejectAll(Bad)
+            RejectMarked(Bad)
         End If
         If zz(65) = 1 Then
             For r = 2 To RecN - 1
                 For i = 1 To ni
-                    If Peak(mU, i, r) > zz(185) Then Bad.Add({mU, i, r})
-                    If Peak(mUgust, i, r) > zz(186) Then Bad.Add({mUgust, i, r})
-                    If Math.Min(AngDiff(RecVal(mDir, i, r), RecVal(mDir, i, r - 1)), AngDiff(RecVal(mDir, i, r), RecVal(mDir, i, r + 1))) > zz(50) Then Bad.Add({mDir, i, r})
+                    If PeakRise(mU, i, r) > zz(185) Then Bad(mU, i, r) = True
+                    If PeakRise(mUgust, i, r) > zz(186) Then Bad(mUgust, i, r) = True
+                    If Math.Min(AngleDifference(RecVal(mDir, i, r), RecVal(mDir, i, r - 1)), AngleDifference(RecVal(mDir, i, r), RecVal(mDir, i, r + 1))) > zz(50) Then Bad(mDir, i, r) = True
                 Next
             Next
-            RejectAll(Bad)
+            RejectMarked(Bad)
         End If
         If zz(295) = 1 Then
             For r = 1 To RecN
@@ -269,14 +347,14 @@ Partial Module WindRose
                 fr = zz(If(u0 < 5, 243, If(u0 < 10, 244, If(u0 < 15, 245, 246))))
                 For i = 1 To ni
                     u = RecVal(mU, i, r) : g = RecVal(mUgust, i, r)
-                    If i <> rU And u > 0 And u0 > 0 AndAlso Math.Max(u / u0, u0 / u) > zz(236) * fr Then Bad.Add({mU, i, r})
-                    If i <> rU And g > 0 And RecVal(mUgust, rU, r) > 0 AndAlso Math.Max(g / RecVal(mUgust, rU, r), RecVal(mUgust, rU, r) / g) > zz(238) * fr Then Bad.Add({mUgust, i, r})
-                    If i <> rD And AngDiff(RecVal(mDir, i, r), RecVal(mDir, rD, r)) > zz(248) Then Bad.Add({mDir, i, r})
+                    If i <> rU And u > 0 And u0 > 0 AndAlso Math.Max(u / u0, u0 / u) > zz(236) * fr Then Bad(mU, i, r) = True
+                    If i <> rU And g > 0 And RecVal(mUgust, rU, r) > 0 AndAlso Math.Max(g / RecVal(mUgust, rU, r), RecVal(mUgust, rU, r) / g) > zz(238) * fr Then Bad(mUgust, i, r) = True
+                    If i <> rD And AngleDifference(RecVal(mDir, i, r), RecVal(mDir, rD, r)) > zz(248) Then Bad(mDir, i, r) = True
                     ' σDIR rule: Control Signal A holds each vane's direction sdv.
-                    If i <> rD And Is_CtrlA_DIRsdv And u0 > Ucalm AndAlso RecVal(mCtrlA, i, r) - RecVal(mCtrlA, rD, r) > zz(356) * u0 ^ zz(357) Then Bad.Add({mDir, i, r})
+                    If i <> rD And Is_CtrlA_DIRsdv And u0 > Ucalm AndAlso RecVal(mCtrlA, i, r) - RecVal(mCtrlA, rD, r) > zz(356) * u0 ^ zz(357) Then Bad(mDir, i, r) = True
                 Next
             Next
-            RejectAll(Bad)
+            RejectMarked(Bad)
         End If
         For r = 1 To RecN
             For i = 1 To ni
@@ -286,7 +364,8 @@ Partial Module WindRose
         Next
     End Sub
 
-    Private Sub Outside(ByVal m As Integer, ByVal lo As Single, ByVal hi As Single)
+    ' Rejects the values of quantity m below lo or above hi.
+    Private Sub RejectOutside(ByVal m As Integer, ByVal lo As Single, ByVal hi As Single)
         For r = 1 To RecN
             For i = 1 To ni
                 If RecVal(m, i, r) < lo Or RecVal(m, i, r) > hi Then RecVal(m, i, r) = Single.NaN
@@ -294,18 +373,24 @@ Partial Module WindRose
         Next
     End Sub
 
-    Private Sub RejectAll(ByVal Bad As List(Of Integer()))
-        For Each b In Bad
-            RecVal(b(0), b(1), b(2)) = Single.NaN
+    ' Rejects the values marked in Bad and clears the marks.
+    Private Sub RejectMarked(ByVal Bad(,,) As Boolean)
+        For m = 0 To mCtrlC
+            For i = 0 To ni
+                For r = 0 To RecN
+                    If Bad(m, i, r) Then RecVal(m, i, r) = Single.NaN : Bad(m, i, r) = False
+                Next
+            Next
         Next
-        Bad.Clear()
     End Sub
 
-    Private Function Peak(ByVal m As Integer, ByVal i As Integer, ByVal r As Integer) As Single
+    ' How far the value of record r rises above both its neighbours.
+    Private Function PeakRise(ByVal m As Integer, ByVal i As Integer, ByVal r As Integer) As Single
         Return Math.Min(RecVal(m, i, r) - RecVal(m, i, r - 1), RecVal(m, i, r) - RecVal(m, i, r + 1))
     End Function
 
-    Private Function AngDiff(ByVal a As Single, ByVal b As Single) As Single
+    ' The angle between directions a and b, 0 to 180.
+    Private Function AngleDifference(ByVal a As Single, ByVal b As Single) As Single
         Return Math.Abs(((a - b) Mod 360 + 540) Mod 360 - 180)
     End Function
 
@@ -444,8 +529,15 @@ Partial Module WindRose
                         Next
                     Next
                 Next
-                If RemSeasBias And Not IsDir AndAlso Enumerable.Range(1, 12).All(Function(z) StatCount(M12(z)) > 0) Then
-                    q12y(q, i, 1) = Enumerable.Range(1, 12).Average(Function(z) StatOf(M12(z), 1, False))
+                If RemSeasBias And Not IsDir Then
+                    Dim nMonths As Integer = 0, SumOfMeans As Double = 0
+                    For mo = 1 To 12
+                        If StatCount(M12(mo)) > 0 Then nMonths += 1
+                    Next
+                    If nMonths = 12 Then
+                        For mo = 1 To 12 : SumOfMeans += StatOf(M12(mo), 1, False) : Next
+                        q12y(q, i, 1) = CSng(SumOfMeans / 12)
+                    End If
                 End If
             Next
         Next
@@ -456,27 +548,27 @@ Partial Module WindRose
     ''' </summary>
     Private Sub WriteDLLcall()
         Using w As New IO.BinaryWriter(IO.File.Create("DLLcall.bin"))
-            w.Write(UBound(zz)) : PutArr(w, zz, 0)
+            w.Write(UBound(zz)) : WriteArray(w, zz, 0)
             w.Write(NT) : w.Write(nbin) : w.Write(64)
-            PutArr(w, wd64, 1)
-            PutArr(w, St64, 0, 1) : PutArr(w, Se64, 0, 1) : PutArr(w, Umean64, 0, 1) : PutArr(w, Umax64, 0, 1) : PutArr(w, Ugust64, 0, 1)
-            w.Write(npc) : PutArr(w, PCu, 1) : PutArr(w, PCp, 1)
+            WriteArray(w, wd64, 1)
+            WriteArray(w, St64, 0, 1) : WriteArray(w, Se64, 0, 1) : WriteArray(w, Umean64, 0, 1) : WriteArray(w, Umax64, 0, 1) : WriteArray(w, Ugust64, 0, 1)
+            w.Write(npc) : WriteArray(w, PCu, 1) : WriteArray(w, PCp, 1)
             w.Write(ni) : w.Write(nq) : w.Write(5) : w.Write(ifd1) : w.Write(ifd2)
-            PutArr(w, nqy, 1, 1, 0) : PutArr(w, nqm, 1, 1, 1, 0) : PutArr(w, nqd, 1, 1, 1, 1, 0) : PutArr(w, nqh, 1, 1, 0, 1, 1, 0)
-            PutArr(w, qy, 1, 1, 1, 0) : PutArr(w, qm, 1, 1, 1, 1, 0) : PutArr(w, qd, 1, 1, 1, 1, 1, 0) : PutArr(w, qh, 1, 1, 1, 0, 1, 1, 0)
-            PutArr(w, nq12y, 1, 1) : PutArr(w, nq12m, 1, 1, 1) : PutArr(w, nq12d, 1, 1, 1, 1) : PutArr(w, nq12h, 1, 1, 0, 1, 1)
-            PutArr(w, q12y, 1, 1, 1) : PutArr(w, q12m, 1, 1, 1, 1) : PutArr(w, q12d, 1, 1, 1, 1, 1) : PutArr(w, q12h, 1, 1, 1, 0, 1, 1)
-            PutArr(w, nwsbin_udhm, 1, 1, 0, 1) : PutArr(w, wsbin_udhm, 1, 1, 0, 1, 1) : PutArr(w, nwsbin_udh, 1, 1, 0) : PutArr(w, wsbin_udh, 1, 1, 0, 1)
-            PutArr(w, nwsbin_ud, 1, 1) : PutArr(w, wsbin_ud, 1, 1, 1) : PutArr(w, ispeedup, 1, 1) : PutArr(w, speedup, 1, 1, 1)
-            PutArr(w, nwsbin_d, 1) : PutArr(w, wsbin_d, 1, 1) : PutArr(w, nwsbin_u, 1) : PutArr(w, wsbin_u, 1, 1)
-            PutArr(w, wbl, 1, 0, 1, 1)
+            WriteArray(w, nqy, 1, 1, 0) : WriteArray(w, nqm, 1, 1, 1, 0) : WriteArray(w, nqd, 1, 1, 1, 1, 0) : WriteArray(w, nqh, 1, 1, 0, 1, 1, 0)
+            WriteArray(w, qy, 1, 1, 1, 0) : WriteArray(w, qm, 1, 1, 1, 1, 0) : WriteArray(w, qd, 1, 1, 1, 1, 1, 0) : WriteArray(w, qh, 1, 1, 1, 0, 1, 1, 0)
+            WriteArray(w, nq12y, 1, 1) : WriteArray(w, nq12m, 1, 1, 1) : WriteArray(w, nq12d, 1, 1, 1, 1) : WriteArray(w, nq12h, 1, 1, 0, 1, 1)
+            WriteArray(w, q12y, 1, 1, 1) : WriteArray(w, q12m, 1, 1, 1, 1) : WriteArray(w, q12d, 1, 1, 1, 1, 1) : WriteArray(w, q12h, 1, 1, 1, 0, 1, 1)
+            WriteArray(w, nwsbin_udhm, 1, 1, 0, 1) : WriteArray(w, wsbin_udhm, 1, 1, 0, 1, 1) : WriteArray(w, nwsbin_udh, 1, 1, 0) : WriteArray(w, wsbin_udh, 1, 1, 0, 1)
+            WriteArray(w, nwsbin_ud, 1, 1) : WriteArray(w, wsbin_ud, 1, 1, 1) : WriteArray(w, ispeedup, 1, 1) : WriteArray(w, speedup, 1, 1, 1)
+            WriteArray(w, nwsbin_d, 1) : WriteArray(w, wsbin_d, 1, 1) : WriteArray(w, nwsbin_u, 1) : WriteArray(w, wsbin_u, 1, 1)
+            WriteArray(w, wbl, 1, 0, 1, 1)
         End Using
     End Sub
 
     ''' <summary>
     ''' Writes array a from the lower indices lo to its upper bounds, first index fastest.
     ''' </summary>
-    Private Sub PutArr(ByVal w As IO.BinaryWriter, ByVal a As Array, ByVal ParamArray lo() As Integer)
+    Private Sub WriteArray(ByVal w As IO.BinaryWriter, ByVal a As Array, ByVal ParamArray lo() As Integer)
         Dim ix(a.Rank - 1) As Integer, d As Integer
         Array.Copy(lo, ix, a.Rank)
         Do

@@ -15,14 +15,18 @@ Partial Module WindRose
         Dim Cnt(12, NT), En(12, NT), C64(12, 64), E64(12, 64), Cls(NT, 4) As Double, Cnt12(12, NT, nbin), Bd(12, nbin) As Integer
         Dim U64(12, 64)(), UB(NT, nbin)(), UBb(nbin)(), UBs(NT)(), W(NT + 1, 12, ni + 1)(), UM(12)(), HU(12, 23)(), HE(12, 23)() As Double
         Dim WS(NT, nbin, 23, 12)(), WSh(NT, nbin, 23)(), WSud(NT, nbin)(), WSd(NT)(), WSu(nbin)(), SU(NT, nbin)() As Double
-        Dim G64(12, 64) As Single, Days As New Dictionary(Of Date, Integer())
+        Dim G64(12, 64) As Single
+        ' Per day from the first one (Day0): the hub-height speeds from 07:00 to 17:00 and those of 5.5 m/s or more.
+        Dim Day0 As Date = RecTime(1).Date, nDays As Integer = (RecTime(RecN).Date - Day0).Days, DayN(nDays), DayWindy(nDays) As Integer
         Dim Dirs1(65), GrDirs1(65) As String
         WindDirSectorNames(64, wd64, wdc64, Dirs1, GrDirs1, False)
         NP = 0 : rot_plus = 0 : rot_minus = 0
         For r = 1 To RecN
             t = RecTime(r) : mo = t.Month : h = t.Hour
             u = RecVal(mU, rU, r) : d = RecVal(mDir, rD, r)
-            For Each v In Enumerable.Range(1, nInstr(mU)).Concat({ni + 1})
+            ' Each anemometer, then the hub height as instrument ni+1.
+            For k = 1 To nInstr(mU) + 1
+                v = If(k > nInstr(mU), ni + 1, k)
                 x = If(v > ni, RecUhub(r), RecVal(mU, v, r))
                 If Single.IsNaN(x) Then Continue For
                 StatAdd(W(NT + 1, 0, v), x, False) : StatAdd(W(NT + 1, mo, v), x, False)
@@ -36,9 +40,8 @@ Partial Module WindRose
                 If Not Single.IsNaN(RecWTE(r)) Then StatAdd(HE(0, h), RecWTE(r), False) : StatAdd(HE(mo, h), RecWTE(r), False)
             End If
             If Not Single.IsNaN(RecUhub(r)) AndAlso t.TimeOfDay >= TimeSpan.FromHours(7) AndAlso t.TimeOfDay <= TimeSpan.FromHours(17) Then
-                If Not Days.ContainsKey(t.Date) Then Days(t.Date) = {0, 0}
-                Days(t.Date)(0) += 1
-                If RecUhub(r) >= 5.5 Then Days(t.Date)(1) += 1
+                DayN((t.Date - Day0).Days) += 1
+                If RecUhub(r) >= 5.5 Then DayWindy((t.Date - Day0).Days) += 1
             End If
             If Not Single.IsNaN(d) Then
                 ' Net turns of the vane: clockwise counts up.
@@ -65,7 +68,12 @@ Partial Module WindRose
         Next
 
         ' 64 sectors: 0 all data, 1-12 months, 13 the average of the months with data.
-        Dim nm As Integer = Enumerable.Range(1, 12).Count(Function(z) Enumerable.Range(1, 64).Sum(Function(y) C64(z, y)) > 0)
+        Dim nm As Integer = 0, MonthTotal As Double
+        For mo = 1 To 12
+            MonthTotal = 0
+            For k = 1 To 64 : MonthTotal += C64(mo, k) : Next
+            If MonthTotal > 0 Then nm += 1
+        Next
         For k = 1 To 64
             St64(13, k) = 0 : Se64(13, k) = 0
             For mo = 0 To 12
@@ -119,76 +127,97 @@ Partial Module WindRose
 
         Using f As New IO.StreamWriter("rose.hou")
             For h = 0 To 23
-                f.WriteLine(Fx(h, 3, 0) & Fx(StatOf(HU(0, h), 1, False), 8, 2) & " " & Fx(StatOf(HE(0, h), 1, False) * 3600 / TimeStep, 14, 2))
+                f.WriteLine(FormatField(h, 3, 0) & FormatField(StatOf(HU(0, h), 1, False), 8, 2) & " " & FormatField(StatOf(HE(0, h), 1, False) * 3600 / TimeStep, 14, 2))
             Next
         End Using
         Using f As New IO.StreamWriter("rose.12m")
             For mo = 1 To 12
                 For h = 0 To 23
-                    f.WriteLine(Fx(mo, 3, 0) & Fx(h, 3, 0) & Fx(StatOf(HU(mo, h), 1, False), 8, 2) & Fx(StatOf(HE(mo, h), 1, False) * 3600 / TimeStep, 14, 2))
+                    f.WriteLine(FormatField(mo, 3, 0) & FormatField(h, 3, 0) & FormatField(StatOf(HU(mo, h), 1, False), 8, 2) & FormatField(StatOf(HE(mo, h), 1, False) * 3600 / TimeStep, 14, 2))
                 Next
             Next
         End Using
         Using f As New IO.StreamWriter("rose.bar")
             For s = 1 To NT
-                f.WriteLine(Fx(s, 4, 0) & "   " & Lbl(s) & Fx((s - 1) * 360 / NT, 10, 1) & Fx(Share(En, 0, s, NT), 10, 5) & Fx(Share(Cnt, 0, s, NT), 10, 5) &
-                            String.Concat(Enumerable.Range(1, 4).Select(Function(c) Fx(Cls(s, c) / Math.Max(1, Cnt(0, s)), 10, 5))))
+                Dim Line As String = FormatField(s, 4, 0) & "   " & SectorLabel(s) & FormatField((s - 1) * 360 / NT, 10, 1) & FormatField(Share(En, 0, s, NT), 10, 5) & FormatField(Share(Cnt, 0, s, NT), 10, 5)
+                For k = 1 To 4 : Line &= FormatField(Cls(s, k) / Math.Max(1, Cnt(0, s)), 10, 5) : Next
+                f.WriteLine(Line)
             Next
         End Using
         Using f As New IO.StreamWriter("rose.12s")
             For mo = 1 To 12
                 For s = 1 To NT
-                    f.WriteLine(Fx(mo, 3, 0) & " " & Lbl(s) & Fx(Share(Cnt, mo, s, NT), 14, 5) & " " & Fx(Share(En, mo, s, NT), 14, 5))
+                    f.WriteLine(FormatField(mo, 3, 0) & " " & SectorLabel(s) & FormatField(Share(Cnt, mo, s, NT), 14, 5) & " " & FormatField(Share(En, mo, s, NT), 14, 5))
                 Next
             Next
         End Using
         Using f As New IO.StreamWriter("U_bin_stats.txt")
             For s = 1 To NT
                 For b = 1 To nbin
-                    f.WriteLine(Fx(StatOf(UB(s, b), 1, False), 10, 3) & Fx(StatOf(UB(s, b), 2, False), 10, 3) & Fx(StatCount(UB(s, b)), 10, 0))
+                    f.WriteLine(FormatField(StatOf(UB(s, b), 1, False), 10, 3) & FormatField(StatOf(UB(s, b), 2, False), 10, 3) & FormatField(StatCount(UB(s, b)), 10, 0))
                 Next
             Next
             For b = 1 To nbin
-                f.WriteLine(Fx(StatOf(UBb(b), 1, False), 10, 3) & Fx(StatOf(UBb(b), 2, False), 10, 3) & Fx(StatCount(UBb(b)), 10, 0))
+                f.WriteLine(FormatField(StatOf(UBb(b), 1, False), 10, 3) & FormatField(StatOf(UBb(b), 2, False), 10, 3) & FormatField(StatCount(UBb(b)), 10, 0))
             Next
             For s = 1 To NT
-                f.WriteLine(Fx(StatOf(UBs(s), 1, False), 10, 3) & Fx(StatOf(UBs(s), 2, False), 10, 3) & Fx(StatCount(UBs(s)), 10, 0))
+                f.WriteLine(FormatField(StatOf(UBs(s), 1, False), 10, 3) & FormatField(StatOf(UBs(s), 2, False), 10, 3) & FormatField(StatCount(UBs(s)), 10, 0))
             Next
         End Using
         ' A day suits crane works when all its hub-height speeds from 07:00 to 17:00 stay below
         ' Beaufort 4 (5.5 m/s); only days with that whole period measured are counted.
         Using f As New IO.StreamWriter("monthly_days_for_crane_works.txt")
             For mo = 1 To 12
-                Dim Full = Days.Where(Function(z) z.Key.Month = mo And z.Value(0) >= 36000 \ TimeStep).ToList()
-                Dim Ndx As Integer = Full.Where(Function(z) z.Value(1) = 0).Count()
-                f.WriteLine(mo & "," & Ndx & "," & Full.Count & "," & If(Avail(mo) >= zz(249), 1, 0) & "," & Fx(Ndx / Math.Max(1, Full.Count), 0, 3))
+                Dim nFull As Integer = 0, Ndx As Integer = 0
+                For k = 0 To nDays
+                    If DayN(k) > 0 AndAlso Day0.AddDays(k).Month = mo And DayN(k) >= 36000 \ TimeStep Then
+                        nFull += 1
+                        If DayWindy(k) = 0 Then Ndx += 1
+                    End If
+                Next
+                f.WriteLine(mo & "," & Ndx & "," & nFull & "," & If(Avail(mo) >= zz(249), 1, 0) & "," & FormatField(Ndx / Math.Max(1, nFull), 0, 3))
             Next
         End Using
-        If Enumerable.Range(1, 12).All(Function(z) StatCount(UM(z)) > 0) Then
+        Dim AllMonths As Boolean = True
+        For mo = 1 To 12
+            If StatCount(UM(mo)) = 0 Then AllMonths = False
+        Next
+        If AllMonths Then
             Using f As New IO.StreamWriter("12dd.txt")
                 Dim Mn() As String = {"", "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec"}
-                f.WriteLine("m/s " & Fx9("All") & Fx9("12month") & String.Concat(Mn.Skip(1).Select(AddressOf Fx9)))
+                Dim Head As String, fr(12), MeanSpeed(12) As Double
+                Head = "m/s " & "All".PadLeft(9) & "12month".PadLeft(9)
+                For mo = 1 To 12 : Head &= Mn(mo).PadLeft(9) : Next
+                f.WriteLine(Head)
+                ' Per bin its share of the data: all data, then each month.
                 For b = 1 To nbin
-                    Dim fr = Enumerable.Range(0, 13).Select(Function(z) Bd(z, b) / Math.Max(1, StatCount(UM(z)))).ToArray()
-                    f.WriteLine(Fx(Ubin(b), 4, 0) & Row12(fr, 4))
+                    For k = 0 To 12 : fr(k) = Bd(k, b) / Math.Max(1, StatCount(UM(k))) : Next
+                    f.WriteLine(FormatField(Ubin(b), 4, 0) & MonthlyRowFields(fr, 4))
                 Next
                 f.WriteLine(New String("-"c, 130)) : f.WriteLine("")
-                f.WriteLine("Um  " & Row12(Enumerable.Range(0, 13).Select(Function(z) CDbl(StatOf(UM(z), 1, False))).ToArray(), 3))
-                f.WriteLine("k   " & Fx(wbl(NT + 1, 0, rU, 1), 9, 3) & Fx(wbl(NT + 1, 13, rU, 1), 9, 3) & String.Concat(Enumerable.Range(1, 12).Select(Function(z) Fx(wbl(NT + 1, z, rU, 1), 9, 3))))
-                f.WriteLine("C   " & Fx(wbl(NT + 1, 0, rU, 2), 9, 2) & Fx(wbl(NT + 1, 13, rU, 2), 9, 2) & String.Concat(Enumerable.Range(1, 12).Select(Function(z) Fx(wbl(NT + 1, z, rU, 2), 9, 2))))
-                f.WriteLine("Av. " & Row12(Avail, 2))
+                For k = 0 To 12 : MeanSpeed(k) = StatOf(UM(k), 1, False) : Next
+                f.WriteLine("Um  " & MonthlyRowFields(MeanSpeed, 3))
+                Head = "k   " & FormatField(wbl(NT + 1, 0, rU, 1), 9, 3) & FormatField(wbl(NT + 1, 13, rU, 1), 9, 3)
+                For mo = 1 To 12 : Head &= FormatField(wbl(NT + 1, mo, rU, 1), 9, 3) : Next
+                f.WriteLine(Head)
+                Head = "C   " & FormatField(wbl(NT + 1, 0, rU, 2), 9, 2) & FormatField(wbl(NT + 1, 13, rU, 2), 9, 2)
+                For mo = 1 To 12 : Head &= FormatField(wbl(NT + 1, mo, rU, 2), 9, 2) : Next
+                f.WriteLine(Head)
+                f.WriteLine("Av. " & MonthlyRowFields(Avail, 2))
                 For mo = 1 To 12
                     f.WriteLine("") : f.WriteLine("Month " & Mn(mo))
-                    f.WriteLine("m/s " & String.Concat(Enumerable.Range(1, NT).Select(Function(z) Lbl(z).PadLeft(6))) & "   Tot")
+                    Head = "m/s "
+                    For s = 1 To NT : Head &= SectorLabel(s).PadLeft(6) : Next
+                    f.WriteLine(Head & "   Tot")
                     ' Counts per bin and sector with the bin totals, then the sector totals.
                     For b = 1 To nbin + 1
-                        Dim Row As String = If(b > nbin, "Tot ", Fx(Ubin(b), 4, 0)), tot As Integer = 0
+                        Dim Row As String = If(b > nbin, "Tot ", FormatField(Ubin(b), 4, 0)), tot As Integer = 0
                         For s = 1 To NT
                             Dim c As Integer = 0
                             For y = If(b > nbin, 1, b) To If(b > nbin, nbin, b) : c += Cnt12(mo, s, y) : Next
-                            Row &= Fx(c, 6, 0) : tot += c
+                            Row &= FormatField(c, 6, 0) : tot += c
                         Next
-                        f.WriteLine(Row & Fx(tot, 6, 0))
+                        f.WriteLine(Row & FormatField(tot, 6, 0))
                     Next
                 Next
             End Using
@@ -197,11 +226,15 @@ Partial Module WindRose
         ' sector frequencies [%]; then per bin its upper speed and the per-mille of each sector.
         Using f As New IO.StreamWriter("Wasp.tab")
             f.WriteLine(SiteName & " - " & Trim(Str(Hagl(rU))) & " m")
-            f.WriteLine(Fx(0, 8, 2) & Fx(0, 8, 2) & Fx(Hagl(rU), 8, 1))
-            f.WriteLine(Fx(NT, 4, 0) & Fx(1, 8, 2) & Fx(0, 8, 2))
-            f.WriteLine(New String(" "c, 6) & String.Concat(Enumerable.Range(1, NT).Select(Function(z) Fx(100 * Share(Cnt, 0, z, NT), 8, 2))))
+            f.WriteLine(FormatField(0, 8, 2) & FormatField(0, 8, 2) & FormatField(Hagl(rU), 8, 1))
+            f.WriteLine(FormatField(NT, 4, 0) & FormatField(1, 8, 2) & FormatField(0, 8, 2))
+            Dim Line As String = New String(" "c, 6)
+            For s = 1 To NT : Line &= FormatField(100 * Share(Cnt, 0, s, NT), 8, 2) : Next
+            f.WriteLine(Line)
             For b = 1 To nbin
-                f.WriteLine(Fx(Ubin(b + 1), 6, 1) & String.Concat(Enumerable.Range(1, NT).Select(Function(z) Fx(1000 * Cnt12(0, z, b) / Math.Max(1, Cnt(0, z)), 8, 1))))
+                Line = FormatField(Ubin(b + 1), 6, 1)
+                For s = 1 To NT : Line &= FormatField(1000 * Cnt12(0, s, b) / Math.Max(1, Cnt(0, s)), 8, 1) : Next
+                f.WriteLine(Line)
             Next
         End Using
     End Sub
@@ -219,7 +252,8 @@ Partial Module WindRose
 
     ' Share of sector k in row z of a count or energy table.
     Private Function Share(ByVal a(,) As Double, ByVal z As Integer, ByVal k As Integer, ByVal n As Integer) As Double
-        Dim tot As Double = Enumerable.Range(1, n).Sum(Function(j) a(z, j))
+        Dim tot As Double = 0
+        For j = 1 To n : tot += a(z, j) : Next
         Return If(tot > 0, a(z, k) / tot, 0)
     End Function
 
@@ -249,21 +283,22 @@ Partial Module WindRose
         Return Math.Sqrt(2 * Math.PI) * t ^ (x - 0.5) * Math.Exp(-t) * a
     End Function
 
-    ' The sector's centre as a 3-character label.
-    Private Function Lbl(ByVal s As Integer) As String
+    ' The centre of sector s as a 3-character label.
+    Private Function SectorLabel(ByVal s As Integer) As String
         Return Format((s - 1) * 360 / NT, "0").PadLeft(3)
     End Function
 
-    Private Function Fx(ByVal v As Double, ByVal w As Integer, ByVal dec As Integer) As String
+    ' v with dec decimals (invariant culture), right-aligned in w characters.
+    Private Function FormatField(ByVal v As Double, ByVal w As Integer, ByVal dec As Integer) As String
         Return v.ToString("F" & dec, CultureInfo.InvariantCulture).PadLeft(w)
     End Function
 
-    Private Function Fx9(ByVal s As String) As String
-        Return s.PadLeft(9)
-    End Function
-
     ' The 14 fields of a 12dd.txt line: all data, the 12-month average (of the months), Jan..Dec.
-    Private Function Row12(ByVal a() As Double, ByVal dec As Integer) As String
-        Return Fx(a(0), 9, dec) & Fx(Enumerable.Range(1, 12).Average(Function(z) a(z)), 9, dec) & String.Concat(Enumerable.Range(1, 12).Select(Function(z) Fx(a(z), 9, dec)))
+    Private Function MonthlyRowFields(ByVal a() As Double, ByVal dec As Integer) As String
+        Dim Sum As Double = 0, Fields As String
+        For mo = 1 To 12 : Sum += a(mo) : Next
+        Fields = FormatField(a(0), 9, dec) & FormatField(Sum / 12, 9, dec)
+        For mo = 1 To 12 : Fields &= FormatField(a(mo), 9, dec) : Next
+        Return Fields
     End Function
 End Module
