@@ -25,7 +25,7 @@ Partial Module WindRose
                 Next
                 ' the mean of the records with a speed, summed as Double and kept as Single; 0 without any
                 If n > 0 Then Umean = CSng(Usum / n) Else Umean = 0
-                Lines(i) = Fx(Hagl(i), 0, 2) & ", " & Fx(Umean, 0, 3)
+                Lines(i) = FormatField(Hagl(i), 0, 2) & ", " & FormatField(Umean, 0, 3)
             Next
             IO.File.WriteAllLines("VertProf.txt", Lines)
         End If
@@ -159,7 +159,7 @@ Partial Module WindRose
         nTot = 0
         For s = 0 To NT : nTot += Tot(s) : Next
         Using o As New IO.StreamWriter("SigmaDir.txt")
-            o.WriteLine(nTot & "," & NT & ",1," & nbin & "," & Fx(dubin, 0, 3))
+            o.WriteLine(nTot & "," & NT & ",1," & nbin & "," & FormatField(dubin, 0, 3))
             o.WriteLine("Records per direction sector") : o.WriteLine("")
             For s = 1 To NT : v(s) = Tot(s) : Next
             o.WriteLine(SectorValuesCsv(v))
@@ -168,7 +168,7 @@ Partial Module WindRose
                 For b = 1 To nbin
                     nRec = 0
                     For s = 1 To NT : nRec += StatCount(S1(k, b, s)) : Next
-                    o.WriteLine(nRec & "," & NT & "," & Fx(Ubin(b), 0, 3) & "," & Fx(Ubin(b + 1), 0, 3))
+                    o.WriteLine(nRec & "," & NT & "," & FormatField(Ubin(b), 0, 3) & "," & FormatField(Ubin(b + 1), 0, 3))
                     For s = 1 To NT : v(s) = StatCount(S1(k, b, s)) : Next
                     o.WriteLine(SectorValuesCsv(v))
                     For s = 1 To NT : v(s) = StatOf(S1(k, b, s), 1, False) : Next
@@ -187,7 +187,7 @@ Partial Module WindRose
     ' The values v(1) to v(NT) as one line of comma-separated fields with 3 decimals.
     Private Function SectorValuesCsv(ByVal v() As Double) As String
         Dim Fields(NT - 1) As String, s As Integer
-        For s = 1 To NT : Fields(s - 1) = Fx(v(s), 0, 3) : Next
+        For s = 1 To NT : Fields(s - 1) = FormatField(v(s), 0, 3) : Next
         Return String.Join(",", Fields)
     End Function
 
