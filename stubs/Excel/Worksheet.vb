@@ -117,7 +117,6 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function AddPicture(Filename As String, LinkToFile As MsoTriState, SaveWithDocument As MsoTriState, Left As Single, Top As Single, Width As Single, Height As Single) As Shape
             Dim s As New Shape With {.Sheet = Me, .File = IO.Path.GetFullPath(Filename), .Left = Left, .Top = Top, .Width = Width, .Height = Height}
             If Not IO.File.Exists(s.File) Then Throw Xl.Err("The specified file wasn't found.")
-            s.Name = "Picture " & (L.Count + 1)
             If SaveWithDocument <> MsoTriState.msoFalse Then
                 s.Pic = Sheet.XS.AddPicture(s.File)
                 If Width < 0 Then s.Width = s.Pic.Width * 0.75F
@@ -139,7 +138,6 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class Shape
         Inherits Inert
         Friend Sheet As Shapes, Pic As Drawings.IXLPicture
-        Public Property Name As String
         Public Property Left As Single
         Public Property Top As Single
         Public Property Width As Single
