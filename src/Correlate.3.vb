@@ -69,7 +69,7 @@ Partial Module Correlate
                     If StrArr(WinPos - 1) <> DefValues(WinPos - 1) Then ChangedParam = ChangedParam + 1
                     If PendingPar = False And StrArr(WinPos - 1) <> DefValues(WinPos - 1) Then ChangedText = ChangedText & DescParameters(WinPos - 1) & " = " & StrArr(WinPos - 1) & vbCrLf
 
-                    If .Cells(WinPos + 1, 2).Font.Color = Drawing.Color.Red Then RedColorSelected = RedColorSelected + 1
+                    If .Cells(WinPos + 1, 2).Font.Color = ColorTranslator.ToOle(Drawing.Color.Red) Then RedColorSelected = RedColorSelected + 1
 
                 Next WinPos
             End With
@@ -183,7 +183,7 @@ Partial Module Correlate
                             StrArr(WinPos - 1) = .Cells(WinPos + 1, 2).Value
                             If StrArr(WinPos - 1) <> DefValues(WinPos - 1) Then ChangedParam = ChangedParam + 1
                             If PendingPar = False And StrArr(WinPos - 1) <> DefValues(WinPos - 1) Then ChangedText = ChangedText & DescParameters(WinPos - 1) & " = " & StrArr(WinPos - 1) & vbCrLf
-                            If .Cells(WinPos + 1, 2).Font.Color = Drawing.Color.Red Then
+                            If .Cells(WinPos + 1, 2).Font.Color = ColorTranslator.ToOle(Drawing.Color.Red) Then
                                 RedColorSelected = RedColorSelected + 1
                             End If
                         Next WinPos

@@ -177,7 +177,7 @@ Partial Module IEA_Module1
                 .Columns(14).NumberFormat = "General"
                 .Columns(15).NumberFormat = "General"
                 ' Row 2 holds the first bin; the totals start at Tbl1Row+2 and so leave it out.
-                .Rows(2).font.color = System.Drawing.Color.Silver
+                .Rows(2).font.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
             End With
             .Cells(Tbl1Row + nUbins + 1, Tbl1Col + 2).formulalocal = "=SUM(" & NR(Tbl1Row + 2, Tbl1Col + 2, Tbl1Row + nUbins, Tbl1Col + 2) & ")"
             .Cells(Tbl1Row + nUbins + 1, Tbl1Col + 2).font.bold = True
@@ -186,7 +186,7 @@ Partial Module IEA_Module1
             ' in teal.
             .Cells(Tbl1Row + nUbins + 1, Tbl1Col + 14).formula = "=SUM(" & NR(Tbl1Row + 2, Tbl1Col + 14, Tbl1Row + nUbins, Tbl1Col + 14) & ")"
             .Cells(Tbl1Row + nUbins + 1, Tbl1Col + 14).font.bold = True
-            .Cells(Tbl1Row + nUbins + 1, Tbl1Col + 14).Font.color = System.Drawing.Color.Teal
+            .Cells(Tbl1Row + nUbins + 1, Tbl1Col + 14).Font.color = ColorTranslator.ToOle(System.Drawing.Color.Teal)
             .Cells(Tbl1Row + nUbins + 1, Tbl1Col + 14).numberformat = "0.00"
             .Cells(Tbl1Row + nUbins + 1, Tbl1Col + 14).select()
         End With

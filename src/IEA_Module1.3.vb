@@ -137,13 +137,13 @@ Partial Module IEA_Module1
         rng = oxl.Worksheets("Sheet1").Range(oxl.Cells(2, DateTime1ColNumber), _
                                     oxl.Cells(np + 1, DateTime1ColNumber))
         rng.NumberFormat = "d/M/yyyy HH:mm:ss" ' !!dd or m or mm or m or m or mm
-        rng.Font.Color = Color.Teal
+        rng.Font.Color = ColorTranslator.ToOle(Color.Teal)
 
         oxl.Worksheets("Sheet1").Cells(1, DateTime2ColNumber) = "DateTime2"
         rng = oxl.Worksheets("Sheet1").Range(oxl.Cells(2, DateTime2ColNumber), _
                                     oxl.Cells(np + 1, DateTime2ColNumber))
         rng.NumberFormat = "d/M/yyyy HH:mm:ss" ' dd or m or mm or m or m or mm
-        rng.Font.Color = Color.Teal
+        rng.Font.Color = ColorTranslator.ToOle(Color.Teal)
 
     End Sub
 

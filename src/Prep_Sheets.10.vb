@@ -43,7 +43,7 @@ Partial Module Prep_Sheets
             Dim PW As Double = .ChartArea.Height
             Dim PL As Double = .ChartArea.Width
             With .PlotArea
-                .Interior.color = Color.Gainsboro
+                .Interior.color = ColorTranslator.ToOle(Color.Gainsboro)
                 ' Top0 and Left0 are never assigned, so they stay 0.
                 .Top = Top0 + 10
                 .Left = Left0 + 10
@@ -93,7 +93,7 @@ Partial Module Prep_Sheets
                     With .Font : .Name = "Verdana" : .Bold = False : .Size = 7 : End With
                 End With
                 .HasMajorGridlines = True
-                .MajorGridlines.Border.Color = Color.White : .MajorGridlines.Border.LineStyle = Excel.XlLineStyle.xlContinuous
+                .MajorGridlines.Border.Color = ColorTranslator.ToOle(Color.White) : .MajorGridlines.Border.LineStyle = Excel.XlLineStyle.xlContinuous
             End With
             'Άξονας Υ Secondary
             With .Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlSecondary)

@@ -114,16 +114,16 @@ Partial Module Prep_Sheets
                     Umean(i) = q12y(qU, i, 1)
                 Next
                 .Cells(nInstr(1) + 2, 1).Value = HubHeight
-                .Cells(nInstr(1) + 2, 1).Font.Color = System.Drawing.Color.Gray
+                .Cells(nInstr(1) + 2, 1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                 .Cells(nInstr(1) + 2, 2).Value = qS_U_ALL
-                .Cells(nInstr(1) + 2, 2).Font.Color = System.Drawing.Color.Gray
+                .Cells(nInstr(1) + 2, 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                 .Cells(nInstr(1) + 2, 3).Value = qS_Ugust_ALL
-                .Cells(nInstr(1) + 2, 3).Font.Color = System.Drawing.Color.Gray
+                .Cells(nInstr(1) + 2, 3).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                 .Cells(2, 5).Value = IIf(GR = False, "   (measured)", "   (μετρήσεις)")
-                .Cells(2, 5).Font.Color = System.Drawing.Color.Gray
+                .Cells(2, 5).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                 .Cells(2, 5).Font.Size = 8
                 .Cells(nInstr(1) + 2, 5).Value = IIf(GR = False, "   (calculated)", "   (εκτίμηση)")
-                .Cells(nInstr(1) + 2, 5).Font.Color = System.Drawing.Color.Gray
+                .Cells(nInstr(1) + 2, 5).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                 .Cells(nInstr(1) + 2, 5).Font.Size = 8
                 .Columns(2).NumberFormat = "0.00"
                 .Columns(3).NumberFormat = "0.00"
@@ -134,13 +134,13 @@ Partial Module Prep_Sheets
             With rng
                 With .Columns(1)
                     .Font.Bold = True
-                    .Interior.color = System.Drawing.Color.Gainsboro
+                    .Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
                     .HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
                 End With
                 With .Rows(1)
                     .Font.Bold = True
                     .Font.Size = 8
-                    .Font.Color = System.Drawing.Color.White
+                    .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
                     .WrapText = True
                     .HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
                     .VerticalAlignment = Excel.XlVAlign.xlVAlignCenter
@@ -204,7 +204,7 @@ Partial Module Prep_Sheets
                 End If
                 .HorizontalAlignment = Excel.XlHAlign.xlHAlignRight
                 With .Font
-                    .Color = System.Drawing.Color.Gray
+                    .Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                     .Bold = False
                     .Size = 8
                 End With
@@ -303,20 +303,20 @@ Partial Module Prep_Sheets
                 ' Range row j holds bin j-1. Starting at qbin+3 shades bins qbin+2 and qbin+3,
                 ' then every other pair, so the banding counts from the first visible bin.
                 For j = qbin + 3 To nbin Step 4
-                    .Rows(j).Interior.color = System.Drawing.Color.Gainsboro
-                    .Rows(j + 1).Interior.color = System.Drawing.Color.Gainsboro
+                    .Rows(j).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
+                    .Rows(j + 1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
                 Next j
-                .Columns(NT + 2).Interior.color = System.Drawing.Color.Silver
+                .Columns(NT + 2).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Columns(NT + 2).Font.Bold = True
-                .Columns(NT + 3).Interior.color = System.Drawing.Color.Silver
+                .Columns(NT + 3).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Columns(NT + 3).Font.Bold = False
-                .Columns(NT + 3).Font.Color = System.Drawing.Color.Gray
-                .Rows(nbin + 2).Interior.color = System.Drawing.Color.Silver
+                .Columns(NT + 3).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
+                .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Rows(nbin + 2).Font.Bold = True
-                .Rows(nbin + 2).Font.Color = System.Drawing.Color.Black
-                .Rows(nbin + 3).Interior.color = System.Drawing.Color.Silver
+                .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+                .Rows(nbin + 3).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Rows(nbin + 3).Font.Bold = False
-                .Rows(nbin + 3).Font.Color = System.Drawing.Color.Gray
+                .Rows(nbin + 3).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                 With .Cells(nbin + 2, NT + 2).Font
                     .Bold = True
                     .Color = RGB(0, 32, 96) 'Color of the wind shear average value
@@ -325,9 +325,9 @@ Partial Module Prep_Sheets
                     .Bold = False
                     .Color = RGB(32, 64, 96) 'Color of the wind shear sdv value
                 End With
-                .Cells(1, NT + 2).Font.Color = System.Drawing.Color.Black
+                .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
                 With .Cells(1, NT + 3).Font
-                    .Color = System.Drawing.Color.Black : .Bold = False
+                    .Color = ColorTranslator.ToOle(System.Drawing.Color.Black) : .Bold = False
                 End With
             End With
             ' Bins below qbin are still written but hidden. They are also outside the average
@@ -340,7 +340,7 @@ Partial Module Prep_Sheets
                     .Value = "Each cell must contain at least" & Str(MinHoursOfData) & " hour" & IIf(MinHoursOfData >= 2, "s", "") & " of data to be displayed"
                 End If
                 With .Font
-                    .Color = System.Drawing.Color.Silver
+                    .Color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                     .Bold = False
                     .Size = 8
                 End With
@@ -361,7 +361,7 @@ Partial Module Prep_Sheets
                     End If
                 End If
                 With .Font
-                    .Color = System.Drawing.Color.Silver
+                    .Color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                     .Bold = False
                     .Size = 8
                 End With
@@ -433,10 +433,10 @@ Partial Module Prep_Sheets
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble 'all borders
                 .Borders.Weight = Excel.XlBorderWeight.xlThick
                 .Borders(12).LineStyle = Excel.XlLineStyle.xlLineStyleNone : .Borders(11).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                .Columns(NT + 1).Interior.color = System.Drawing.Color.Silver
+                .Columns(NT + 1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Columns(NT + 1).Font.Bold = False
                 .Cells(2, NT + 1).Font.Bold = True
-                .Cells(1, NT + 1).Font.Color = System.Drawing.Color.Black
+                .Cells(1, NT + 1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
             End With
 
             'Mean & Max wind speeds per direction
@@ -506,21 +506,21 @@ Partial Module Prep_Sheets
             Next v
             With .Cells(rStart + 1, cStart + NT + 3)
                 .Value = IIf(GR = False, "   (measured)", "   (μετρήσεις)")
-                .Font.Color = System.Drawing.Color.Gray
+                .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                 .Font.Size = 8
             End With
             With .Cells(rStart + 2 * (ni + 1) - 1, cStart + NT + 3)
                 .Value = IIf(GR = False, "   (calculated)", "   (εκτίμηση)")
-                .Font.Color = System.Drawing.Color.Gray
+                .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                 .Font.Size = 8
             End With
 
             .Range(.Cells(rStart, cStart), .Cells(rStart, cStart + NT + 3)).NumberFormat = "0.000"
-            .Cells(rStart, cStart).Interior.Color = System.Drawing.Color.White
+            .Cells(rStart, cStart).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
             .Cells(rStart, cStart).Font.Color = RGB(153, 51, 102)
-            .Cells(rStart, cStart + 1).Interior.Color = System.Drawing.Color.White
+            .Cells(rStart, cStart + 1).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
             .Cells(rStart, cStart + 1).Font.Color = RGB(153, 51, 102)
-            .Cells(rStart, cStart + NT + 2).Interior.Color = System.Drawing.Color.White
+            .Cells(rStart, cStart + NT + 2).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
             .Cells(rStart, cStart + NT + 2).Font.Color = RGB(153, 51, 102)
 
             ' The formatting spans 2*nInstr(1)+2 rows. It matches the rows written above only when
@@ -536,20 +536,20 @@ Partial Module Prep_Sheets
                     .Rows(j + 1).Font.Color = RGB(153, 153, 153)    'LightGray
                 Next
                 For j = 4 To 2 * (nInstr(1) + 1) Step 4
-                    .Rows(j).Interior.color = System.Drawing.Color.Gainsboro
-                    .Rows(j + 1).Interior.color = System.Drawing.Color.Gainsboro
+                    .Rows(j).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
+                    .Rows(j + 1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
                 Next
                 With .Rows(1)  'For all NT directions
                     .HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
                     .Interior.Color = RGB(0, 128, 128)
-                    .Font.Color = System.Drawing.Color.White
+                    .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
                     .Font.Bold = True
                 End With
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble     'all borders
                 .Borders.Weight = Excel.XlBorderWeight.xlThick
                 .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                .Columns(NT + 3).Interior.Color = System.Drawing.Color.Silver
+                .Columns(NT + 3).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Columns(NT + 3).Font.Bold = True
                 .Columns(1).Font.Bold = True
                 .Columns(1).NumberFormat = "General"
@@ -579,7 +579,7 @@ Partial Module Prep_Sheets
                     ' follows the text in either language. Str adds a leading space to positive
                     ' numbers, which is why the literals have no space before the values.
                     tempVar1 = InStr(1, tempChar1, "(", CompareMethod.Text) : tempVar2 = InStr(1, tempChar1, ")", CompareMethod.Text)
-                    .Font.Color = System.Drawing.Color.Olive : .Font.Bold = True
+                    .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Olive) : .Font.Bold = True
                     .Value = tempChar1
                     .Characters(tempVar1, tempVar2 - tempVar1 + 1).Font.Bold = False
                 End With
@@ -625,12 +625,12 @@ Partial Module Prep_Sheets
                 Next v
                 FileClose(4)
                 If EraseFiles = True Then Kill("TurbHigh.txt")
-                .Cells(rStart, cStart).Interior.Color = System.Drawing.Color.White
-                .Cells(rStart, cStart).Font.Color = System.Drawing.Color.Olive
-                .Cells(rStart, cStart + 1).Interior.Color = System.Drawing.Color.White
-                .Cells(rStart, cStart + 1).Font.Color = System.Drawing.Color.Olive
-                .Cells(rStart, cStart + NT + 2).Interior.Color = System.Drawing.Color.White
-                .Cells(rStart, cStart + NT + 2).Font.Color = System.Drawing.Color.Olive
+                .Cells(rStart, cStart).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
+                .Cells(rStart, cStart).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Olive)
+                .Cells(rStart, cStart + 1).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
+                .Cells(rStart, cStart + 1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Olive)
+                .Cells(rStart, cStart + NT + 2).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
+                .Cells(rStart, cStart + NT + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Olive)
                 rng = .Range(.Cells(rStart, cStart), .Cells(rStart + 2 * nn, cStart + NT + 2))
                 With rng
                     .Font.Size = 8
@@ -640,18 +640,18 @@ Partial Module Prep_Sheets
                         .Rows(j + 1).Font.Color = RGB(153, 153, 153)    'LightGray
                     Next
                     For j = 4 To 2 * nn Step 4
-                        .Rows(j).Interior.color = System.Drawing.Color.Gainsboro
-                        .Rows(j + 1).Interior.color = System.Drawing.Color.Gainsboro
+                        .Rows(j).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
+                        .Rows(j + 1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
                     Next
                     With .Rows(1)  'For all NT directions
                         .HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
-                        .Interior.Color = System.Drawing.Color.Olive : .Font.Color = System.Drawing.Color.White : .Font.Bold = True
+                        .Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.Olive) : .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White) : .Font.Bold = True
                     End With
                     .Borders.LineStyle = Excel.XlLineStyle.xlDouble     'all borders
                     .Borders.Weight = Excel.XlBorderWeight.xlThick
                     .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                     .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                    .Columns(NT + 3).Interior.Color = System.Drawing.Color.Silver
+                    .Columns(NT + 3).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                     .Columns(NT + 3).Font.Bold = True
                     .Columns(1).Font.Bold = True
                     .Columns(1).NumberFormat = "General"
@@ -671,12 +671,12 @@ Partial Module Prep_Sheets
                 If zz(60 - 1) = 1 Then
                     With .Cells(rStart + 1, cStart + NT + 3)
                         .Value = IIf(GR = False, "   (measured)", "   (μετρήσεις)")
-                        .Font.Color = System.Drawing.Color.Gray
+                        .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                         .Font.Size = 8
                     End With
                     With .Cells(rStart + 2 * nn - 1, cStart + NT + 3)
                         .Value = IIf(GR = False, "   (calculated)", "   (εκτίμηση)")
-                        .Font.Color = System.Drawing.Color.Gray
+                        .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Gray)
                         .Font.Size = 8
                     End With
                 End If
@@ -690,7 +690,7 @@ Partial Module Prep_Sheets
                     End If
                     .HorizontalAlignment = Excel.XlHAlign.xlHAlignRight
                     With .Font
-                        .Color = System.Drawing.Color.Silver
+                        .Color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                         .Bold = False
                         .Size = 8
                     End With
@@ -703,7 +703,7 @@ Partial Module Prep_Sheets
                         .Value = "The wind speed bin refers to each height"
                     End If
                     With .Font
-                        .Color = System.Drawing.Color.Silver
+                        .Color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                         .Bold = False
                         .Size = 8
                     End With
@@ -750,10 +750,10 @@ Partial Module Prep_Sheets
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble 'all borders
                 .Borders.Weight = Excel.XlBorderWeight.xlThick
                 .Borders(12).LineStyle = Excel.XlLineStyle.xlLineStyleNone : .Borders(11).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                .Columns(NT + 1).Interior.color = System.Drawing.Color.Silver
+                .Columns(NT + 1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Columns(NT + 1).Font.Bold = False
                 .Cells(2, NT + 1).Font.Bold = True
-                .Cells(1, NT + 1).Font.Color = System.Drawing.Color.Black
+                .Cells(1, NT + 1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
             End With
 
             '------------------------------------------
@@ -806,11 +806,11 @@ Partial Module Prep_Sheets
                 Next
             Next
 
-            .Cells(rStart, cStart).Interior.Color = System.Drawing.Color.White
+            .Cells(rStart, cStart).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
             .Cells(rStart, cStart).Font.Color = RGB(153, 51, 102)
-            .Cells(rStart, cStart + 1).Interior.Color = System.Drawing.Color.White
+            .Cells(rStart, cStart + 1).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
             .Cells(rStart, cStart + 1).Font.Color = RGB(153, 51, 102)
-            .Cells(rStart, cStart + NT + 2).Interior.Color = System.Drawing.Color.White
+            .Cells(rStart, cStart + NT + 2).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
             .Cells(rStart, cStart + NT + 2).Font.Color = RGB(153, 51, 102)
             rng = .Range(.Cells(rStart, cStart), .Cells(rStart + 2 * nInstr(1) + 2, cStart + NT + 2))
             With rng
@@ -822,13 +822,13 @@ Partial Module Prep_Sheets
                     .Rows(j + 1).NumberFormat = "0.0"
                 Next
                 For j = 4 To 2 * (nInstr(1) + 1) Step 4
-                    .Rows(j).Interior.color = System.Drawing.Color.Gainsboro
-                    .Rows(j + 1).Interior.color = System.Drawing.Color.Gainsboro
+                    .Rows(j).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
+                    .Rows(j + 1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
                 Next
                 With .Rows(1)
                     .HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
                     .Interior.Color = RGB(153, 51, 102)
-                    .Font.Color = System.Drawing.Color.White
+                    .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
                     .Font.Bold = True
                 End With
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble     'all borders
@@ -836,7 +836,7 @@ Partial Module Prep_Sheets
                 .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
 
-                .Columns(NT + 3).Interior.Color = System.Drawing.Color.Silver
+                .Columns(NT + 3).Interior.Color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Columns(NT + 3).Font.Bold = True
                 .Columns(1).Font.Bold = True
                 .Columns(1).NumberFormat = "General"
@@ -908,23 +908,23 @@ Partial Module Prep_Sheets
                 End With
                 .Rows(1).HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
                 .Rows(1).Font.Bold = True
-                .Rows(1).Font.Color = System.Drawing.Color.White
+                .Rows(1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
                 .Rows(1).Interior.Color = RGB(102, 102, 153)
 
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble 'all borders
                 .Borders.Weight = Excel.XlBorderWeight.xlThick
                 .Borders(12).LineStyle = Excel.XlLineStyle.xlLineStyleNone : .Borders(11).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 For j = qbin + 3 To nbin Step 4
-                    .Rows(j).Interior.color = System.Drawing.Color.Gainsboro
-                    .Rows(j + 1).Interior.color = System.Drawing.Color.Gainsboro
+                    .Rows(j).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
+                    .Rows(j + 1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
                 Next j
-                .Columns(NT + 2).Interior.color = System.Drawing.Color.Silver
+                .Columns(NT + 2).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Columns(NT + 2).Font.Bold = False
-                .Rows(nbin + 2).Interior.color = System.Drawing.Color.Silver
+                .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                 .Rows(nbin + 2).Font.Bold = False
-                .Rows(nbin + 2).Font.Color = System.Drawing.Color.Black
+                .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
                 .Cells(nbin + 2, NT + 2).Font.Bold = True
-                .Cells(1, NT + 2).Font.Color = System.Drawing.Color.Black
+                .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
             End With
             ' Bins below qbin are hidden here too, matching the shear table.
             .Rows(rStart + 1 & ":" & rStart + qbin - 1).EntireRow.Hidden = True
@@ -937,7 +937,7 @@ Partial Module Prep_Sheets
                 End If
                 .HorizontalAlignment = Excel.XlHAlign.xlHAlignRight
                 With .Font
-                    .Color = System.Drawing.Color.Silver
+                    .Color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                     .Bold = False
                     .Size = 8
                 End With
@@ -949,7 +949,7 @@ Partial Module Prep_Sheets
                     .Value = "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height"
                 End If
                 With .Font
-                    .Color = System.Drawing.Color.Silver
+                    .Color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                     .Bold = False
                     .Size = 8
                 End With
@@ -980,7 +980,7 @@ Partial Module Prep_Sheets
             Dim qW As Double = .ChartArea.Width
 
             With .PlotArea
-                .Interior.color = System.Drawing.Color.Gainsboro
+                .Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
                 ' A 5% inset on every side. For example, a chart area 360 high gives a plot top of
                 ' 18 and a plot height of 324.
                 .Top = 0.05 * qH
@@ -994,7 +994,7 @@ Partial Module Prep_Sheets
             With .SeriesCollection(1)
                 .ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                 With .Border
-                    .Color = System.Drawing.Color.Red
+                    .Color = ColorTranslator.ToOle(System.Drawing.Color.Red)
                     .Weight = -4138
                     .LineStyle = Excel.XlLineStyle.xlContinuous
                 End With
@@ -1027,8 +1027,8 @@ Partial Module Prep_Sheets
                 .ChartType = Excel.XlChartType.xlXYScatter
                 .MarkerSize = 7
                 .MarkerStyle = Excel.XlMarkerStyle.xlMarkerStyleCircle
-                .MarkerBackgroundColor = System.Drawing.Color.White
-                .MarkerForegroundColor = System.Drawing.Color.Blue
+                .MarkerBackgroundColor = ColorTranslator.ToOle(System.Drawing.Color.White)
+                .MarkerForegroundColor = ColorTranslator.ToOle(System.Drawing.Color.Blue)
                 .Border.LineStyle = Excel.XlLineStyle.xlLineStyleNone
 
                 For i = 1 To nInstr(1)
@@ -1070,7 +1070,7 @@ Partial Module Prep_Sheets
                     .NumberFormat = "0"
                 End With
                 .HasMajorGridlines = True
-                .MajorGridlines.Border.Color = System.Drawing.Color.White
+                .MajorGridlines.Border.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
                 .HasMinorGridlines = False
             End With
             With .Axes(2)
@@ -1083,7 +1083,7 @@ Partial Module Prep_Sheets
                 With .TickLabels
                     .NumberFormat = "0"
                 End With
-                .HasMajorGridlines = True : .MajorGridlines.Border.Color = System.Drawing.Color.White
+                .HasMajorGridlines = True : .MajorGridlines.Border.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
                 .MajorGridlines.Border.LineStyle = 1
             End With
         End With

@@ -195,7 +195,7 @@ Partial Module Prep_Sheets
                 .Font.Bold = True
             End With
             .Rows(1).HorizontalAlignment = Excel.Constants.xlRight
-            .Rows(1).Font.Bold = True : .Rows(1).Font.Color = System.Drawing.Color.White : .Rows(1).Interior.Color = RGB(0, 128, 128)
+            .Rows(1).Font.Bold = True : .Rows(1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White) : .Rows(1).Interior.Color = RGB(0, 128, 128)
             .Borders.LineStyle = Excel.XlLineStyle.xlDouble : .Borders.Weight = Excel.XlBorderWeight.xlThick
             .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
             .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
@@ -203,17 +203,17 @@ Partial Module Prep_Sheets
             ' every four rows, starting two bins after MOS. With MOS = 6 bins 8–9, 12–13, … are
             ' shaded. i + 1 reaches at most rng row nbin + 1, the last bin row.
             For i = MOS + 3 To nbin Step 4
-                .Rows(i).Interior.color = Drawing.Color.Gainsboro
-                .Rows(i + 1).Interior.color = Drawing.Color.Gainsboro
+                .Rows(i).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
+                .Rows(i + 1).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
             Next i
             ' In rng coordinates column NT + 2 is the all-sector mean column and NT + 3 the sdv
             ' column; rows nbin + 2 and nbin + 3 are the mean and sdv rows.
-            .Columns(NT + 2).Interior.color = Drawing.Color.Silver : .Columns(NT + 2).Font.Bold = True
-            .Columns(NT + 3).Interior.color = Drawing.Color.Silver : .Columns(NT + 3).Font.Bold = False
-            .Rows(nbin + 2).Interior.color = Drawing.Color.Silver : .Rows(nbin + 2).Font.Bold = True : .Rows(nbin + 2).Font.Color = System.Drawing.Color.Black
-            .Rows(nbin + 3).Interior.color = Drawing.Color.Silver : .Rows(nbin + 3).Font.Bold = False : .Rows(nbin + 3).Font.Color = System.Drawing.Color.Black
-            .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = System.Drawing.Color.Black
-            .Cells(nbin + 3, NT + 3).Font.Bold = True : .Cells(1, NT + 3).Font.Color = System.Drawing.Color.Black
+            .Columns(NT + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Columns(NT + 2).Font.Bold = True
+            .Columns(NT + 3).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Columns(NT + 3).Font.Bold = False
+            .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Rows(nbin + 2).Font.Bold = True : .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+            .Rows(nbin + 3).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Rows(nbin + 3).Font.Bold = False : .Rows(nbin + 3).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+            .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+            .Cells(nbin + 3, NT + 3).Font.Bold = True : .Cells(1, NT + 3).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
         End With
         rng = Nothing
 
@@ -225,7 +225,7 @@ Partial Module Prep_Sheets
         ' the gap after "at least"; switching to CStr or ToString would run the words together.
         ws.Cells(k + nbin + 3, j + NT + 2).Value = If(GR = True, "Για την αναγραφή, απαιτούνται δεδομένα τουλάχιστον" & Str(MinHoursOfData) & IIf(MinHoursOfData <= 1, " ώρας", " ωρών") & " ανά κελί", "Each cell must contain at least" & Str(MinHoursOfData) & " hour of data to be displayed")
         With ws.Cells(k + nbin + 3, j + NT + 2).Font
-            .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+            .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
         End With
         ws.Cells(k + nbin + 3, j + NT + 2).HorizontalAlignment = Excel.Constants.xlRight
 
@@ -233,7 +233,7 @@ Partial Module Prep_Sheets
         ' label them with HubHeight instead.
         ws.Cells(k + nbin + 3, j).Value = If(GR = True, "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ.", "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height")
         With ws.Cells(k + nbin + 3, j).Font
-            .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+            .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
         End With
 
         ' The next table starts nbin + 6 rows down. With k = 29 and nbin = 20 the first table's
@@ -338,17 +338,17 @@ Partial Module Prep_Sheets
                 .Font.Bold = True
             End With
             .Rows(1).HorizontalAlignment = Excel.Constants.xlCenter
-            .Rows(1).Font.Bold = True : .Rows(1).Font.Color = System.Drawing.Color.White : .Rows(1).Interior.Color = RGB(0, 128, 128)
+            .Rows(1).Font.Bold = True : .Rows(1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White) : .Rows(1).Interior.Color = RGB(0, 128, 128)
             .Borders.LineStyle = Excel.XlLineStyle.xlDouble : .Borders.Weight = Excel.XlBorderWeight.xlThick
             .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
             .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
             For i = MOS + 3 To nbin Step 4
-                .Rows(i).Interior.color = Drawing.Color.Gainsboro
-                .Rows(i + 1).Interior.color = Drawing.Color.Gainsboro
+                .Rows(i).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
+                .Rows(i + 1).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
             Next i
-            .Columns(NT + 2).Interior.color = Drawing.Color.Silver : .Columns(NT + 2).Font.Bold = False
-            .Rows(nbin + 2).Interior.color = Drawing.Color.Silver : .Rows(nbin + 2).Font.Bold = False : .Rows(nbin + 2).Font.Color = System.Drawing.Color.Black
-            .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = System.Drawing.Color.Black
+            .Columns(NT + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Columns(NT + 2).Font.Bold = False
+            .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Rows(nbin + 2).Font.Bold = False : .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+            .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
         End With
         rng = Nothing
 
@@ -356,19 +356,19 @@ Partial Module Prep_Sheets
 
         ws.Cells(k + nbin + 2, j + NT + 1).Value = If(GR = True, "Για την αναγραφή, απαιτούνται δεδομένα τουλάχιστον" & Str(MinHoursOfData) & IIf(MinHoursOfData <= 1, " ώρας", " ωρών") & " ανά κελί", "Each cell must contain at least" & Str(MinHoursOfData) & " hour of data to be displayed")
         With ws.Cells(k + nbin + 2, j + NT + 1).Font
-            .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+            .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
         End With
         ws.Cells(k + nbin + 2, j + NT + 1).HorizontalAlignment = Excel.Constants.xlRight
 
         ws.Cells(k + nbin + 2, j).Value = If(GR = True, "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ.", "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height")
         With ws.Cells(k + nbin + 2, j).Font
-            .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+            .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
         End With
 
         ' Both branches hold the same English note, so this line reads the same whatever GR is.
         ws.Cells(k + nbin + 3, j).Value = If(GR = True, "IEC61400-1 edition 3: Representative TI = AverageΤΙ + 1.28*σΤΙ (value not exceeded by 90% of the data)", "IEC61400-1 edition 3: Representative TI = AverageΤΙ + 1.28*σΤΙ (value not exceeded by 90% of the data)")
         With ws.Cells(k + nbin + 3, j).Font
-            .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+            .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
         End With
 
 #Region "Create Line chart for a reference height"
@@ -397,7 +397,7 @@ Partial Module Prep_Sheets
             Dim ChH, ChW As Double
             ChH = .ChartArea.Height : ChW = .ChartArea.Width
             With .PlotArea
-                .Interior.color = Drawing.Color.Gainsboro
+                .Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
                 ' The plot area is set to 90 % of the chart area with a 5 % margin at the top and
                 ' left.
                 .Top = 0.05 * ChH
@@ -411,7 +411,7 @@ Partial Module Prep_Sheets
                 .name = "Class A+"
                 .ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                 With .Border
-                    .Color = Drawing.Color.Brown
+                    .Color = ColorTranslator.ToOle(Drawing.Color.Brown)
                     ' -4138 is Excel's xlMedium border weight and LineStyle 1 is xlContinuous.
                     .Weight = -4138
                     .LineStyle = 1
@@ -423,7 +423,7 @@ Partial Module Prep_Sheets
                 .name = "Class A"
                 .ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                 With .Border
-                    .Color = Drawing.Color.Salmon
+                    .Color = ColorTranslator.ToOle(Drawing.Color.Salmon)
                     .Weight = -4138
                     .LineStyle = 1
                 End With
@@ -434,7 +434,7 @@ Partial Module Prep_Sheets
                 .name = "Class B"
                 .ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                 With .Border
-                    .Color = Drawing.Color.DodgerBlue
+                    .Color = ColorTranslator.ToOle(Drawing.Color.DodgerBlue)
                     .Weight = -4138
                     .LineStyle = 1
                 End With
@@ -445,7 +445,7 @@ Partial Module Prep_Sheets
                 .name = "Class C"
                 .ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                 With .Border
-                    .Color = Drawing.Color.ForestGreen
+                    .Color = ColorTranslator.ToOle(Drawing.Color.ForestGreen)
                     .Weight = -4138
                     .LineStyle = 1
                 End With
@@ -457,8 +457,8 @@ Partial Module Prep_Sheets
                 .ChartType = Excel.XlChartType.xlXYScatter
                 .MarkerSize = 7
                 .MarkerStyle = Excel.XlMarkerStyle.xlMarkerStyleCircle
-                .MarkerBackgroundColor = System.Drawing.Color.White
-                .MarkerForegroundColor = System.Drawing.Color.Blue
+                .MarkerBackgroundColor = ColorTranslator.ToOle(System.Drawing.Color.White)
+                .MarkerForegroundColor = ColorTranslator.ToOle(System.Drawing.Color.Blue)
                 ' -4142 is Excel's xlNone, so the data series shows markers with no connecting
                 ' line.
                 .Border.LineStyle = -4142
@@ -486,7 +486,7 @@ Partial Module Prep_Sheets
                 End With
                 .HasMajorGridlines = True
                 With .MajorGridlines.Border
-                    .Color = Drawing.Color.White
+                    .Color = ColorTranslator.ToOle(Drawing.Color.White)
                 End With
                 .HasMinorGridlines = False
             End With
@@ -505,7 +505,7 @@ Partial Module Prep_Sheets
                 End With
                 .HasMajorGridlines = True
                 With .MajorGridlines.Border
-                    .Color = Drawing.Color.White
+                    .Color = ColorTranslator.ToOle(Drawing.Color.White)
                     .LineStyle = 1
                 End With
             End With
@@ -514,7 +514,7 @@ Partial Module Prep_Sheets
                 .Position = Excel.XlLegendPosition.xlLegendPositionCorner
                 .height = 62
                 .Font.Size = 10
-                .Interior.color = Drawing.Color.WhiteSmoke
+                .Interior.color = ColorTranslator.ToOle(Drawing.Color.WhiteSmoke)
             End With
         End With
 #End Region
@@ -579,17 +579,17 @@ Partial Module Prep_Sheets
                 .Font.Bold = True
             End With
             .Rows(1).HorizontalAlignment = Excel.Constants.xlCenter
-            .Rows(1).Font.Bold = True : .Rows(1).Font.Color = System.Drawing.Color.White : .Rows(1).Interior.Color = RGB(0, 128, 128)
+            .Rows(1).Font.Bold = True : .Rows(1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White) : .Rows(1).Interior.Color = RGB(0, 128, 128)
             .Borders.LineStyle = Excel.XlLineStyle.xlDouble : .Borders.Weight = Excel.XlBorderWeight.xlThick
             .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
             .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
             For i = MOS + 3 To nbin Step 4
-                .Rows(i).Interior.color = Drawing.Color.Gainsboro
-                .Rows(i + 1).Interior.color = Drawing.Color.Gainsboro
+                .Rows(i).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
+                .Rows(i + 1).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
             Next i
-            .Columns(NT + 2).Interior.color = Drawing.Color.Silver : .Columns(NT + 2).Font.Bold = False
-            .Rows(nbin + 2).Interior.color = Drawing.Color.Silver : .Rows(nbin + 2).Font.Bold = False : .Rows(nbin + 2).Font.Color = System.Drawing.Color.Black
-            .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = System.Drawing.Color.Black
+            .Columns(NT + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Columns(NT + 2).Font.Bold = False
+            .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Rows(nbin + 2).Font.Bold = False : .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+            .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
         End With
         rng = Nothing
 
@@ -597,18 +597,18 @@ Partial Module Prep_Sheets
 
         ws.Cells(k + nbin + 2, j + NT + 1).Value = If(GR = True, "Για την αναγραφή, απαιτούνται δεδομένα τουλάχιστον" & Str(MinHoursOfData) & IIf(MinHoursOfData <= 1, " ώρας", " ωρών") & " ανά κελί", "Each cell must contain at least" & Str(MinHoursOfData) & " hour of data to be displayed")
         With ws.Cells(k + nbin + 2, j + NT + 1).Font
-            .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+            .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
         End With
         ws.Cells(k + nbin + 2, j + NT + 1).HorizontalAlignment = Excel.Constants.xlRight
 
         ws.Cells(k + nbin + 2, j).Value = If(GR = True, "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ.", "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height")
         With ws.Cells(k + nbin + 2, j).Font
-            .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+            .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
         End With
 
         ws.Cells(k + nbin + 3, j).Value = If(GR = True, "IEC61400-1 edition 2: Characteristic TI = AverageΤΙ + 1.00*σΤΙ (value not exceeded by 84% of the data)", "IEC61400-1 edition 2: Characteristic TI = AverageΤΙ + 1.00*σΤΙ (value not exceeded by 84% of the data)")
         With ws.Cells(k + nbin + 3, j).Font
-            .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+            .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
         End With
 
         ' When zz(59) is 1, the same three-block reading and layout are repeated for hub height.
@@ -655,7 +655,7 @@ Partial Module Prep_Sheets
             MOS = i
 
             ws.Cells(k - 1, j).Value = If(GR = True, "Μέση Ένταση τύρβης [%] στα" & Str(HubHeight) & "μ ανά διεύθυνση και ταχύτητα ανέμου", "Average Turbulence Intensity [%] at" & Str(HubHeight) & "m vs wind speed & direction")
-            ws.Cells(k - 1, j).Font.Color = Drawing.Color.OliveDrab
+            ws.Cells(k - 1, j).Font.Color = ColorTranslator.ToOle(Drawing.Color.OliveDrab)
             ws.Cells(k - 1, j).Font.Bold = True
             ws.Cells(k - 1, j).Font.Size = 11
             ws.Rows(k - 1).RowHeight = 20
@@ -713,24 +713,24 @@ Partial Module Prep_Sheets
                     .Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
                     .Borders(Excel.XlBordersIndex.xlEdgeRight).Weight = Excel.XlBorderWeight.xlThin
                     .HorizontalAlignment = Excel.Constants.xlRight
-                    .Font.Color = Drawing.Color.OliveDrab
+                    .Font.Color = ColorTranslator.ToOle(Drawing.Color.OliveDrab)
                     .Font.Bold = True
                 End With
                 .Rows(1).HorizontalAlignment = Excel.Constants.xlCenter
-                .Rows(1).Font.Bold = True : .Rows(1).Font.Color = System.Drawing.Color.White : .Rows(1).Interior.Color = Drawing.Color.OliveDrab
+                .Rows(1).Font.Bold = True : .Rows(1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White) : .Rows(1).Interior.Color = ColorTranslator.ToOle(Drawing.Color.OliveDrab)
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble : .Borders.Weight = Excel.XlBorderWeight.xlThick
                 .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 For i = MOS + 3 To nbin Step 4
-                    .Rows(i).Interior.color = Drawing.Color.Gainsboro
-                    .Rows(i + 1).Interior.color = Drawing.Color.Gainsboro
+                    .Rows(i).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
+                    .Rows(i + 1).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
                 Next i
-                .Columns(NT + 2).Interior.color = Drawing.Color.Silver : .Columns(NT + 2).Font.Bold = True
-                .Columns(NT + 3).Interior.color = Drawing.Color.Silver : .Columns(NT + 3).Font.Bold = False
-                .Rows(nbin + 2).Interior.color = Drawing.Color.Silver : .Rows(nbin + 2).Font.Bold = True : .Rows(nbin + 2).Font.Color = System.Drawing.Color.Black
-                .Rows(nbin + 3).Interior.color = Drawing.Color.Silver : .Rows(nbin + 3).Font.Bold = False : .Rows(nbin + 3).Font.Color = System.Drawing.Color.Black
-                .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = System.Drawing.Color.Black
-                .Cells(nbin + 3, NT + 3).Font.Bold = True : .Cells(1, NT + 3).Font.Color = System.Drawing.Color.Black
+                .Columns(NT + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Columns(NT + 2).Font.Bold = True
+                .Columns(NT + 3).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Columns(NT + 3).Font.Bold = False
+                .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Rows(nbin + 2).Font.Bold = True : .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+                .Rows(nbin + 3).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Rows(nbin + 3).Font.Bold = False : .Rows(nbin + 3).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+                .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+                .Cells(nbin + 3, NT + 3).Font.Bold = True : .Cells(1, NT + 3).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
             End With
             rng = Nothing
 
@@ -738,13 +738,13 @@ Partial Module Prep_Sheets
 
             ws.Cells(k + nbin + 3, j + NT + 2).Value = If(GR = True, "Για την αναγραφή, απαιτούνται δεδομένα τουλάχιστον" & Str(MinHoursOfData) & IIf(MinHoursOfData <= 1, " ώρας", " ωρών") & " ανά κελί", "Each cell must contain at least" & Str(MinHoursOfData) & " hour of data to be displayed")
             With ws.Cells(k + nbin + 3, j + NT + 2).Font
-                .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+                .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
             End With
             ws.Cells(k + nbin + 3, j + NT + 2).HorizontalAlignment = Excel.Constants.xlRight
 
             ws.Cells(k + nbin + 3, j).Value = If(GR = True, "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(HubHeight) & "μ.", "Wind speed bins refer to" & Str(HubHeight) & "m height")
             With ws.Cells(k + nbin + 3, j).Font
-                .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+                .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
             End With
 
             j = 1 : k = k + nbin + 6
@@ -755,7 +755,7 @@ Partial Module Prep_Sheets
             MOS = i
 
             ws.Cells(k - 1, j).Value = If(GR = True, "Αντιπροσωπευτική Ένταση τύρβης [%] στα" & Str(HubHeight) & "μ ανά διεύθυνση και ταχύτητα ανέμου", "Representative Turbulence Intensity [%] at" & Str(HubHeight) & "m vs wind speed & direction")
-            ws.Cells(k - 1, j).Font.Color = Drawing.Color.OliveDrab
+            ws.Cells(k - 1, j).Font.Color = ColorTranslator.ToOle(Drawing.Color.OliveDrab)
             ws.Cells(k - 1, j).Font.Bold = True
             ws.Cells(k - 1, j).Font.Size = 11
             ws.Rows(k - 1).RowHeight = 20
@@ -829,21 +829,21 @@ Partial Module Prep_Sheets
                     .Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
                     .Borders(Excel.XlBordersIndex.xlEdgeRight).Weight = Excel.XlBorderWeight.xlThin
                     .HorizontalAlignment = Excel.Constants.xlRight
-                    .Font.Color = Drawing.Color.OliveDrab
+                    .Font.Color = ColorTranslator.ToOle(Drawing.Color.OliveDrab)
                     .Font.Bold = True
                 End With
                 .Rows(1).HorizontalAlignment = Excel.Constants.xlCenter
-                .Rows(1).Font.Bold = True : .Rows(1).Font.Color = System.Drawing.Color.White : .Rows(1).Interior.Color = Drawing.Color.OliveDrab
+                .Rows(1).Font.Bold = True : .Rows(1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White) : .Rows(1).Interior.Color = ColorTranslator.ToOle(Drawing.Color.OliveDrab)
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble : .Borders.Weight = Excel.XlBorderWeight.xlThick
                 .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 For i = MOS + 3 To nbin Step 4
-                    .Rows(i).Interior.color = Drawing.Color.Gainsboro
-                    .Rows(i + 1).Interior.color = Drawing.Color.Gainsboro
+                    .Rows(i).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
+                    .Rows(i + 1).Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
                 Next i
-                .Columns(NT + 2).Interior.color = Drawing.Color.Silver : .Columns(NT + 2).Font.Bold = True
-                .Rows(nbin + 2).Interior.color = Drawing.Color.Silver : .Rows(nbin + 2).Font.Bold = True : .Rows(nbin + 2).Font.Color = System.Drawing.Color.Black
-                .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = System.Drawing.Color.Black
+                .Columns(NT + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Columns(NT + 2).Font.Bold = True
+                .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Rows(nbin + 2).Font.Bold = True : .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
+                .Cells(nbin + 2, NT + 2).Font.Bold = True : .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
             End With
             rng = Nothing
 
@@ -851,18 +851,18 @@ Partial Module Prep_Sheets
 
             ws.Cells(k + nbin + 2, j + NT + 1).Value = If(GR = True, "Για την αναγραφή, απαιτούνται δεδομένα τουλάχιστον" & Str(MinHoursOfData) & IIf(MinHoursOfData <= 1, " ώρας", " ωρών") & " ανά κελί", "Each cell must contain at least" & Str(MinHoursOfData) & " hour of data to be displayed")
             With ws.Cells(k + nbin + 2, j + NT + 1).Font
-                .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+                .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
             End With
             ws.Cells(k + nbin + 2, j + NT + 1).HorizontalAlignment = Excel.Constants.xlRight
 
             ws.Cells(k + nbin + 2, j).Value = If(GR = True, "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(HubHeight) & "μ.", "Wind speed bins refer to" & Str(HubHeight) & "m height")
             With ws.Cells(k + nbin + 2, j).Font
-                .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+                .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
             End With
 
             ws.Cells(k + nbin + 3, j).Value = If(GR = True, "IEC61400-1 edition 3: Representative TI = AverageΤΙ + 1.28*σΤΙ (value not exceeded by 90% of the data)", "IEC61400-1 edition 3: Representative TI = AverageΤΙ + 1.28*σΤΙ (value not exceeded by 90% of the data)")
             With ws.Cells(k + nbin + 3, j).Font
-                .Color = Drawing.Color.Silver : .Bold = False : .Size = 8
+                .Color = ColorTranslator.ToOle(Drawing.Color.Silver) : .Bold = False : .Size = 8
             End With
 
 #Region "Create Line chart for the Hub height"
@@ -888,7 +888,7 @@ Partial Module Prep_Sheets
                 Dim ChH, ChW As Double
                 ChH = .ChartArea.Height : ChW = .ChartArea.Width
                 With .PlotArea
-                    .Interior.color = Drawing.Color.Gainsboro
+                    .Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
                     .Top = 0.05 * ChH
                     .Left = 0.05 * ChW
                     .Width = 0.9 * ChW
@@ -899,7 +899,7 @@ Partial Module Prep_Sheets
                     .name = "Class A+"
                     .ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                     With .Border
-                        .Color = Drawing.Color.Brown
+                        .Color = ColorTranslator.ToOle(Drawing.Color.Brown)
                         .Weight = -4138
                         .LineStyle = 1
                     End With
@@ -910,7 +910,7 @@ Partial Module Prep_Sheets
                     .name = "Class A"
                     .ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                     With .Border
-                        .Color = Drawing.Color.Salmon
+                        .Color = ColorTranslator.ToOle(Drawing.Color.Salmon)
                         .Weight = -4138
                         .LineStyle = 1
                     End With
@@ -921,7 +921,7 @@ Partial Module Prep_Sheets
                     .name = "Class B"
                     .ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                     With .Border
-                        .Color = Drawing.Color.DodgerBlue
+                        .Color = ColorTranslator.ToOle(Drawing.Color.DodgerBlue)
                         .Weight = -4138
                         .LineStyle = 1
                     End With
@@ -932,7 +932,7 @@ Partial Module Prep_Sheets
                     .name = "Class C"
                     .ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                     With .Border
-                        .Color = Drawing.Color.ForestGreen
+                        .Color = ColorTranslator.ToOle(Drawing.Color.ForestGreen)
                         .Weight = -4138
                         .LineStyle = 1
                     End With
@@ -944,8 +944,8 @@ Partial Module Prep_Sheets
                     .ChartType = Excel.XlChartType.xlXYScatter
                     .MarkerSize = 7
                     .MarkerStyle = Excel.XlMarkerStyle.xlMarkerStyleCircle
-                    .MarkerBackgroundColor = System.Drawing.Color.White
-                    .MarkerForegroundColor = System.Drawing.Color.Blue
+                    .MarkerBackgroundColor = ColorTranslator.ToOle(System.Drawing.Color.White)
+                    .MarkerForegroundColor = ColorTranslator.ToOle(System.Drawing.Color.Blue)
                     .Border.LineStyle = -4142
                     .Values = "TI!" & NR(k + 1, j + NT + 1, k + nbin, j + NT + 1)
                     .XValues = "TI!" & NR(s4 + 1, s5, s4 + nbin, s5)
@@ -966,7 +966,7 @@ Partial Module Prep_Sheets
                     End With
                     .HasMajorGridlines = True
                     With .MajorGridlines.Border
-                        .Color = Drawing.Color.White
+                        .Color = ColorTranslator.ToOle(Drawing.Color.White)
                     End With
                     .HasMinorGridlines = False
                 End With
@@ -985,7 +985,7 @@ Partial Module Prep_Sheets
                     End With
                     .HasMajorGridlines = True
                     With .MajorGridlines.Border
-                        .Color = Drawing.Color.White
+                        .Color = ColorTranslator.ToOle(Drawing.Color.White)
                         .LineStyle = 1
                     End With
                 End With
@@ -994,7 +994,7 @@ Partial Module Prep_Sheets
                     .Position = Excel.XlLegendPosition.xlLegendPositionCorner
                     .height = 62
                     .Font.Size = 10
-                    .Interior.color = Drawing.Color.WhiteSmoke
+                    .Interior.color = ColorTranslator.ToOle(Drawing.Color.WhiteSmoke)
                 End With
             End With
 #End Region

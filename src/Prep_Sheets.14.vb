@@ -112,7 +112,7 @@ Partial Module Prep_Sheets
                 Else
                     .Value = "Flow Inclination [deg] vs wind speed & direction"
                 End If
-                .Font.Color = Color.SteelBlue
+                .Font.Color = ColorTranslator.ToOle(Color.SteelBlue)
                 .Font.Bold = True
                 .Font.Size = 11
             End With
@@ -236,14 +236,14 @@ Partial Module Prep_Sheets
                     Excel.XlBorderWeight.xlThin
                     .HorizontalAlignment =
                     Excel.Constants.xlRight
-                    .Font.Color = Color.SteelBlue
+                    .Font.Color = ColorTranslator.ToOle(Color.SteelBlue)
                     .Font.Bold = True
                 End With
                 .Rows(1).HorizontalAlignment =
                 Excel.Constants.xlRight
                 .Rows(1).Font.Bold = True
-                .Rows(1).Font.Color = Color.SteelBlue
-                .Rows(1).Interior.Color = Color.LightGray
+                .Rows(1).Font.Color = ColorTranslator.ToOle(Color.SteelBlue)
+                .Rows(1).Interior.Color = ColorTranslator.ToOle(Color.LightGray)
 
                 .Borders.LineStyle =
                 Excel.XlLineStyle.xlDouble
@@ -256,24 +256,24 @@ Partial Module Prep_Sheets
 
                 ' This bands two shaded rows in every four, counted from the first visible bins.
                 For Bin = Point2 + 3 To nbin Step 4
-                    .Rows(Bin).Interior.color = Color.WhiteSmoke
-                    .Rows(Bin + 1).Interior.color = Color.WhiteSmoke
+                    .Rows(Bin).Interior.color = ColorTranslator.ToOle(Color.WhiteSmoke)
+                    .Rows(Bin + 1).Interior.color = ColorTranslator.ToOle(Color.WhiteSmoke)
                 Next Bin
                 .Columns(NT + 2).interior.color =
-                Color.LightGray
+                ColorTranslator.ToOle(Color.LightGray)
                 .Columns(NT + 2).Font.Bold = True
-                .Columns(NT + 3).Interior.color = Color.LightGray
+                .Columns(NT + 3).Interior.color = ColorTranslator.ToOle(Color.LightGray)
                 .Columns(NT + 3).Font.Bold = False
-                .Rows(nbin + 2).Interior.color = Color.LightGray
+                .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(Color.LightGray)
                 .Rows(nbin + 2).Font.Bold = True
-                .Rows(nbin + 2).Font.Color = Color.Black
-                .Rows(nbin + 3).Interior.color = Color.LightGray
+                .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
+                .Rows(nbin + 3).Interior.color = ColorTranslator.ToOle(Color.LightGray)
                 .Rows(nbin + 3).Font.Bold = False
-                .Rows(nbin + 3).Font.Color = Color.Black
+                .Rows(nbin + 3).Font.Color = ColorTranslator.ToOle(Color.Black)
                 .Cells(nbin + 2, NT + 2).Font.Bold = True
-                .Cells(1, NT + 2).Font.Color = Color.Black
+                .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                 .Cells(nbin + 3, NT + 3).Font.Bold = True
-                .Cells(1, NT + 3).Font.Color = Color.Black
+                .Cells(1, NT + 3).Font.Color = ColorTranslator.ToOle(Color.Black)
             End With
             rng = Nothing
             ' Rows for bins below Utop1 (bins 1 to Point2-1) are hidden. Their values stay in the
@@ -290,7 +290,7 @@ Partial Module Prep_Sheets
                     & Str(MinHoursOfData) & " hour of data to be displayed"
                 End If
                 With .Font
-                    .Color = Color.Silver
+                    .Color = ColorTranslator.ToOle(Color.Silver)
                     .Bold = False
                     .Size = 8
                 End With
@@ -305,7 +305,7 @@ Partial Module Prep_Sheets
                     .Value = "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height"
                 End If
                 With .Font
-                    .Color = Color.Silver
+                    .Color = ColorTranslator.ToOle(Color.Silver)
                     .Bold = False
                     .Size = 8
                 End With

@@ -108,9 +108,9 @@ Partial Module Prep_Sheets
                     ' This shades three rows in every six, so days 4-6, 10-12 and so on up to
                     ' 28-30 are banded.
                     For n = 6 To 30 Step 6
-                        .Rows(n).Interior.color = Gainsboro
-                        .Rows(n + 1).Interior.color = Gainsboro
-                        .Rows(n + 2).Interior.color = Gainsboro
+                        .Rows(n).Interior.color = ColorTranslator.ToOle(Gainsboro)
+                        .Rows(n + 1).Interior.color = ColorTranslator.ToOle(Gainsboro)
+                        .Rows(n + 2).Interior.color = ColorTranslator.ToOle(Gainsboro)
                     Next n
                     With .Columns(1)
                         .Font.ColorIndex = 2
@@ -150,13 +150,13 @@ Partial Module Prep_Sheets
                     End With
                     With .Cells(1, 1)
                         .Interior.ColorIndex = Excel.XlColorIndex.xlColorIndexAutomatic
-                        .Font.Color = Black
+                        .Font.Color = ColorTranslator.ToOle(Black)
                         .Font.Bold = True
                     End With
                     ' This is the cell that holds the mean speed and completeness text from
                     ' mv(0,5).
                     With .Cells(1, 6).Font
-                        .ColorIndex = Black
+                        .ColorIndex = 1
                         .Bold = False
                         .Size = 10
                     End With

@@ -117,9 +117,9 @@ Partial Module Prep_Sheets
                     ' Shades block rows 6-8, 12-14 up to 30-32, which are days 4-6, 10-12 and so
                     ' on, to group days in threes.
                     For i = 6 To 30 Step 6
-                        .Rows(i).Interior.color = Color.Gainsboro
-                        .Rows(i + 1).Interior.color = Color.Gainsboro
-                        .Rows(i + 2).Interior.color = Color.Gainsboro
+                        .Rows(i).Interior.color = ColorTranslator.ToOle(Color.Gainsboro)
+                        .Rows(i + 1).Interior.color = ColorTranslator.ToOle(Color.Gainsboro)
+                        .Rows(i + 2).Interior.color = ColorTranslator.ToOle(Color.Gainsboro)
                     Next i
 
                     ' Label column and header row are set back to General after the block-wide "0"
@@ -127,9 +127,9 @@ Partial Module Prep_Sheets
                     .Columns(1).Font.ColorIndex = 2
                     .Columns(1).NumberFormat = "General"
                     .Columns(1).Font.Bold = True
-                    .Columns(1).Interior.color = Color.Teal
+                    .Columns(1).Interior.color = ColorTranslator.ToOle(Color.Teal)
 
-                    .Columns(26).Interior.color = Color.Silver
+                    .Columns(26).Interior.color = ColorTranslator.ToOle(Color.Silver)
                     .Columns(26).ColumnWidth = 3.4
 
                     .Rows(1).RowHeight = 17
@@ -161,12 +161,12 @@ Partial Module Prep_Sheets
 
                     With .Cells(1, 1)
                         .Interior.ColorIndex = Excel.XlColorIndex.xlColorIndexAutomatic
-                        .Font.Color = Color.Black
+                        .Font.Color = ColorTranslator.ToOle(Color.Black)
                         .Font.Bold = True
                     End With
 
                     With .Cells(1, 6).Font
-                        .ColorIndex = Color.Black
+                        .ColorIndex = 1
                         .Bold = False
                         .Size = 10
                     End With

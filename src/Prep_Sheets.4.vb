@@ -140,9 +140,9 @@ Partial Module Prep_Sheets
                         ' Range row n holds day n-2, so this shades days 4-6, 10-12, 16-18, 22-24
                         ' and 28-30.
                         For rrow As Int32 = 6 To 30 Step 6
-                            .Rows(rrow).Interior.color = Color.Gainsboro
-                            .Rows(rrow + 1).Interior.color = Color.Gainsboro
-                            .Rows(rrow + 2).Interior.color = Color.Gainsboro
+                            .Rows(rrow).Interior.color = ColorTranslator.ToOle(Color.Gainsboro)
+                            .Rows(rrow + 1).Interior.color = ColorTranslator.ToOle(Color.Gainsboro)
+                            .Rows(rrow + 2).Interior.color = ColorTranslator.ToOle(Color.Gainsboro)
                         Next rrow
 
                         ' Set fonts
@@ -152,9 +152,9 @@ Partial Module Prep_Sheets
                         .Columns(1).NumberFormat = "General"
                         .Columns(1).Font.Bold = True
 
-                        .Columns(1).Interior.color = Color.Teal
+                        .Columns(1).Interior.color = ColorTranslator.ToOle(Color.Teal)
 
-                        .Columns(26).Interior.color = Color.Silver
+                        .Columns(26).Interior.color = ColorTranslator.ToOle(Color.Silver)
 
                         .Columns(26).ColumnWidth = 3.4
 
@@ -188,12 +188,12 @@ Partial Module Prep_Sheets
 
                         With .Cells(1, 1)
                             .Interior.ColorIndex = Excel.XlColorIndex.xlColorIndexAutomatic
-                            .Font.ColorIndex = Drawing.Color.Black
+                            .Font.ColorIndex = 1
                             .Font.Bold = True
                         End With
 
                         With .Cells(1, 6).Font
-                            .ColorIndex = Drawing.Color.Black
+                            .ColorIndex = 1
                             .Bold = False
                             .Size = 10
                         End With

@@ -138,19 +138,19 @@ Partial Module Prep_Sheets
 					' This shades range rows 6-8, 12-14 and so on up to 30-32, which are days 4-6,
 					' 10-12, ... 28-30.
 					For ij = 6 To 30 Step 6
-						.Rows(ij).Interior.color = Gainsboro
-						.Rows(ij + 1).Interior.color = Gainsboro
-						.Rows(ij + 2).Interior.color = Gainsboro
+						.Rows(ij).Interior.color = ColorTranslator.ToOle(Gainsboro)
+						.Rows(ij + 1).Interior.color = ColorTranslator.ToOle(Gainsboro)
+						.Rows(ij + 2).Interior.color = ColorTranslator.ToOle(Gainsboro)
 					Next ij
 
 					'Hours 
 					.Columns(1).Font.ColorIndex = 2
 					.Columns(1).NumberFormat = "General"
 					.Columns(1).Font.Bold = True
-					.Columns(1).Interior.color = System.Drawing.Color.Teal
+					.Columns(1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Teal)
 
 					'Mean
-					.Columns(26).Interior.color = Silver
+					.Columns(26).Interior.color = ColorTranslator.ToOle(Silver)
 					.Columns(26).ColumnWidth = 3.4
 
 					'Dates
@@ -185,13 +185,13 @@ Partial Module Prep_Sheets
 					'Colors for first row
 					With .Cells(1, 1)
 						.Interior.ColorIndex = Excel.XlColorIndex.xlColorIndexAutomatic
-						.Font.ColorIndex = Black
+						.Font.ColorIndex = 1
 						.Font.Bold = True
 					End With
 					' header(0,5) lands in this cell, so the monthly summary gets its own smaller
 					' font.
 					With .Cells(1, 6).Font
-						.ColorIndex = Black
+						.ColorIndex = 1
 						.Bold = False
 						.Size = 10
 					End With

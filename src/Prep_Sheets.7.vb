@@ -49,7 +49,7 @@ Partial Module Prep_Sheets
       .Value = TitleText
       With .Font
         .Bold = True
-        .Color = Drawing.Color.Blue
+        .Color = ColorTranslator.ToOle(Drawing.Color.Blue)
         .Name = "Arial"
         .Size = 12
       End With
@@ -68,7 +68,7 @@ Partial Module Prep_Sheets
       Dim ChartHeight As Double = .ChartArea.Height, ChartWidth As Double = .ChartArea.Width
       With .PlotArea
         'Ορίζω το χρώμα φόντου για την περιοχή υπαγραφής του διαγράμματος
-        .Interior.color = Drawing.Color.Gainsboro
+        .Interior.color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
         .Top = Top + 10 : .Left = Left + 10
         .Width = ChartWidth
         .Height = 0.9 * ChartHeight
@@ -107,10 +107,10 @@ Partial Module Prep_Sheets
         End With
         'Διαμόρφωση υποδιαιρέσεων του άξονα χ
         .HasMajorGridlines = True
-        .MajorGridlines.Border.Color = Drawing.Color.White
+        .MajorGridlines.Border.Color = ColorTranslator.ToOle(Drawing.Color.White)
         .MajorGridlines.Border.LineStyle = Excel.XlLineStyle.xlContinuous
         .HasMinorGridlines = True
-        .MinorGridlines.Border.Color = Drawing.Color.White
+        .MinorGridlines.Border.Color = ColorTranslator.ToOle(Drawing.Color.White)
         .MinorGridlines.Border.LineStyle = Excel.XlLineStyle.xlContinuous
       End With
       'Διαμόρφωση τίτλων των αξόνων
@@ -138,7 +138,7 @@ Partial Module Prep_Sheets
         End With
         'Διαμόρφωση υποδιαιρέσεων του άξονα y
         .HasMajorGridlines = True
-        .MajorGridlines.Border.Color = Drawing.Color.White
+        .MajorGridlines.Border.Color = ColorTranslator.ToOle(Drawing.Color.White)
         .MajorGridlines.Border.LineStyle = Excel.XlLineStyle.xlContinuous
       End With
       'Ορίσμός ιδιοτήτων SERIES στο Διάγραμμα

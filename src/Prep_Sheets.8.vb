@@ -46,7 +46,7 @@ Partial Module Prep_Sheets
             .Value = IIf(GR, "Μέση διεύθυνση ανέμου ανά ώρα και ανά ημέρα", "Mean wind direction per hour and per day")
             With .Font
                 .Bold = True
-                .Color = Drawing.Color.Blue
+                .Color = ColorTranslator.ToOle(Drawing.Color.Blue)
                 .Name = "Arial"
                 .Size = 12
             End With
@@ -73,7 +73,7 @@ Partial Module Prep_Sheets
         'resize and reposition plot area
         With zo(1, 0).Chart
             With .PlotArea.Interior
-                .color = Drawing.Color.Gainsboro
+                .color = ColorTranslator.ToOle(Drawing.Color.Gainsboro)
             End With
 
             With .PlotArea
@@ -125,13 +125,13 @@ Partial Module Prep_Sheets
 
             .HasMajorGridlines = True
             With .MajorGridlines.Border
-                .Color = Drawing.Color.White
+                .Color = ColorTranslator.ToOle(Drawing.Color.White)
                 .LineStyle = Excel.XlLineStyle.xlContinuous
             End With
 
             .HasMinorGridlines = True
             With .MinorGridlines.Border
-                .Color = Drawing.Color.White
+                .Color = ColorTranslator.ToOle(Drawing.Color.White)
                 .LineStyle = Excel.XlLineStyle.xlContinuous
             End With
         End With 'category axis
@@ -164,7 +164,7 @@ Partial Module Prep_Sheets
 
             .HasMajorGridlines = True
             With .MajorGridlines.Border
-                .Color = Drawing.Color.White
+                .Color = ColorTranslator.ToOle(Drawing.Color.White)
                 .LineStyle = Excel.XlLineStyle.xlContinuous
             End With
 
@@ -187,7 +187,7 @@ Partial Module Prep_Sheets
             .Name = "5<U<10m/s"
             .MarkerSize = 3
             .MarkerStyle = Excel.XlMarkerStyle.xlMarkerStyleCircle
-            .MarkerBackgroundColor = Drawing.Color.White
+            .MarkerBackgroundColor = ColorTranslator.ToOle(Drawing.Color.White)
             .MarkerForegroundColorIndex = 9
             With .Border
                 .LineStyle = Excel.XlLineStyle.xlLineStyleNone

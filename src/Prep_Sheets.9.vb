@@ -81,7 +81,7 @@ Partial Module Prep_Sheets
 			Dim lT As Double = .ChartArea.Height
 			Dim wT As Double = .ChartArea.Width
 			With .PlotArea
-				.Interior.color = System.Drawing.Color.Gainsboro
+				.Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
 				' rng1 and rng2 are zero here, so the plot area sits 10 points in from the
 				' top-left corner.
 				.Top = rng1 + 10
@@ -157,7 +157,7 @@ Partial Module Prep_Sheets
 					End With
 				End With
 				.HasMajorGridlines = True
-				.MajorGridlines.Border.Color = System.Drawing.Color.White
+				.MajorGridlines.Border.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
 				.MajorGridlines.Border.LineStyle = Excel.XlLineStyle.xlContinuous
 			End With
 		End With

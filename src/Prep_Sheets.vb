@@ -122,9 +122,9 @@ Partial Module Prep_Sheets
                     ' Shades three-row bands at range rows 6-8, 12-14 … 30-32, which are days 4-6,
                     ' 10-12 … 28-30; day 31 is never shaded.
                     For ih = 6 To 30 Step 6
-                        .Rows(ih).Interior.color = System.Drawing.Color.Gainsboro
-                        .Rows(ih + 1).Interior.color = System.Drawing.Color.Gainsboro
-                        .Rows(ih + 2).Interior.color = System.Drawing.Color.Gainsboro
+                        .Rows(ih).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
+                        .Rows(ih + 1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
+                        .Rows(ih + 2).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
                     Next ih
 
                     ' Format the leftmost section of the output...
@@ -137,9 +137,9 @@ Partial Module Prep_Sheets
                     With .Columns(1).Font
                         .Bold = True
                     End With
-                    .Columns(1).Interior.color = System.Drawing.Color.Teal
+                    .Columns(1).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Teal)
 
-                    .Columns(26).Interior.color = System.Drawing.Color.Silver
+                    .Columns(26).Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Silver)
                     .Columns(26).ColumnWidth = 3.4
 
                     ' Format the top section of the output
@@ -177,13 +177,13 @@ Partial Module Prep_Sheets
                     ' column 1.
                     With .Cells(1, 1)
                         .Interior.ColorIndex = Excel.XlColorIndex.xlColorIndexAutomatic
-                        .Font.Color = System.Drawing.Color.Black
+                        .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
                         .Font.Bold = True
                     End With
 
                     ' This cell holds the mean speed and completeness line.
                     With .Cells(1, 6).Font
-                        .ColorIndex = System.Drawing.Color.Black
+                        .ColorIndex = 1
                         .Bold = False
                         .Size = 10
                     End With

@@ -165,9 +165,9 @@ Partial Module WindRose
                 ' TimeStep 600 needs 3. The division is not integer, so 700 gives 2.57 and 3
                 ' records are still needed.
                 If ControlBinMask(j, i) >= 1800 / TimeStep Then
-                    objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = Color.Black
+                    objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                 Else
-                    objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = Color.Red
+                    objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Red)
                     ' Only regression-table bins are counted here. The chart loop uses this count
                     ' to decide whether a chart gets data.
                     nLowBins(i) += 1
@@ -206,9 +206,9 @@ Partial Module WindRose
                 objSheet.Cells(arow + 2 + j, acol + 1).Value = OffsetAnnexK(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 2).Value = ControlBinN(j, i)
                 If ControlBinN(j, i) >= 1800 / TimeStep Then
-                    objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = Color.Black
+                    objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                 Else
-                    objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = Color.Red
+                    objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Red)
                 End If
                 objSheet.Cells(arow + 2 + j, acol + 3).Value = R2AnnexK(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 4).Value = RefUQCUcGamma(j, i)
@@ -224,9 +224,9 @@ Partial Module WindRose
                 End If
                 ' The red threshold 0.1 is also the smallest upper limit of the deviation axis.
                 If RefUQCUcDelta(j, i) < 0.1 Then
-                    objSheet.Cells(arow + 2 + j, acol + 6).Font.Color = Color.Black
+                    objSheet.Cells(arow + 2 + j, acol + 6).Font.Color = ColorTranslator.ToOle(Color.Black)
                 Else
-                    objSheet.Cells(arow + 2 + j, acol + 6).Font.Color = Color.Red
+                    objSheet.Cells(arow + 2 + j, acol + 6).Font.Color = ColorTranslator.ToOle(Color.Red)
                 End If
             Next
             AnnexKCtrlStartRow(i) = arow + 3
@@ -265,7 +265,7 @@ Partial Module WindRose
             Dim ChartWidth As Double = .ChartArea.Width
             'PlotArea Selection
             With .PlotArea
-                .Interior.color = Color.Gainsboro
+                .Interior.color = ColorTranslator.ToOle(Color.Gainsboro)
                 ' These are fractions of the chart area. For a 380-point area the plot is 342
                 ' wide, starting 19 in and 76 down.
                 .Width = 0.9 * ChartWidth
@@ -387,7 +387,7 @@ Partial Module WindRose
                     End With
                 End With
                 .HasMajorGridlines = True
-                With .MajorGridlines.Border : .Color = Color.White
+                With .MajorGridlines.Border : .Color = ColorTranslator.ToOle(Color.White)
                     .LineStyle = Excel.XlLineStyle.xlContinuous
                 End With
             End With

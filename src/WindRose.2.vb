@@ -28,11 +28,11 @@ Partial Module WindRose
                     .Columns(2).ColumnWidth = 12
                     .Value = ""
                     .NumberFormat = "m/d/yyyy hh:mm"
-                    .Font.Color = System.Drawing.Color.Black
+                    .Font.Color = ColorTranslator.ToOle(System.Drawing.Color.Black)
                     .Font.Bold = False
                     .Cells(1, 1).Interior.ColorIndex = oxl.Worksheets("Input").Cells(1, 1).Interior.ColorIndex
                     .Cells(1, 1).Font.Bold = True
-                    .Cells(1, 1).Font.Color = System.Drawing.Color.White
+                    .Cells(1, 1).Font.Color = ColorTranslator.ToOle(System.Drawing.Color.White)
                 End With
                 rng = .Range(.Cells(1, InputTable6Col0), .Cells(2, InputTable6Col0 + 1))
                 With rng

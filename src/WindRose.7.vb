@@ -135,7 +135,7 @@ Partial Module WindRose
                 End With
                 .Rows(1).HorizontalAlignment = Excel.Constants.xlRight
                 .Rows(1).Font.Bold = True
-                .Rows(1).Font.Color = Color.White
+                .Rows(1).Font.Color = ColorTranslator.ToOle(Color.White)
                 .Rows(1).Interior.Color = RGB(128, 0, 0)
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble
                 .Borders.Weight = Excel.XlBorderWeight.xlThick
@@ -149,15 +149,15 @@ Partial Module WindRose
                 Next n
                 ' The totals column and row are coloured after the header and the banding, so
                 ' silver overrides both where they cross, including the header corner cell.
-                .Columns(NT + 2).Interior.color = Color.Silver
+                .Columns(NT + 2).Interior.color = ColorTranslator.ToOle(Color.Silver)
                 .Columns(NT + 2).Font.Bold = False
-                .Rows(nbin + 2).Interior.color = Color.Silver
+                .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(Color.Silver)
                 .Rows(nbin + 2).Font.Bold = False
-                .Rows(nbin + 2).Font.Color = Color.Black
+                .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                 .Cells(nbin + 2, NT + 2).Font.Bold = True
                 ' The header corner is now silver, so its white font is switched to black to keep
                 ' it readable.
-                .Cells(1, NT + 2).Font.Color = Color.Black
+                .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
             End With
             rng = Nothing
 
@@ -178,7 +178,7 @@ Partial Module WindRose
                 End If
             End If
             With Xmouth.Font
-                .Color = Color.Silver
+                .Color = ColorTranslator.ToOle(Color.Silver)
                 .Bold = False
             End With
             Xmouth = Nothing
@@ -242,10 +242,10 @@ Partial Module WindRose
                 .Borders.Weight = Excel.XlBorderWeight.xlThick
                 .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 .Borders(CType(mRPM, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                .Columns(mCtrlB).Interior.color = Color.Silver
+                .Columns(mCtrlB).Interior.color = ColorTranslator.ToOle(Color.Silver)
                 .Columns(mCtrlB).Font.Bold = False
                 .Cells(2, mCtrlB).Font.Bold = True
-                .Cells(1, mCtrlB).Font.Color = Color.Black
+                .Cells(1, mCtrlB).Font.Color = ColorTranslator.ToOle(Color.Black)
             End With
             rng = Nothing
 
@@ -322,7 +322,7 @@ Partial Module WindRose
                     End With
                     .Rows(1).HorizontalAlignment = Excel.Constants.xlCenter
                     .Rows(1).Font.Bold = True
-                    .Rows(1).Font.Color = Color.White
+                    .Rows(1).Font.Color = ColorTranslator.ToOle(Color.White)
                     .Rows(1).Interior.Color = RGB(83, 141, 213)
                     .Borders.LineStyle = Excel.XlLineStyle.xlDouble
                     .Borders.Weight = Excel.XlBorderWeight.xlThick
@@ -336,7 +336,7 @@ Partial Module WindRose
                     ' rows. It comes after the banding so their grey overrides it.
                     .Rows((nbin + 2) & ":" & (nbin + 5)).Interior.Color = RGB(221, 221, 221)
                     .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Bold = True
-                    .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Color = Color.Black
+                    .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Color = ColorTranslator.ToOle(Color.Black)
                     .Columns(1).Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
                     .Columns(3).Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
                 End With
@@ -357,7 +357,7 @@ Partial Module WindRose
                     End If
                 End If
                 With Xmouth.Font
-                    .Color = Color.Silver
+                    .Color = ColorTranslator.ToOle(Color.Silver)
                     .Bold = False
                 End With
                 Xmouth = Nothing
@@ -374,7 +374,7 @@ Partial Module WindRose
                     Else
                         Xmouth.Value = "Total and Monthly wind speed distributions calculated at hub-height (" & Str(HubHeight) & "m )"
                     End If
-                    Xmouth.Font.Color = Color.Gray
+                    Xmouth.Font.Color = ColorTranslator.ToOle(Color.Gray)
                     Xmouth.Font.Bold = True
                     Xmouth.Font.Size = mRPM
                     Xmouth = Nothing
@@ -424,13 +424,13 @@ Partial Module WindRose
                             .Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
                             .Borders(CType(mPow, Excel.XlBordersIndex)).Weight = Excel.XlBorderWeight.xlMedium
                             .HorizontalAlignment = Excel.Constants.xlRight
-                            .Font.Color = Color.Gray
+                            .Font.Color = ColorTranslator.ToOle(Color.Gray)
                             .Font.Bold = True
                         End With
                         .Rows(1).HorizontalAlignment = Excel.Constants.xlCenter
                         .Rows(1).Font.Bold = True
-                        .Rows(1).Font.Color = Color.White
-                        .Rows(1).Interior.Color = Color.Gray
+                        .Rows(1).Font.Color = ColorTranslator.ToOle(Color.White)
+                        .Rows(1).Interior.Color = ColorTranslator.ToOle(Color.Gray)
                         .Borders.LineStyle = Excel.XlLineStyle.xlDouble
                         .Borders.Weight = Excel.XlBorderWeight.xlThick
                         .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
@@ -441,7 +441,7 @@ Partial Module WindRose
                         Next n
                         .Rows((nbin + 2) & ":" & (nbin + 5)).Interior.Color = RGB(221, 221, 221)
                         .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Bold = True
-                        .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Color = Color.Black
+                        .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Color = ColorTranslator.ToOle(Color.Black)
                         .Columns(1).Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
                         .Columns(3).Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
                     End With
@@ -582,7 +582,7 @@ Partial Module WindRose
                             End With
                             .Rows(1).HorizontalAlignment = Excel.Constants.xlRight
                             .Rows(1).Font.Bold = True
-                            .Rows(1).Font.Color = Color.White
+                            .Rows(1).Font.Color = ColorTranslator.ToOle(Color.White)
                             .Rows(1).Interior.Color = RGB(128, 0, 0)
                             .Borders.LineStyle = Excel.XlLineStyle.xlDouble
                             .Borders.Weight = Excel.XlBorderWeight.xlThick
@@ -592,13 +592,13 @@ Partial Module WindRose
                                 .Rows(n).Interior.Color = RGB(255, 255, 204)
                                 .Rows(n + 1).Interior.Color = RGB(255, 255, 204)
                             Next n
-                            .Columns(NT + 2).Interior.color = Color.Silver
+                            .Columns(NT + 2).Interior.color = ColorTranslator.ToOle(Color.Silver)
                             .Columns(NT + 2).Font.Bold = False
-                            .Rows(nbin + 2).Interior.color = Color.Silver
+                            .Rows(nbin + 2).Interior.color = ColorTranslator.ToOle(Color.Silver)
                             .Rows(nbin + 2).Font.Bold = False
-                            .Rows(nbin + 2).Font.Color = Color.Black
+                            .Rows(nbin + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                             .Cells(nbin + 2, NT + 2).Font.Bold = True
-                            .Cells(1, NT + 2).Font.Color = Color.Black
+                            .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                         End With
                         rng = Nothing
                         Xmouth = .Cells(i + nbin + 3, j)
@@ -616,7 +616,7 @@ Partial Module WindRose
                             End If
                         End If
                         With Xmouth.Font
-                            .Color = Color.Silver
+                            .Color = ColorTranslator.ToOle(Color.Silver)
                             .Bold = False
                         End With
                         Xmouth = Nothing

@@ -125,6 +125,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
         Public Overrides Function TrySetMember(b As SetMemberBinder, v As Object) As Boolean
             If Own(b.Name) Then Return False
+            If TypeOf v Is Drawing.Color Then Throw New InvalidCastException("Excel takes a colour as a number")
             P(b.Name) = v : Return True
         End Function
         Public Overrides Function TryGetIndex(b As GetIndexBinder, a() As Object, ByRef r As Object) As Boolean
@@ -138,18 +139,19 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
     End Class
 
-    ' Color unset is Color.Black (not Excel's Double) so that "Font.Color = Drawing.Color.Red" compares instead of throwing.
+    ' Colors are Excel's numbers (ColorTranslator.ToOle, palette indexes): a Drawing.Color fails, as in Excel.
     Public Class Font
         Inherits Inert
         Public Property Bold As Object = False
-        Public Property Color As Object = Drawing.Color.Black
+        Public Property Color As Double = 0
+        Public Property ColorIndex As Integer = XlColorIndex.xlColorIndexAutomatic
         Public Property Size As Object = 11.0
     End Class
 
     Public Class Interior
         Inherits Inert
-        Public Property Color As Object = 16777215.0
-        Public Property ColorIndex As Object = XlColorIndex.xlColorIndexNone
+        Public Property Color As Double = 16777215
+        Public Property ColorIndex As Integer = XlColorIndex.xlColorIndexNone
     End Class
 
     Public Class Border
