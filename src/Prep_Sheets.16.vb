@@ -84,6 +84,7 @@ Partial Module Prep_Sheets
             End If
             i = i + 1
         End While
+        rng.Value = Data
         ' Gives the direction columns the same fill as column 6.
         For i = 1 To 5
             rngm.Columns(i).Interior.ColorIndex = rng.Columns(1).Interior.ColorIndex

@@ -135,6 +135,15 @@ Public Class StartTests
         Assert.Equal(8.0, CDbl(Cell(h, "TempData", 2, 60)))
     End Sub
 
+    ' An Input sheet whose options carry a name this version does not know, and no red value in
+    ' TempData: the run takes this version's defaults without asking.
+    <Fact>
+    Public Sub UnknownOptionNameWithNoRedValueRunsWithTheDefaults()
+        Dim h = Workbook(DataFiles(144, 1))
+        h.App.Worksheets("Input").Cells(3, 54).Value = "Unknown option"
+        Assert.Equal({Demo}, Run(h))
+    End Sub
+
     <Fact>
     Public Sub SectorBinningPutsEdgeDirectionsInTheSectorTheyStart()
         ' Four sectors: N from 315° up to 45°, E from 45°, S from 135°, W from 225°.
