@@ -41,7 +41,7 @@ Partial Module WindRose
 
         Try
             With oxl.ActiveWorkbook
-                .Names.Add("AllWTs", "=Input!" & NR1(startchartrow, WindRose.InputHiddenCol, startchartrow + 130, WindRose.InputHiddenCol))
+                .Names.Add("AllWTs", "=Input!" & NR1(startchartrow, WindRose.InputHiddenCol, startchartrow + 127, WindRose.InputHiddenCol))
             End With
         Catch er As Exception
             MsgBox("Failed to create the Named list: AllWTs")

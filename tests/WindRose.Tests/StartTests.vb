@@ -144,6 +144,20 @@ Public Class StartTests
         Assert.Equal({Demo}, Run(h))
     End Sub
 
+    ' The turbine drop-down's list (WTlist) is as long as COUNTA - COUNTBLANK of AllWTs: one row
+    ' for each named PowerCurve turbine (row 1, odd columns).
+    <Fact>
+    Public Sub TurbineListHoldsEveryNamedTurbine()
+        Dim h = Workbook(DataFiles(144, 1))
+        Assert.Equal({Demo}, Run(h))
+        Dim pc = h.App.Worksheets("PowerCurve"), named = 0
+        For y = 1 To 255 Step 2
+            If Trim(CStr(pc.Cells(1, y).Value)) <> "" Then named += 1
+        Next
+        h.App.Worksheets("Input").Range("A1").Formula = "=COUNTA(AllWTs)-COUNTBLANK(AllWTs)"
+        Assert.Equal(named, CInt(Cell(h, "Input", 1, 1)))
+    End Sub
+
     <Fact>
     Public Sub SectorBinningPutsEdgeDirectionsInTheSectorTheyStart()
         ' Four sectors: N from 315° up to 45°, E from 45°, S from 135°, W from 225°.
