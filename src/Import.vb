@@ -906,8 +906,16 @@ Public Class Import
         ' Now importing the PowerCurve sheet
         If (importPowerCurve) Then
 
-            curSheet = CType(oxl.Workbooks(NewWindRoseFile).Worksheets("PowerCurve"), Excel.Worksheet)
-            oldSheet = CType(oxl.Workbooks(WindRoseFile).Worksheets("PowerCurve"), Excel.Worksheet)
+            ' As for WindCorr: if either workbook lacks the PowerCurve sheet, the source is closed
+            ' and the method returns, keeping the values already written.
+            Try
+                curSheet = CType(oxl.Workbooks(NewWindRoseFile).Worksheets("PowerCurve"), Excel.Worksheet)
+                oldSheet = CType(oxl.Workbooks(WindRoseFile).Worksheets("PowerCurve"), Excel.Worksheet)
+            Catch ex As Exception
+                MsgBox("The PowerCurve Sheet was NOT found !", MsgBoxStyle.Information)
+                oxl.Workbooks(WindRoseFile).Close(False)
+                Exit Sub
+            End Try
 
             ' A source whose row 3 holds "control" in column A or C uses a layout with one row
             ' fewer at the top. Rows 1-2 are copied in place, and source rows 3-103 go to target

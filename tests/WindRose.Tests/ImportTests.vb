@@ -130,7 +130,7 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub SourceWithoutInputSheetIsClosedAndTheTargetKept()
+    Public Sub SourceWithoutInputOrPowerCurveSheetIsClosedAndTheTargetKept()
         Dim h As Host = Nothing, f = Start(h)
         Dim inp As Excel.Worksheet = h.App.Workbooks(1).Worksheets("Input")
         inp.Cells(3, 1).Value = "keep.txt"
@@ -139,5 +139,13 @@ Public Class ImportTests
         Assert.Equal(1, h.App.Workbooks.Count)
         Assert.Equal("keep.txt", inp.Cells(3, 1).Value)
         Assert.Null(h.App.Workbooks(1).Worksheets("TempData").Cells(1, 34).Value)
+        ' PowerCurve checked, and the source has none: closed in the same way.
+        h.Click("Import older version")
+        f = Application.OpenForms.OfType(Of WindRose.Import)().Last()
+        f.CheckBox3.Checked = True
+        src = Source(h, Sub(b) b.Worksheets("Input").Cells(3, 1).Value = "old.txt", "Input", "WindCorr")
+        Assert.StartsWith("The PowerCurve Sheet was NOT found !", Import(f, src).Single())
+        Assert.Equal(1, h.App.Workbooks.Count)
+        Assert.Equal("old.txt", inp.Cells(3, 1).Value)
     End Sub
 End Class
