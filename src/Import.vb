@@ -255,7 +255,7 @@ Public Class Import
             arow = 3
             acol = 23
 
-            curSheet.Range(curSheet.Cells(arow, acol), curSheet.Cells(arow + 302, acol + 9)).ClearContents()
+            curSheet.Range(curSheet.Cells(arow, acol), curSheet.Cells(arow + 302, acol + 25)).ClearContents()
 
             ' This loop ends on the same blank column A as the data-column loop, so both lists
             ' have the same number of rows.
