@@ -931,10 +931,11 @@ Public Class Import
                     curSheet.Cells(3, i - 1).Value = "diameter(m):"
                     curSheet.Cells(3, i).Value = ""
 
+                    tempVar = curSheet.Cells(4, i).Value
                     If InStr(1, tempVar, "stall", CompareMethod.Text) = 0 And InStr(1, tempVar, "pitch", CompareMethod.Text) = 0 Then
-                        ' Source row 104 holds a code in the odd column: 1 writes "stall" and 2
-                        ' writes "pitch" into row 4 of the even column. Any other code leaves the
-                        ' copied value.
+                        ' Row 4 of the even column names no control type, so the code in the odd
+                        ' column of source row 104 sets it: 1 writes "stall" and 2 writes "pitch"
+                        ' into row 4 of the even column. Any other code leaves the copied value.
                         If oldSheet.Cells(104, i - 1).Value = 1 Then curSheet.Cells(4, i).Value = "stall"
                         If oldSheet.Cells(104, i - 1).Value = 2 Then curSheet.Cells(4, i).Value = "pitch"
                     End If
