@@ -497,6 +497,7 @@ Public Class AddinModule
       My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\WindRose", "GreekLanguage", 0)
       Me.AdxRibbonResultsIn.AsRibbonButton.Caption = "Results in english"
       GR = False
+      Me.AdxRibbonResultsIn.AsRibbonButton.ImageMso = "ViewOnlineConnection"
     End If
   End Sub
   '#######################################################################################################
