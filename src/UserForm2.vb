@@ -342,7 +342,7 @@ Partial Public Class UserForm2
                     .peAnnotation.Graph.X(l) = .peData.X(0, l)
                     .peAnnotation.Graph.Y(l) = .peData.Y(0, l)
 
-                    If l = 1 Then
+                    If l = 0 Then
                         .peAnnotation.Graph.Type(l) = 74
                     Else
                         .peAnnotation.Graph.Type(l) = 75
@@ -661,10 +661,10 @@ Partial Public Class UserForm2
                             .peGrid.Configure.ManualXAxisTick = 360 / NT 'degrees
                             .peGrid.Configure.ManualScaleControlY = Enums.ManualScaleControl.MinMax
                             ' The lower limit is the minimum rounded to 0.1 less 0.3, but not
-                            ' below 0. The upper limit is the maximum rounded to 0.1. E.g. 0.87
-                            ' and 1.23 give 0.6 and 1.2.
+                            ' below 0. The upper limit is the maximum rounded up to 0.1. E.g.
+                            ' 0.87 and 1.23 give 0.6 and 1.3.
                             .peGrid.Configure.ManualMinY = IIf((Math.Round(MinV_Ti, 1) - 0.3) < 0, 0, Math.Round(MinV_Ti, 1) - 0.3)
-                            .peGrid.Configure.ManualMaxY = Math.Round(MaxV_Ti, 1)
+                            .peGrid.Configure.ManualMaxY = Math.Ceiling(MaxV_Ti * 10) / 10
                             .peGrid.Configure.ManualYAxisTicknLine = True
                             'change the size of the linear scaling y-axis measurement tickmarks automatically
                             With .peGrid.Configure
