@@ -28,64 +28,67 @@ Partial Public Class UserForm2
         StatusLabel.Text = IIf(IsMe, "SigDirVsU*.png", StatusLabel.Text + ".") : StatusLabel.Refresh()
 
         FileOpen(1, "SigmaDir.txt", OpenMode.Input)
-        Input(1, Nstates)
-        Input(1, iNT)
-        Input(1, s1)
-        Input(1, s2)
-        Input(1, DUB)
+        Try
+            Input(1, Nstates)
+            Input(1, iNT)
+            Input(1, s1)
+            Input(1, s2)
+            Input(1, DUB)
 
-        ' Sized s2+1 because each bin reads both edges. The upper edge is then overwritten by the
-        ' next bin's lower edge.
-        ReDim U(s2 + 1)
-        ' Arrays use NT, not the iNT read from the file. The file must therefore hold NT sectors
-        ' per list, or every later read goes out of step.
-        ReDim TotalNumberOfData1(NT)
+            ' Sized s2+1 because each bin reads both edges. The upper edge is then overwritten by the
+            ' next bin's lower edge.
+            ReDim U(s2 + 1)
+            ' Arrays use NT, not the iNT read from the file. The file must therefore hold NT sectors
+            ' per list, or every later read goes out of step.
+            ReDim TotalNumberOfData1(NT)
 
-        ReDim NumberOfData1(NT, s2, nInstr(12))
-        ReDim SDV1(NT, s2, nInstr(12))
-        ReDim SDV2(NT, s2, nInstr(12))
-        ReDim Mean1(NT, s2, nInstr(12))
-        ReDim Mean2(NT, s2, nInstr(12))
+            ReDim NumberOfData1(NT, s2, nInstr(12))
+            ReDim SDV1(NT, s2, nInstr(12))
+            ReDim SDV2(NT, s2, nInstr(12))
+            ReDim Mean1(NT, s2, nInstr(12))
+            ReDim Mean2(NT, s2, nInstr(12))
 
-        For j = 1 To 2
-            buffer = LineInput(1)
-        Next j
+            For j = 1 To 2
+                buffer = LineInput(1)
+            Next j
 
-        For i = 1 To NT
-            Input(1, TotalNumberOfData1(i))
-        Next i
+            For i = 1 To NT
+                Input(1, TotalNumberOfData1(i))
+            Next i
 
-        For j = 1 To 2
-            buffer = LineInput(1)
-        Next j
+            For j = 1 To 2
+                buffer = LineInput(1)
+            Next j
 
-        ' Each instrument block repeats, per speed bin, the state count, the sector count, and the
-        ' bin's lower and upper speed, then five NT-long lists: counts, SDV1, SDV2, Mean1, Mean2.
-        ' The reads must follow this order exactly.
-        For inumreg = 1 To nInstr(12)
-            For Usub = 1 To s2
-                Input(1, Nstates)
-                Input(1, iNT)
-                Input(1, U(Usub))
-                Input(1, U(Usub + 1))
-                For i = 1 To NT
-                    Input(1, NumberOfData1(i, Usub, inumreg))
-                Next i
-                For i = 1 To NT
-                    Input(1, SDV1(i, Usub, inumreg))
-                Next i
-                For i = 1 To NT
-                    Input(1, SDV2(i, Usub, inumreg))
-                Next i
-                For i = 1 To NT
-                    Input(1, Mean1(i, Usub, inumreg))
-                Next i
-                For i = 1 To NT
-                    Input(1, Mean2(i, Usub, inumreg))
-                Next i
-            Next Usub
-        Next inumreg
-        FileClose(1)
+            ' Each instrument block repeats, per speed bin, the state count, the sector count, and the
+            ' bin's lower and upper speed, then five NT-long lists: counts, SDV1, SDV2, Mean1, Mean2.
+            ' The reads must follow this order exactly.
+            For inumreg = 1 To nInstr(12)
+                For Usub = 1 To s2
+                    Input(1, Nstates)
+                    Input(1, iNT)
+                    Input(1, U(Usub))
+                    Input(1, U(Usub + 1))
+                    For i = 1 To NT
+                        Input(1, NumberOfData1(i, Usub, inumreg))
+                    Next i
+                    For i = 1 To NT
+                        Input(1, SDV1(i, Usub, inumreg))
+                    Next i
+                    For i = 1 To NT
+                        Input(1, SDV2(i, Usub, inumreg))
+                    Next i
+                    For i = 1 To NT
+                        Input(1, Mean1(i, Usub, inumreg))
+                    Next i
+                    For i = 1 To NT
+                        Input(1, Mean2(i, Usub, inumreg))
+                    Next i
+                Next Usub
+            Next inumreg
+        Finally
+            FileClose(1)
+        End Try
         ' Removed only when EraseFiles is set; otherwise it stays for inspection.
         If EraseFiles Then Kill("SigmaDir.txt")
 

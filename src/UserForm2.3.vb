@@ -21,7 +21,7 @@ Partial Public Class UserForm2
 
     Sub TimeSeriesViewer()
 
-        Dim Nall, i, j, tempInt, n2sk1, n2sk2 As Integer
+        Dim Nall, i, j, tempInt, n2sk1, n2sk2, n As Integer
         Dim tempSi As Single
         Dim tempT(NP - 1) As Integer
 
@@ -39,66 +39,69 @@ Partial Public Class UserForm2
         StatusLabel.Refresh()
 
         FileOpen(1, "WindRose.tsv", OpenMode.Binary, OpenAccess.Read)
-        ' The header is read field by field in file order, and the last of the four integers must
-        ' equal nq. Any change to the file layout must keep these reads in step.
-        FileGet(1, tempSi) : FileGet(1, tempInt) : FileGet(1, tempInt) : FileGet(1, tempInt) : FileGet(1, tempInt)
-        If tempInt <> nq Then MsgBox("tempInt <> nq", MsgBoxStyle.Critical)
-        FileGet(1, tempSi) : FileGet(1, tempSi)
+        Try
+            ' The header is read field by field in file order, and the last of the four integers must
+            ' equal nq. Any change to the file layout must keep these reads in step.
+            FileGet(1, tempSi) : FileGet(1, tempInt) : FileGet(1, tempInt) : FileGet(1, tempInt) : FileGet(1, tempInt)
+            If tempInt <> nq Then MsgBox("tempInt <> nq", MsgBoxStyle.Critical)
+            FileGet(1, tempSi) : FileGet(1, tempSi)
 
-        Dim n As Integer : n = 0
-        ' Nall is the total channel count, the sum of nInstr(1) to nInstr(14). For example, 3+3+1
-        ' instruments give Nall = 7.
-        For i = 1 To 14 : Dim k As Integer : k = nInstr(i) : For j = 1 To k : n = n + 1 : Next : Next : Nall = n
+            n = 0
+            ' Nall is the total channel count, the sum of nInstr(1) to nInstr(14). For example, 3+3+1
+            ' instruments give Nall = 7.
+            For i = 1 To 14 : Dim k As Integer : k = nInstr(i) : For j = 1 To k : n = n + 1 : Next : Next : Nall = n
 
-        ' These three loops only move the file position past the header arrays to the start of the
-        ' time block. Their counts must match the writer exactly.
-        For i = 1 To nq : FileGet(1, tempInt) : Next
-        For i = 1 To nq : FileGet(1, tempInt) : Next
-        For i = 1 To nInstr(1) : FileGet(1, tempSi) : Next
+            ' These three loops only move the file position past the header arrays to the start of the
+            ' time block. Their counts must match the writer exactly.
+            For i = 1 To nq : FileGet(1, tempInt) : Next
+            For i = 1 To nq : FileGet(1, tempInt) : Next
+            For i = 1 To nInstr(1) : FileGet(1, tempSi) : Next
 
-        ' Skip1 and Skip2 are indexed from 1 to Nall and element 0 is unused, which is why Skip2(i
-        ' + 1) is read later.
-        ReDim Skip1(Nall)
-        For j = 1 To Nall : Skip1(j) = 0 : Next
-        ReDim Skip2(Nall)
-        For j = 1 To Nall : Skip2(j) = False : Next
+            ' Skip1 and Skip2 are indexed from 1 to Nall and element 0 is unused, which is why Skip2(i
+            ' + 1) is read later.
+            ReDim Skip1(Nall)
+            For j = 1 To Nall : Skip1(j) = 0 : Next
+            ReDim Skip2(Nall)
+            For j = 1 To Nall : Skip2(j) = False : Next
 
-        ' The fixed size of 205 limits fl, invfl and tl to at most 205 channels.
-        ReDim fl(204) : ReDim invfl(204) : ReDim tl(204)
-        Call PE_fake_list(Nall, fl, invfl, tl, n2sk1, n2sk2, Skip1, Skip2)
+            ' The fixed size of 205 limits fl, invfl and tl to at most 205 channels.
+            ReDim fl(204) : ReDim invfl(204) : ReDim tl(204)
+            Call PE_fake_list(Nall, fl, invfl, tl, n2sk1, n2sk2, Skip1, Skip2)
 
-        ReDim Reading(NP - 1) : ReDim tempT(NP - 1) : ReDim dt(NP - 1)
-        ' FileGet fills an array of its current size, so tempT must be resized to NP before this
-        ' read.
-        FileGet(1, tempT)
+            ReDim Reading(NP - 1) : ReDim tempT(NP - 1) : ReDim dt(NP - 1)
+            ' FileGet fills an array of its current size, so tempT must be resized to NP before this
+            ' read.
+            FileGet(1, tempT)
 
-        'read time and create date-time vector 
-        StatusLabel.Text = "Converting time..."
-        StatusLabel.Refresh()
+            'read time and create date-time vector 
+            StatusLabel.Text = "Converting time..."
+            StatusLabel.Refresh()
 
-        ' The working directory is changed only for the time conversion and is restored right
-        ' after it.
-        PathChangeToAppData()
-        For i = 0 To NP - 1
-            Call timeunpack(tempT(i), i2y, i2m, i2d, i2h, i2n, i2s)
-            ' New DateTime throws if any unpacked field is out of range, for example month 0.
-            dt(i) = New DateTime(i2y, i2m, i2d, i2h, i2n, i2s)
-        Next i
-        PathChangeToWrkDir()
-
-        'read time-series  
-        ReDim tempData(Nall * NP - 1)
-        For j = 0 To Nall - 1
-            FileGet(1, Reading)
+            ' The working directory is changed only for the time conversion and is restored right
+            ' after it.
+            PathChangeToAppData()
             For i = 0 To NP - 1
-                ' Values are stored subset by subset: subset s, point i goes to s*NP+i. invfl(j)
-                ' gives the subset slot of the j-th stored series. With NP=100 and invfl(j)=2,
-                ' point 5 lands at index 205.
-                tempData(invfl(j) * NP + i) = Reading(i)
+                Call timeunpack(tempT(i), i2y, i2m, i2d, i2h, i2n, i2s)
+                ' New DateTime throws if any unpacked field is out of range, for example month 0.
+                dt(i) = New DateTime(i2y, i2m, i2d, i2h, i2n, i2s)
             Next i
-        Next j
+            PathChangeToWrkDir()
 
-        FileClose(1)
+            'read time-series  
+            ReDim tempData(Nall * NP - 1)
+            For j = 0 To Nall - 1
+                FileGet(1, Reading)
+                For i = 0 To NP - 1
+                    ' Values are stored subset by subset: subset s, point i goes to s*NP+i. invfl(j)
+                    ' gives the subset slot of the j-th stored series. With NP=100 and invfl(j)=2,
+                    ' point 5 lands at index 205.
+                    tempData(invfl(j) * NP + i) = Reading(i)
+                Next i
+            Next j
+
+        Finally
+            FileClose(1)
+        End Try
 
         'release memory 
         Erase Reading : Erase tempT
@@ -243,11 +246,14 @@ Partial Public Class UserForm2
 
             'Prepare other options 
             .PeGrid.WorkingAxis = 0 : .PeString.YAxisLabel = "Wind Speed [m/s]"
-            .PeGrid.WorkingAxis = 1 : .PeString.RYAxisLabel = "Wind Direction [deg]"
-            .PeGrid.Configure.ManualRYAxisTicknLine = True
-            .PeGrid.Configure.ManualRYAxisLine = 45 : .PeGrid.Configure.ManualRYAxisTick = 5
-            .PeGrid.Option.ForceGridLinesRY = ForceGridLines.Major
-            j = 2
+            j = 1
+            If nInstr(2) <> 0 Or (nInstr(12) <> 0 And Is_CtrlA_DIRsdv) Then
+                .PeGrid.WorkingAxis = 1 : .PeString.RYAxisLabel = "Wind Direction [deg]"
+                .PeGrid.Configure.ManualRYAxisTicknLine = True
+                .PeGrid.Configure.ManualRYAxisLine = 45 : .PeGrid.Configure.ManualRYAxisTick = 5
+                .PeGrid.Option.ForceGridLinesRY = ForceGridLines.Major
+                j = 2
+            End If
             If nInstr(4) <> 0 Then .PeGrid.WorkingAxis = j : j += 1 : .PeString.YAxisLabel = "Temperature [degC]"
             If nInstr(5) <> 0 Then .PeGrid.WorkingAxis = j : j += 1 : .PeString.YAxisLabel = "Solar Radiation [W/m2]"
             If nInstr(7) <> 0 Then .PeGrid.WorkingAxis = j : j += 1 : .PeString.YAxisLabel = "Atm.Pressure [hPa]"

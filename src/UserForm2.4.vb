@@ -301,12 +301,15 @@ Partial Public Class UserForm2
     ''' number of heights n, then n pairs "height, mean wind speed", comma or line separated.
     ''' </summary>
     Sub PE_VerticalProfile()
-        Dim n, i As Integer, a, b As Single, lb As String = ""
+        Dim n, i As Integer, a, b As Single, lb As String = "", h(), u() As Single
         FileOpen(1, "VertProf.txt", OpenMode.Input)
-        Input(1, n)
-        Dim h(n - 1), u(n - 1) As Single
-        For i = 0 To n - 1 : Input(1, h(i)) : Input(1, u(i)) : Next
-        FileClose(1)
+        Try
+            Input(1, n)
+            ReDim h(n - 1), u(n - 1)
+            For i = 0 To n - 1 : Input(1, h(i)) : Input(1, u(i)) : Next
+        Finally
+            FileClose(1)
+        End Try
         If EraseFiles Then Kill("VertProf.txt")
         ' U = c·h^α is the best-fit line of ln U against ln h.
         Dim LogH(n - 1), LogU(n - 1) As Single
