@@ -16,8 +16,9 @@ Partial Module WindRose
     ''' one.
     ''' </summary>
     Sub DLLwrite()
+        If Dir("DLLcall.bin") <> "" Then Kill("DLLcall.bin")
         FileOpen(1, "DLLcall.bin", OpenMode.Binary)
-        FilePut(1, UBound(zz) - LBound(zz) + 1)
+        FilePut(1, UBound(zz))
         FilePut(1, zz)
         FilePut(1, NT)
         ' Unlike NT, this value is not restored by DLLread.
@@ -72,7 +73,7 @@ Partial Module WindRose
     End Sub
 
     Sub DLLread()
-        'WindRose 5.2: 1.Array element count, 2. Data, 3. NT, 4. nbin, 5. 64, 6. wd64 7. St64 8. Se64 9. Umean64 10. Uamx64 11.Ugust64, 12. npc, 13. PCu, 14. PCp, 15. ni, 16. nq, 17. 5, 18. ifd1, 19. ifd2, 20. nqy,...
+        'WindRose 5.2: 1.Upper bound of zz, 2. Data, 3. NT, 4. nbin, 5. 64, 6. wd64 7. St64 8. Se64 9. Umean64 10. Uamx64 11.Ugust64, 12. npc, 13. PCu, 14. PCp, 15. ni, 16. nq, 17. 5, 18. ifd1, 19. ifd2, 20. nqy,...
         Dim iArrElem As Integer, z As Integer, i As Integer, h As Integer, za As Integer, zb As Integer, u As Integer, d As Integer, j As Integer
         Dim y1 As Integer, y2 As Integer, m1 As Integer, m2 As Integer, d1 As Integer, d2 As Integer, a As Integer, ij As Integer, k As Integer, m As Integer, mx As Integer
         Dim zn, yn, ij0, km0 As Integer
