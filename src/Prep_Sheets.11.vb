@@ -349,7 +349,7 @@ Partial Module Prep_Sheets
             With .Cells(rStart + nbin + 3, cStart)
                 If GR Then
                     If SameNumUDIRHeights Then
-                        .Value = "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ."
+                        .Value = "Τα διαστήματα ταχυτήτων και οι τομείς διευθύνσεων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ."
                     Else
                         .Value = "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ."
                     End If
