@@ -104,7 +104,8 @@ L0:
             .OnAction = "ThisWorkBook.PowerCurveCopy"
         End With
 L1:
-        On Error GoTo 0
+        ' GoTo -1 ends an error taken at L0, or the next handler could not take another one.
+        On Error GoTo -1
         On Error GoTo L2
         With oxl.Worksheets("Input").DropDowns("Drop Down 5")
             .Name = "SelectWBL"
@@ -114,7 +115,7 @@ L2:
         With oxl.Worksheets("Input").DropDowns("SelectWBL")
         End With
 L3:
-        On Error GoTo 0
+        On Error GoTo -1
         On Error GoTo L4
         With oxl.Worksheets("Input").DropDowns("Drop Down 8")
             .Name = "SelectAD"
