@@ -47,7 +47,7 @@ Partial Module WindRose
 
         Dim i, j As Integer
         Dim PowerClassWidth, QCSdev, RefU, CtrlU As Single
-        Dim oldir, RefInst, ir, irCtrl, nPwrCurv As Integer
+        Dim oldir, RefInst, ir(nInstr(qU)), irCtrl(nInstr(qU)), nPwrCurv As Integer
         Dim RefDate(1), CtrlDate(1) As Date
 
         oxl.StatusBar = "In-situ anemometer comparison (Annex K)..."
@@ -96,8 +96,8 @@ Partial Module WindRose
         For i = 1 To nInstr(qU)
             If i <> RefInstr(qU) Then
                 ligne = LineInput(1)
-                ir = VB.Val(Mid(ligne, 1, mPow))
-                If ir > 2 Then
+                ir(i) = VB.Val(Mid(ligne, 1, mPow))
+                If ir(i) > 2 Then
                     For j = 1 To nPwrCurv
                         ligne = LineInput(1)
                         If Trim(ligne) <> "" Then
@@ -116,7 +116,7 @@ Partial Module WindRose
                     OffsetAnnexKOverall(i) = VB.Val(Mid(ligne, 21, mPow))
                     R2AnnexKOverall(i) = VB.Val(Mid(ligne, 31, mPow))
                     ligne = LineInput(1)
-                    irCtrl = VB.Val(Mid(ligne, 1, mPow))
+                    irCtrl(i) = VB.Val(Mid(ligne, 1, mPow))
                     For j = 1 To nPwrCurv
                         ligne = LineInput(1)
                         If Trim(ligne) <> "" Then
@@ -150,7 +150,7 @@ Partial Module WindRose
             If i = RefInstr(qU) Then Continue For
             objSheet.Cells(arow, acol).Value = "Control anemometer at" & Str(Hagl(i)) & "m vs Primary (ref.) anemometer at" & Str(Hagl(RefInstr(qU))) & "m"
             objSheet.Cells(arow, acol).font.bold = True
-            objSheet.Cells(arow + 1, acol).Value = Str(ir) & " filtered data from: " & Format(RefDate(0), "General Date") & " to: " & Format(RefDate(1), "General Date")
+            objSheet.Cells(arow + 1, acol).Value = Str(ir(i)) & " filtered data from: " & Format(RefDate(0), "General Date") & " to: " & Format(RefDate(1), "General Date")
             objSheet.Cells(arow + 2, acol).Value = "Ufrom[m/s]"
             objSheet.Cells(arow + 2, acol + 1).Value = "Uto[m/s]"
             objSheet.Cells(arow + 2, acol + 2).Value = "Num.data"
@@ -191,7 +191,7 @@ Partial Module WindRose
             arow = arow + nRefRecords(i) + 5
 
             objSheet.Cells(arow, acol).Value = "Application of the above to:"
-            objSheet.Cells(arow + 1, acol).Value = Str(irCtrl) & " filtered data from: " & Format(CtrlDate(0), "General Date") & " to: " & Format(CtrlDate(1), "General Date")
+            objSheet.Cells(arow + 1, acol).Value = Str(irCtrl(i)) & " filtered data from: " & Format(CtrlDate(0), "General Date") & " to: " & Format(CtrlDate(1), "General Date")
             objSheet.Cells(arow + 2, acol).Value = "Ufrom[m/s]"
             objSheet.Cells(arow + 2, acol + 1).Value = "Uto[m/s]"
             objSheet.Cells(arow + 2, acol + 2).Value = "Num.data"
