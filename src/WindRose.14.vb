@@ -416,6 +416,9 @@ Partial Module WindRose
             End With
         End With
 
+        ' The duplicates are made from a copy of the template taken before any chart gets its
+        ' ranges, so a chart without enough data keeps empty series. The copy goes at the end.
+        shtChrt(0) = shtChrt(1).Duplicate
         ' j counts only control instruments, in the same descending order as the tables, so chart
         ' j belongs to instrument ic.
         j = 0
@@ -425,7 +428,7 @@ Partial Module WindRose
             If j >= 2 Then
                 ' Duplicate copies formatting, series and trendline. Each copy is stacked 5 points
                 ' below the previous chart.
-                shtChrt(j) = oxl.ActiveWorkbook.Worksheets.Item("AnnexK").ChartObjects(1).Duplicate
+                shtChrt(j) = shtChrt(0).Duplicate
                 shtChrt(j).Top = shtChrt(j - 1).Top + shtChrt(j - 1).Height + 5
                 shtChrt(j).left = shtChrt(j - 1).left
             End If
@@ -488,6 +491,7 @@ Partial Module WindRose
                 End With
             End If
         Next ic
+        shtChrt(0).Delete()
         Erase shtChrt
 
         ControlU = Nothing : ControlU_N = Nothing : ControlBinMask = Nothing : RefBinMaskQCUref = Nothing
