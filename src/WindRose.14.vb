@@ -473,7 +473,8 @@ Partial Module WindRose
                         If GR Then
                             tempChar = " Επιτόπια επαλήθευση της λειτουργίας των ανεμομέτρων στα" & Str(Hagl(ic)) & "μ και στα" & Str(Hagl(RefInstr(qU))) & "μ" & Chr(10) & "( διευθύνσεις ανέμου: " & Str(PowerClassWidth) & "deg - " & Str(QCSdev) & "deg )" & Chr(10) & Chr(10) & "Περίοδος υπολογισμού της γραμμικής συσχέτισης: " & Format(RefDate(0), "Short Date") & " έως: " & Format(RefDate(1), "Short Date") & Chr(10) & "Περίοδος εφαρμογής αυτής: " & Format(CtrlDate(0), "Short Date") & " έως: " & Format(CtrlDate(1), "Short Date")
                             .Text = tempChar
-                            tempVar = InStr(1, tempChar, "Σύνολο", vbTextCompare)
+                            ' From the first word on, the title is set to size 7.
+                            tempVar = InStr(1, tempChar, "Επιτόπια", vbTextCompare)
                             With .Characters(tempVar).Font : .Bold = True : .Size = 7 : End With
                             ' Characters with only a start runs to the end of the title, so
                             ' everything from the wind-direction line onward loses its bold.
@@ -482,7 +483,7 @@ Partial Module WindRose
                         Else
                             tempChar = " In-Situ comparison of anemometers at" & Str(Hagl(ic)) & "m and at" & Str(Hagl(RefInstr(qU))) & "m" & Chr(10) & "( wind directions: " & Str(PowerClassWidth) & "deg - " & Str(QCSdev) & "deg )" & Chr(10) & Chr(10) & "Evaluation period (regression) from: " & Format(RefDate(0), "Short Date") & " to: " & Format(RefDate(1), "Short Date") & Chr(10) & "Application period (deviation results) from: " & Format(CtrlDate(0), "Short Date") & " to: " & Format(CtrlDate(1), "Short Date")
                             .Text = tempChar
-                            tempVar = InStr(1, tempChar, "Total", vbTextCompare)
+                            tempVar = InStr(1, tempChar, "In-Situ", vbTextCompare)
                             With .Characters(tempVar).Font : .Bold = True : .Size = 7 : End With
                             tempVar = InStr(1, tempChar, "(", vbTextCompare)
                             .Characters(tempVar).Font.Bold = False

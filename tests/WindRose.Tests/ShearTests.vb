@@ -113,5 +113,25 @@ Public Class ShearTests
             Assert.Equal(0.2, CDbl(Cell(h, "AnnexK", r, 13)), 4)
             Assert.Equal(0.2, CDbl(Cell(h, "AnnexK", r, 15)), 4)
         Next
+        ' The chart title is set to size 7 from its first word.
+        Assert.Equal(7.0, CDbl(h.App.ActiveWorkbook.Worksheets("AnnexK").ChartObjects(1).Chart.ChartTitle.Characters(2).Font.Size))
+    End Sub
+
+    <Fact>
+    Public Sub AnnexKTablesAndChartsOfEachControlAnemometerShowItsOwnData()
+        ' As above with a second control at 30 m, in Greek; the one at 50 m reads only the first 5
+        ' records, 4 of them in the bins, one in each: it has not enough data for a chart.
+        Dim cols As Func(Of Integer, Double)() = {AddressOf U70, Function(k) If(k < 5, 0.9 * U70(k) + 0.3, Double.NaN), Function(k) 0.9 * U70(k) + 0.3, Function(k) 10 + 180 * ((k \ 6) Mod 2) + k Mod 7}
+        Dim h = Workbook(20 * 144, cols, "B3", "3;4;5", "C3", 6, "U14", "70;50;30", "BC64", 0, "BC65", 0, "BC66", 180, "BC67", 5, "BC68", 5)
+        WindRose.GR = True
+        Assert.Equal(2, Run(h, "OK", "OK").Count)
+        ' The tables of 30 m come first (rows 1 and 14), then those of 50 m (rows 26 and 39).
+        Assert.StartsWith(Str(4) & " filtered data", CStr(Cell(h, "AnnexK", 27, 9)))
+        Assert.StartsWith(Str(0) & " filtered data", CStr(Cell(h, "AnnexK", 40, 9)))
+        Dim c = h.App.ActiveWorkbook.Worksheets("AnnexK").ChartObjects
+        Assert.Equal(2, CInt(c.Count))
+        Assert.Equal(7.0, CDbl(c(1).Chart.ChartTitle.Characters(2).Font.Size))
+        Assert.StartsWith("Αδύνατη", CStr(c(2).Chart.ChartTitle.Text))
+        Assert.IsNotType(Of String)(c(2).Chart.SeriesCollection(2).XValues)
     End Sub
 End Class
