@@ -25,6 +25,7 @@ Partial Module IEA_Module1
         Dim TimeSerial1 As Date
         Dim x() As String
         Dim LineNumberTitle As Integer
+        Dim LineNo As Long
         LineNumberTitle = 14
 
         ' Only columns up to DateTime2ColNumber are kept, and any later fields are ignored.
@@ -57,15 +58,17 @@ Partial Module IEA_Module1
 
                 Try
 
+                    ' LineNumber turns -1 once the last line is read, so it is taken before the read.
+                    LineNo = MyReader.LineNumber + 1
                     DataLine = MyReader.ReadLine ' Read next line of data
                     x = DataLine.Split(Delimiters, StringSplitOptions.RemoveEmptyEntries)
 
                     ' A line needs at least DateTime2ColNumber + 2 fields, or it is skipped.
                     If UBound(x) - 1 < DateTime2ColNumber Then
                         ' skip this line
-                    ElseIf MyReader.LineNumber < LineNumberTitle Then
+                    ElseIf LineNo < LineNumberTitle Then
                         ' skip these lines
-                    ElseIf MyReader.LineNumber - 1 = LineNumberTitle Then 'Add Column names: the '-1' is required as startline is 1 and line number in NR_series starts from 0...
+                    ElseIf LineNo - 1 = LineNumberTitle Then 'Add Column names: the '-1' is required as startline is 1 and line number in NR_series starts from 0...
                         x = DataLine.Split(Delimiters, StringSplitOptions.RemoveEmptyEntries)
                         ' MyData is only sized when the title line is reached. It holds at most
                         ' NPmax data rows.
@@ -75,7 +78,7 @@ Partial Module IEA_Module1
                             ' Title k comes from field k + 1, and index 0 is left unset.
                             MyTitles(k) = x(k + 1)
                         Next k
-                    ElseIf MyReader.LineNumber - 1 >= LineNumberTitle Then
+                    ElseIf LineNo - 1 >= LineNumberTitle Then
                         x = DataLine.Split(Delimiters, StringSplitOptions.RemoveEmptyEntries)
                         k = 0
                         ' Each data row reads nc + 2 fields into nc stored values, because each
@@ -84,7 +87,8 @@ Partial Module IEA_Module1
                         For j = 0 To nc + 1 ' nc + 1 because the DATE and TIME columns are merged into one DateTime column
                             Text = x(j) ' Read next item         
 
-                            If j = DateTime1ColNumber - 1 Or j = DateTime2ColNumber - 1 Then
+                            ' The DateTime1 pair comes first, so the DateTime2 time sits one field later.
+                            If j = DateTime1ColNumber - 1 Or j = DateTime2ColNumber Then
                                 S = x(j + 1)
                                 ' Fixed character positions: the time field must be hh:mm:ss and
                                 ' the next field dd?MM?yyyy, with any single-character separator.
@@ -94,7 +98,7 @@ Partial Module IEA_Module1
                                 ' adds 0.25 to the whole-day serial of the date.
                                 MyData(i, k) = DateSerial2.ToOADate + TimeSerial1.ToOADate
                                 k = k + 1
-                            ElseIf j = DateTime1ColNumber Or j = DateTime2ColNumber Then
+                            ElseIf j = DateTime1ColNumber Or j = DateTime2ColNumber + 1 Then
                                 ' Nothing
                             Else
                                 MyData(i, k) = CDbl(Text)
@@ -116,7 +120,7 @@ Partial Module IEA_Module1
 
             End While
 
-            MsgBox(CStr(MyReader.LineNumber) & " lines")
+            MsgBox(CStr(LineNo - 1) & " lines")
             MyReader.Close()
             MyReader.Dispose()
 

@@ -179,6 +179,22 @@ Public Class IEATests
     End Sub
 
     <Fact>
+    Public Sub RRDataKeepsBothStampsAndTheLastLine()
+        ' Whitespace file: titles on line 14, each stamp a time and a date token.
+        Dim recs = Enumerable.Range(0, 12).Select(Function(j) Rec(5 + j, 5.1 + j, 180)).ToList()
+        Dim h = Open(Nothing), st = Function(t As Date) t.ToString("HH:mm:ss dd/MM/yyyy", Inv)
+        Dim file = Path.Combine(Path.GetDirectoryName(CStr(h.App.ActiveWorkbook.FullName)), "site_rr.txt")
+        IO.File.WriteAllLines(file, Enumerable.Range(1, 13).Select(Function(i) "lead " & i).Concat({"Time Date Ucup Ulidar Dir SDcup SDlidar ShCup ShLidar Temp Time2 Date2"}).
+            Concat(recs.Select(Function(r, j) st(#7/25/2012#.AddMinutes(10 * j)) & " " & String.Join(" ", r.Select(Function(v) v.ToString(Inv))) & " " & st(#7/25/2012#.AddMinutes(10 * j + 5)))))
+        h.App.Worksheets("Config").Cells(1, 2).Value = file
+        Assert.Contains("12 data (+ 1 title)", RunMain(h))
+        Dim s1 = h.App.Worksheets("Sheet1")
+        Assert.Equal(#7/25/2012 01:50:00#, CDate(s1.Cells(13, 1).Value))
+        Assert.Equal({16.0, 16.1, 15.0}, {2, 3, 9}.Select(Function(c) CDbl(s1.Cells(13, c).Value)))
+        Assert.Equal(#7/25/2012 01:55:00#, CDate(s1.Cells(13, 10).Value))
+    End Sub
+
+    <Fact>
     Public Sub EmptyDataPathEndsInMessage()
         Dim h = Open(Nothing)
         Dim seen = RunMain(h)
