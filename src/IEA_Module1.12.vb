@@ -39,8 +39,9 @@ Partial Module IEA_Module1
                 isample = isample + 1
             End If
         Next
-        ' At least one valid sample is needed; with none the arrays become empty and wrk(0) below
-        ' throws.
+        ' With no valid sample the arrays would be empty and wrk(0) below would throw, so the
+        ' table is left out.
+        If isample = 0 Then Exit Sub
         ReDim Preserve wrk(0 To isample - 1)
         ReDim Preserve xShExp(0 To isample - 1)
         Dim xu(0 To nqStat - 1, 0 To nShExpbins - 1) As Single
@@ -184,6 +185,7 @@ Partial Module IEA_Module1
                 isample = isample + 1
             End If
         Next
+        If isample = 0 Then Exit Sub ' no valid sample: the table is left out
         ReDim Preserve wrk(0 To isample - 1)
         ReDim Preserve xUref(0 To isample - 1)
         Dim xu(0 To nqStat - 1, 0 To nUbins - 1) As Single

@@ -32,7 +32,9 @@ Partial Module IEA_Module1
             End If
         Next i
 
-        ' Only the cnt accepted pairs are kept, compacted at the front.
+        ' Only the cnt accepted pairs are kept, compacted at the front; with none the table is
+        ' left out.
+        If cnt = 0 Then Exit Sub
         ReDim Preserve wrk(cnt - 1)
         ReDim Preserve U(cnt - 1)
 

@@ -5,8 +5,8 @@ Partial Module IEA_Module1
 
 
     Public Sub UrelerrorVsShearExp(ByVal oxl As Object)
-        ' Nothing is written when the lidar shear column is not mapped.
-        If (ShExpLidarColNumber <= 0) Then Return
+        ' Nothing is written when a shear or SDV column it reads is not mapped.
+        If (ShExpLidarColNumber <= 0 Or ShExpCupColNumber <= 0 Or UsdvRefCupColNumber <= 0 Or UsdvRefLidarColNumber <= 0) Then Return
 
 
         '::: availability  based on all valid data
@@ -41,6 +41,7 @@ Partial Module IEA_Module1
                 kk = kk + 1
             End If
         Next k
+        If kk = 0 Then Return ' no record kept: the table is left out
         ReDim Preserve wrk(kk - 1)
 
         Dim qstat(,) As Single
@@ -164,7 +165,7 @@ Partial Module IEA_Module1
 
     Public Sub ΤΙrelerrorVsShearExp(ByVal oxl As Object)
         ' Check to see that all required fields are there
-        If (ShExpLidarColNumber <= 0 Or UsdvRefCupColNumber <= 0 Or UsdvRefLidarColNumber <= 0 Or DIRrefColNumber <= 0) Then Return
+        If (ShExpLidarColNumber <= 0 Or ShExpCupColNumber <= 0 Or UsdvRefCupColNumber <= 0 Or UsdvRefLidarColNumber <= 0 Or DIRrefColNumber <= 0) Then Return
 
 
         '::: availability  based on all valid data
@@ -193,6 +194,7 @@ Partial Module IEA_Module1
                 kk = kk + 1
             End If
         Next k
+        If kk = 0 Then Return ' no record kept: the table is left out
         ReDim Preserve wrk(kk - 1)
         ReDim Preserve wrk4(kk - 1)
 

@@ -37,8 +37,9 @@ Partial Module IEA_Module1
                     jj = jj + 1
                 End If
             Next
-            ' At least one record must pass the filter. With jj = 0 the arrays become zero length
-            ' and wrk(0) in the bin_xy call is out of range.
+            ' At least one record must pass the filter. With jj = 0 the arrays would be zero length
+            ' and wrk(0) in the bin_xy call out of range, so the table is left out.
+            If jj = 0 Then Exit Sub
             ReDim Preserve wrk(jj - 1)
             ReDim Preserve ws1(jj - 1)
 
@@ -207,6 +208,7 @@ Partial Module IEA_Module1
                     jj = jj + 1
                 End If
             Next
+            If jj = 0 Then Exit Sub ' no record kept: the table is left out
             ReDim Preserve wrk(jj - 1)
             ReDim Preserve Tmp(jj - 1)
 

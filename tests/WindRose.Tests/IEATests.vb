@@ -195,6 +195,23 @@ Public Class IEATests
     End Sub
 
     <Fact>
+    Public Sub FilteredTablesSurviveNoKeptRecordOrNoSigma()
+        ' Every cup speed under 4 m/s: the shear, TI and temperature tables keep no record and
+        ' are left out; the direction table of the shear error is still written.
+        Dim h = Open(Enumerable.Range(0, 20).Select(Function(j) Rec(3.8 + j * 0.01, 3.9, 180)).ToList())
+        RunMain(h)
+        Dim s2 = h.App.Worksheets("Sheet2")
+        Assert.Equal({"DIRfrom", Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing}, {1060, 700, 750, 800, 860, 920, 980, 1030}.Select(Function(r) s2.Cells(r, 16).Value))
+        ' No cup σ column: the table by lidar shear is skipped, as the TI tables are.
+        h = Open(Enumerable.Range(0, 20).Select(Function(j) Rec(5 + j * 0.1, 5.2 + j * 0.1, 180)).ToList())
+        h.App.Worksheets("Config").Cells(5, 2).Value = 0
+        RunMain(h)
+        s2 = h.App.Worksheets("Sheet2")
+        Assert.Null(s2.Cells(920, 16).Value)
+        Assert.Equal("Tempfrom", s2.Cells(1030, 16).Value)
+    End Sub
+
+    <Fact>
     Public Sub EmptyDataPathEndsInMessage()
         Dim h = Open(Nothing)
         Dim seen = RunMain(h)
