@@ -102,7 +102,7 @@ Partial Module IEA_Module1
                         .Cells(i + 2, 18) = g(7, i) - g(6, i)
                         .Cells(i + 2, 19) = g(9, i) - g(8, i)
                     End If
-                    .Cells(i + 2, 21) = g(7, i) + 5.0             '09/04/2014
+                    .Cells(i + 2, 21) = g(6, i) + 5.0             '09/04/2014
                     .Cells(i + 2, 22) = 5.0                       '09/04/2014
                 Next i
                 .Cells(2 + 1, 20) = -99.99

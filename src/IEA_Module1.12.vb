@@ -115,7 +115,7 @@ Partial Module IEA_Module1
                     .Cells(i + 2, 18) = xu(7, i) - xu(6, i)
                     .Cells(i + 2, 19) = xu(9, i) - xu(8, i)
                 End If
-                .Cells(i + 2, 21) = xu(7, i) + 100.0
+                .Cells(i + 2, 21) = xu(6, i) + 100.0
                 .Cells(i + 2, 22) = 100.0
             Next
             ' The axis helper series has values only in the first and last data rows.
@@ -248,7 +248,7 @@ Partial Module IEA_Module1
                     .Cells(i + 2, 18) = xu(7, i) - xu(6, i)
                     .Cells(i + 2, 19) = xu(9, i) - xu(8, i)
                 End If
-                .Cells(i + 2, 21) = xu(7, i) + 100.0
+                .Cells(i + 2, 21) = xu(6, i) + 100.0
                 .Cells(i + 2, 22) = 100.0
             Next
             .Cells(3, 20) = -99.99

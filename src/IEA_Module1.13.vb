@@ -103,7 +103,7 @@ Partial Module IEA_Module1
                         .Cells(i + 2, 18) = stats(7, i) - stats(6, i)
                         .Cells(i + 2, 19) = stats(9, i) - stats(8, i)
                     End If
-                    .Cells(i + 2, 21) = stats(7, i) + 5.0
+                    .Cells(i + 2, 21) = stats(6, i) + 5.0
                     .Cells(i + 2, 22) = 5.0
 
                 Next i
@@ -229,7 +229,7 @@ Partial Module IEA_Module1
                         .Cells(i + 2, 18) = stats(7, i) - stats(6, i)
                         .Cells(i + 2, 19) = stats(9, i) - stats(8, i)
                     End If
-                    .Cells(i + 2, 21) = stats(7, i) + 5.0
+                    .Cells(i + 2, 21) = stats(6, i) + 5.0
                     .Cells(i + 2, 22) = 5.0
 
                 Next i
@@ -243,10 +243,10 @@ Partial Module IEA_Module1
                 Next
 
                 'Now calc probability of occurrence
-                For i = 1 To NT - 1
-                    If i = 1 Then
-                        ' This denominator includes bin 0, so the last share is 1 -
-                        ' Nd(0)/totalNum. When totalNum is 0 the shares become NaN instead of
+                For i = 0 To NT - 1
+                    If i = 0 Then
+                        ' The running share starts at bin 0 (north), as totalNum does, so the
+                        ' last share is 1. When totalNum is 0 the shares become NaN instead of
                         ' raising.
                         .Cells(i + 2, 15).value = Nd(i) / totalNum
                     Else

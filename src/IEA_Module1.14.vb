@@ -113,9 +113,9 @@ Partial Module IEA_Module1
                     .Cells(ibin + 2, 18).value = qstat(7, ibin) - qstat(6, ibin)
                     .Cells(ibin + 2, 19).value = qstat(9, ibin) - qstat(8, ibin)
                 End If
-                ' P25 and the zero line are both shifted by 100, so the zero line sits at 100. A
-                ' P25 of -3 becomes 97.
-                .Cells(ibin + 2, 21).value = qstat(7, ibin) + 100.0
+                ' P5 and the zero line are both shifted by 100, so the zero line sits at 100. A
+                ' P5 of -3 becomes 97.
+                .Cells(ibin + 2, 21).value = qstat(6, ibin) + 100.0
                 .Cells(ibin + 2, 22).value = 100.0
             Next ibin
             ' Only the first and last bin rows get a value, which spans the fake axis across the
@@ -257,7 +257,7 @@ Partial Module IEA_Module1
                     .Cells(ibin + 2, 18).value = qstat(7, ibin) - qstat(6, ibin)
                     .Cells(ibin + 2, 19).value = qstat(9, ibin) - qstat(8, ibin)
                 End If
-                .Cells(ibin + 2, 21).value = qstat(7, ibin) + 100.0
+                .Cells(ibin + 2, 21).value = qstat(6, ibin) + 100.0
                 .Cells(ibin + 2, 22).value = 100.0
             Next ibin
             .Cells(2, 20).value = -99.99

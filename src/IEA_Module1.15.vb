@@ -114,9 +114,9 @@ Partial Module IEA_Module1
                         .Cells(ii + 2, 18) = tbl(7, ii) - tbl(6, ii)
                         .Cells(ii + 2, 19) = tbl(9, ii) - tbl(8, ii)
                     End If
-                    ' A constant 100 is added to P25. Column 22 holds the same 100, so at this
+                    ' A constant 100 is added to P5. Column 22 holds the same 100, so at this
                     ' offset it marks zero error.
-                    .Cells(ii + 2, 21) = tbl(7, ii) + 100.0
+                    .Cells(ii + 2, 21) = tbl(6, ii) + 100.0
                     .Cells(ii + 2, 22) = 100.0
                 Next
 
@@ -275,7 +275,7 @@ Partial Module IEA_Module1
                         .Cells(ii + 2, 18) = tbl(7, ii) - tbl(6, ii)
                         .Cells(ii + 2, 19) = tbl(9, ii) - tbl(8, ii)
                     End If
-                    .Cells(ii + 2, 21) = tbl(7, ii) + 100.0
+                    .Cells(ii + 2, 21) = tbl(6, ii) + 100.0
                     .Cells(ii + 2, 22) = 100.0
                 Next
 

@@ -110,7 +110,7 @@ Partial Module IEA_Module1
 
                     ' Column 21 adds the same 100 that column 22 holds, so both columns carry one
                     ' offset.
-                    .Cells(i + 2, 21) = q(7, i) + 100.0
+                    .Cells(i + 2, 21) = q(6, i) + 100.0
                     .Cells(i + 2, 22) = 100.0
                 Next i
 
@@ -249,7 +249,7 @@ Partial Module IEA_Module1
                     End If
 
                     ' This table uses an offset of 5 in columns 21 and 22, not 100.
-                    .Cells(i + 2, 21) = q(7, i) + 5.0
+                    .Cells(i + 2, 21) = q(6, i) + 5.0
                     .Cells(i + 2, 22) = 5.0
                 Next i
 

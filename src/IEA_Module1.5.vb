@@ -352,8 +352,8 @@ Partial Module IEA_Module1
                     .Cells(i + 2, 19).Value = DIST(9, i) - DIST(8, i) 'whisker above the box is from P75-P95
                 End If
                 ' Values are shifted by 100 so that the ZeroError series at 100 marks zero error;
-                ' a P25 of -2 plots at 98.
-                .Cells(i + 2, 21).Value = DIST(7, i) + 100.0#
+                ' a P5 of -2 plots at 98.
+                .Cells(i + 2, 21).Value = DIST(6, i) + 100.0#
                 .Cells(i + 2, 22).Value = 100.0#
             Next i
             'To get 0 line inside a clustered chart I add a couple values and will adjust the high/low in the chart
@@ -366,10 +366,10 @@ Partial Module IEA_Module1
             For i = 0 To NT - 1
                 SumData = SumData + DIST_n(i)
             Next i
-            ' SumData includes sector 0 but the running total starts at sector 1, so the last
-            ' value equals 1 minus sector 0's share.
-            For i = 1 To NT - 1
-                If i = 1 Then
+            ' The running total starts at sector 0 (north), as SumData does, so the last value
+            ' is 100%.
+            For i = 0 To NT - 1
+                If i = 0 Then
                     .Cells(i + 2, 15).value = DIST_n(i) / SumData
                 Else
                     .Cells(i + 2, 15).value = .Cells(i + 1, 15).value + DIST_n(i) / SumData

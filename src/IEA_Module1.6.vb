@@ -103,7 +103,7 @@ Partial Module IEA_Module1
                         .Cells(ir + 2, 18) = statistic(7, ir) - statistic(6, ir)
                         .Cells(ir + 2, 19) = statistic(9, ir) - statistic(8, ir)
                     End If
-                    .Cells(ir + 2, 21) = statistic(7, ir) + 5.0
+                    .Cells(ir + 2, 21) = statistic(6, ir) + 5.0
                     .Cells(ir + 2, 22) = 5.0
                 Next
 
@@ -116,10 +116,10 @@ Partial Module IEA_Module1
                     ndata = ndata + numData(ir)
                 Next
 
-                ' Bin 0 is left out of the running total but counted in ndata; counts 10, 20, 30
-                ' give 33.33% then 83.33%.
-                For ir = 1 To NT - 1
-                    If ir = 1 Then
+                ' The running total starts at bin 0 (north), as ndata does; counts 10, 20, 30
+                ' give 16.67%, 50% then 100%.
+                For ir = 0 To NT - 1
+                    If ir = 0 Then
                         .Cells(ir + 2, 15).value = numData(ir) / ndata
                     Else
                         ' This reads the row just written above, so the loop must run upward in

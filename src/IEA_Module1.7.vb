@@ -105,7 +105,7 @@ Partial Module IEA_Module1
                         .Cells(i + 2, 18) = MyStatTIerror(7, i) - MyStatTIerror(6, i) ' whisker-
                         .Cells(i + 2, 19) = MyStatTIerror(9, i) - MyStatTIerror(8, i) ' whisker+
                     End If
-                    .Cells(i + 2, 21) = MyStatTIerror(7, i) + 100.0
+                    .Cells(i + 2, 21) = MyStatTIerror(6, i) + 100.0
                     .Cells(i + 2, 22) = 100.0
                 Next i
                 .Cells(3, 20) = -99.99

@@ -106,7 +106,7 @@ Partial Module IEA_Module1
                         .Cells(i + 2, 19) = NumData(9, i) - NumData(8, i)
                     End If
 
-                    .Cells(i + 2, 21) = NumData(7, i) + 5.0# ' P5 plus % offset for chart crunching
+                    .Cells(i + 2, 21) = NumData(6, i) + 5.0# ' P5 plus % offset for chart crunching
                     ' This base must equal the offset added in column 21 for the chart to line up.
                     .Cells(i + 2, 22) = 5.0# ' base for P5 offset for chart crunching (see column 20)
                 Next i
@@ -252,7 +252,7 @@ Partial Module IEA_Module1
 
                     ' This offset is 100, not the 5 used in the TI table, and must match the base
                     ' in column 22.
-                    .Cells(i + 2, 21) = NumData(7, i) + 100.0# ' P5 plus offset for chart crunching
+                    .Cells(i + 2, 21) = NumData(6, i) + 100.0# ' P5 plus offset for chart crunching
                     .Cells(i + 2, 22) = 100.0# ' base for P5 offset for chart crunching (see columm 20)
                 Next i
 

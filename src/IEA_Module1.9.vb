@@ -139,7 +139,7 @@ Partial Module IEA_Module1
                     End If
                     ' Column 22 holds the same offset, so it marks zero error on the shifted
                     ' scale. Change both together.
-                    .Cells(i + 2, 21) = xbin(7, i) + 100.0 'P5 + offset for graphs
+                    .Cells(i + 2, 21) = xbin(6, i) + 100.0 'P5 + offset for graphs
                     .Cells(i + 2, 22) = 100.0
                 Next i
 
@@ -151,12 +151,12 @@ Partial Module IEA_Module1
                 For i As Integer = 0 To WindRose.NT - 1
                     nall = nall + nhrs(i)
                 Next i
-                ' Bin 0 is left out: its row stays empty and the running share starts at bin 1.
+                ' The running share starts at bin 0 (north), as nall does.
                 ' Each row adds to the value read back from the row above, so rows must be filled
-                ' in order. Example: nhrs = 10, 20, 30 gives empty, 33.33%, 83.33%. With no
+                ' in order. Example: nhrs = 10, 20, 30 gives 16.67%, 50%, 100%. With no
                 ' records nall is 0, and the division gives NaN instead of raising an error.
-                For i As Integer = 1 To WindRose.NT - 1
-                    If i = 1 Then
+                For i As Integer = 0 To WindRose.NT - 1
+                    If i = 0 Then
                         .Cells(2 + i, 15).value = CDbl(nhrs(i)) / CDbl(nall)
                     Else
                         .Cells(2 + i, 15).value = .Cells(1 + i, 15).value + CDbl(nhrs(i)) / CDbl(nall)
@@ -288,7 +288,7 @@ Partial Module IEA_Module1
                         .Cells(i + 2, 19) = xbin(9, i) - xbin(8, i) '95-75(+) whisker
                     End If
                     ' The offset of 5 matches column 22. Keep the two in step.
-                    .Cells(i + 2, 21) = xbin(7, i) + 5.0 'P5 + offset for graphs
+                    .Cells(i + 2, 21) = xbin(6, i) + 5.0 'P5 + offset for graphs
                     .Cells(i + 2, 22) = CDbl(5)
                 Next i
 
@@ -299,8 +299,8 @@ Partial Module IEA_Module1
                 For i As Integer = 0 To WindRose.NT - 1
                     nall = nall + nhrs(i)
                 Next i
-                For i As Integer = 1 To WindRose.NT - 1
-                    If i = 1 Then
+                For i As Integer = 0 To WindRose.NT - 1
+                    If i = 0 Then
                         ' In VB, / on Integers returns Double, so the shares are not truncated to
                         ' 0.
                         .Cells(2 + i, 15).value = nhrs(i) / nall

@@ -212,6 +212,25 @@ Public Class IEATests
     End Sub
 
     <Fact>
+    Public Sub BoxBaseIsP5AndDirectionSharesEndAtOne()
+        Dim h = Open(Enumerable.Range(0, 200).Select(Function(j) New Double() {8 + (j Mod 3), 8.1 + (j Mod 4) * 0.1, 5 * j Mod 360, 0.8 + (j Mod 10) * 0.01, 0.85 + (j Mod 7) * 0.02, 0.2, 0.2 + (j Mod 9) * 0.01, 15}).ToList())
+        RunMain(h)
+        ' Column 21 of every box table is P5 (column 9) plus the offset of column 22.
+        Dim s2 = h.App.Worksheets("Sheet2"), boxes = 0
+        For r = 81 To 1132
+            If TypeOf s2.Cells(r, 37).Value Is Double AndAlso CDbl(s2.Cells(r, 18).Value) > 0 Then
+                Assert.Equal(CDbl(s2.Cells(r, 24).Value) + CDbl(s2.Cells(r, 37).Value), CDbl(s2.Cells(r, 36).Value), 4)
+                boxes += 1
+            End If
+        Next
+        Assert.True(boxes > 20)
+        ' The five direction tables count the north sector in their cumulative share.
+        For Each r In {252, 332, 562, 642, 1132}
+            Assert.Equal(1.0, CDbl(s2.Cells(r, 30).Value), 5)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub EmptyDataPathEndsInMessage()
         Dim h = Open(Nothing)
         Dim seen = RunMain(h)
