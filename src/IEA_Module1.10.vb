@@ -135,6 +135,7 @@ Partial Module IEA_Module1
 
                 .Columns(15).NumberFormat = "0.00%"
                 .Columns(4).NumberFormat = "0.00%"
+                .Columns(5).NumberFormat = "0.00%"
                 .Columns(6).NumberFormat = "0.00%"
                 .Columns(7).NumberFormat = "0.00%"
                 .Columns(9).NumberFormat = "0.00%"

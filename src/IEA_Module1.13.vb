@@ -255,8 +255,9 @@ Partial Module IEA_Module1
                 Next i
                 .Columns(15).NumberFormat = "0.00%"
                 ' Values are relative errors, so the statistic columns are shown as percentages.
-                ' SDV, counts and hours keep their own format.
+                ' Counts and hours keep their own format.
                 .Columns(4).NumberFormat = "0.00%"
+                .Columns(5).NumberFormat = "0.00%"
                 .Columns(6).NumberFormat = "0.00%"
                 .Columns(7).NumberFormat = "0.00%"
                 .Columns(9).NumberFormat = "0.00%"

@@ -276,6 +276,7 @@ Partial Module IEA_Module1
                 .Columns(15).NumberFormat = "0.00%"
 
                 .Columns(4).NumberFormat = "0.00%"          'correct from before to after ....4/2011
+                .Columns(5).NumberFormat = "0.00%"
 
                 .Columns(6).NumberFormat = "0.00%"          'correct from before to after ....4/2011
                 .Columns(7).NumberFormat = "0.00%"          'correct from before to after ....4/2011

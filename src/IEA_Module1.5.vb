@@ -156,7 +156,7 @@ Partial Module IEA_Module1
         Dim XLSheet2
         XLSheet2 = oxl.Worksheets("Sheet2") ' Late binding The object class is set to Object
         ' 24 hour rows plus a header, 17 columns wide.
-        rng = oxl.Range(XLSheet2.Cells(Tbl2Row, Tbl2Col), XLSheet2.Cells(Tbl2Row + 23, Tbl2Col + 16)) ' this takes longer 
+        rng = oxl.Range(XLSheet2.Cells(Tbl2Row, Tbl2Col), XLSheet2.Cells(Tbl2Row + 24, Tbl2Col + 16)) ' this takes longer 
 
         ' CHANGE NUMBERS INTO ASCII
         With rng

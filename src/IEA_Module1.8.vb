@@ -142,6 +142,7 @@ Partial Module IEA_Module1
                 ' Format columns as Percent
                 .Columns(15).NumberFormat = "0.00%" ' win rate
                 .Columns(4).NumberFormat = "0.00%"
+                .Columns(5).NumberFormat = "0.00%"
                 .Columns(6).NumberFormat = "0.00%"
                 .Columns(7).NumberFormat = "0.00%"
                 .Columns(9).NumberFormat = "0.00%"

@@ -266,12 +266,12 @@ Partial Module IEA_Module1
             ' loaded.
             If DistRsdMast <= 0.0 Then
                 MsgBox("DistRsdMast=0 !", MsgBoxStyle.Critical)
-                e.Cells(14, 1).value = "Distance RSD-Mast"
+                e.Cells(16, 1).value = "Distance RSD-Mast"
             Else
                 MeasHeight = e.Cells(17, 2).value
                 If MeasHeight <= 0.0 Then
                     MsgBox("MeasHeight=0 !", MsgBoxStyle.Critical)
-                    e.Cells(15, 1).value = "RSD Meas.Height"
+                    e.Cells(17, 1).value = "RSD Meas.Height"
                 Else
                     WTunc = e.Cells(18, 2).value
                     ClassK = e.Cells(19, 2).value
