@@ -144,7 +144,6 @@ Namespace Microsoft.Office.Interop.Excel
         Inherits Inert
         Public Property Bold As Object = False
         Public Property Color As Double = 0
-        Public Property ColorIndex As Integer = XlColorIndex.xlColorIndexAutomatic
         Public Property Size As Object = 11.0
     End Class
 
