@@ -42,22 +42,22 @@ Partial Module WindRose
         For m = 1 To NT 'events
             For n = 1 To nbin
                 ligne = LineInput(1)
-                events(m, n, 1) = Val(Mid(ligne, 1, mPow))
-                events(m, n, 2) = Val(Mid(ligne, mRPM, mPow))
-                DDvsUF(m, n) = Val(Mid(ligne, 21, mPow))
+                events(m, n, 1) = Val(Mid(ligne, 1, 10))
+                events(m, n, 2) = Val(Mid(ligne, 11, 10))
+                DDvsUF(m, n) = Val(Mid(ligne, 21, 10))
             Next n
         Next m
         For n = 1 To nbin
             ligne = LineInput(1)
-            tot(n, 1) = Val(Mid(ligne, 1, mPow))
-            tot(n, 2) = Val(Mid(ligne, mRPM, mPow))
-            ntot(n) = Val(Mid(ligne, 21, mPow))
+            tot(n, 1) = Val(Mid(ligne, 1, 10))
+            tot(n, 2) = Val(Mid(ligne, 11, 10))
+            ntot(n) = Val(Mid(ligne, 21, 10))
         Next n
         For m = 1 To NT
             ligne = LineInput(1)
-            totUF(m, 1) = Val(Mid(ligne, 1, mPow))
-            totUF(m, 2) = Val(Mid(ligne, mRPM, mPow))
-            ntotUF(m) = Val(Mid(ligne, 21, mPow))
+            totUF(m, 1) = Val(Mid(ligne, 1, 10))
+            totUF(m, 2) = Val(Mid(ligne, 11, 10))
+            ntotUF(m) = Val(Mid(ligne, 21, 10))
         Next m
         FileClose(1)
         ' The file is deleted once it has been read, so running this again needs the file to be
@@ -88,10 +88,10 @@ Partial Module WindRose
             End If
             Xmouth.Font.Color = RGB(128, 0, 0)
             Xmouth.Font.Bold = True
-            Xmouth.Font.Size = mRPM
+            Xmouth.Font.Size = 11
             Xmouth = Nothing
 
-            .Rows(i).RowHeight = InputTable2Col0 'defaults= 10.5
+            .Rows(i).RowHeight = 20 'defaults= 10.5
             Xmouth = .Cells(i + 1, j)
             Xmouth.Value = "m/s"
             For m = 1 To NT ' total # of direction sectors
@@ -127,8 +127,8 @@ Partial Module WindRose
             With rng 'Total distribution table
                 .RowHeight = 10.5 'The default is 10.5
                 With .Columns(1) 'wind speed column
-                    .Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
-                    .Borders(CType(mPow, Excel.XlBordersIndex)).Weight = Excel.XlBorderWeight.xlMedium
+                    .Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+                    .Borders(Excel.XlBordersIndex.xlEdgeRight).Weight = Excel.XlBorderWeight.xlMedium
                     .HorizontalAlignment = Excel.Constants.xlRight
                     .Font.Color = RGB(128, 0, 0)
                     .Font.Bold = True
@@ -140,7 +140,7 @@ Partial Module WindRose
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble
                 .Borders.Weight = Excel.XlBorderWeight.xlThick
                 .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                .Borders(CType(mRPM, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlLineStyleNone
+                .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                 ' Shades bins in pairs: range rows 2-3, 6-7, 10-11 and so on. When n equals nbin,
                 ' n+1 is still the last bin row.
                 For n = 2 To nbin Step 4
@@ -189,9 +189,9 @@ Partial Module WindRose
             ' at row nbin+3.
             i = nbin + 6
             Xmouth = .Cells(i, j)
-            Xmouth.Font.Color = RGB(64, InputHiddenCol, 81) 'Colour of title row
+            Xmouth.Font.Color = RGB(64, 49, 81) 'Colour of title row
             Xmouth.Font.Bold = True '-title row font
-            Xmouth.Font.Size = mRPM
+            Xmouth.Font.Size = 11
             If GR = True Then
                 Xmouth.Value = "Αριθμός κατάλληλων ημερών για εργασίες με γερανό ( Uhub < 4bft συνεχώς, μεταξύ 7:00-17:00 )"
             Else
@@ -202,16 +202,16 @@ Partial Module WindRose
             tempVar = InStr(1, Xmouth.Value, "(", CompareMethod.Text)
             Xmouth.Characters(tempVar).Font.Bold = False
             Xmouth = Nothing
-            .Rows(i).RowHeight = InputTable2Col0 'defaults= 10.5
+            .Rows(i).RowHeight = 20 'defaults= 10.5
 
             For m = 1 To 12
-                ' Month headers come from column 26 of TempData, starting after row mCtrlB.
-                .Cells(i + 1, j + m - 1).Value = oXL.Worksheets("TempData").Cells(m + mCtrlB, 26).value
+                ' Month headers come from column 26 of TempData, starting after row 13.
+                .Cells(i + 1, j + m - 1).Value = oXL.Worksheets("TempData").Cells(m + 13, 26).value
             Next m
             .Cells(i + 1, j + 12).Value = IIf(GR = True, "Σύνολο", "Total")
             ' The formula is written before the month cells are filled, and Excel updates it as
             ' they arrive. Blanked months add nothing to it.
-            .Cells(i + 2, j + 12).Formula = "=SUM(" & NR(i + 2, j, i + 2, j + mRPM) & ")"
+            .Cells(i + 2, j + 12).Formula = "=SUM(" & NR(i + 2, j, i + 2, j + 11) & ")"
             FileOpen(1, "monthly_days_for_crane_works.txt", OpenMode.Input)
             For m = 1 To 12
                 ' All five values are read on every record to keep the file position. Only Ndx and
@@ -237,21 +237,21 @@ Partial Module WindRose
                 .Rows.HorizontalAlignment = Excel.Constants.xlCenter
                 .Rows(1).Font.Bold = True
                 .Rows(1).Font.Color = RGB(253, 253, 253)
-                .Rows(1).Interior.Color = RGB(64, InputHiddenCol, 81) 'title row colour
+                .Rows(1).Interior.Color = RGB(64, 49, 81) 'title row colour
                 .Borders.LineStyle = Excel.XlLineStyle.xlDouble
                 .Borders.Weight = Excel.XlBorderWeight.xlThick
                 .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                .Borders(CType(mRPM, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                .Columns(mCtrlB).Interior.color = ColorTranslator.ToOle(Color.Silver)
-                .Columns(mCtrlB).Font.Bold = False
-                .Cells(2, mCtrlB).Font.Bold = True
-                .Cells(1, mCtrlB).Font.Color = ColorTranslator.ToOle(Color.Black)
+                .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
+                .Columns(13).Interior.color = ColorTranslator.ToOle(Color.Silver)
+                .Columns(13).Font.Bold = False
+                .Cells(2, 13).Font.Bold = True
+                .Cells(1, 13).Font.Color = ColorTranslator.ToOle(Color.Black)
             End With
             rng = Nothing
 
             ' Monthly distribution
             oXL.StatusBar = "Preparing the Tables Sheet...(Monthly Data distributions/Ubin)"
-            i = nbin + mPow
+            i = nbin + 10
             j = 1
             ' Everything up to the matching End If depends on 12dd.txt, including the per-month
             ' tables. Handle 1 stays open on this file until those tables have been read.
@@ -264,10 +264,10 @@ Partial Module WindRose
                 End If
                 Xmouth.Font.Color = RGB(83, 141, 213)
                 Xmouth.Font.Bold = True '-bold
-                Xmouth.Font.Size = mRPM
+                Xmouth.Font.Size = 11
                 Xmouth = Nothing
 
-                .Rows(i).RowHeight = InputTable2Col0 'defaults= 10.5
+                .Rows(i).RowHeight = 20 'defaults= 10.5
                 Xmouth = .Cells(i + 1, j)
                 Xmouth.Value = "m/s"
                 'reads monthly data
@@ -277,7 +277,7 @@ Partial Module WindRose
                 ' Avail.). Two extra lines are skipped after the last bin row.
                 For n = 1 To nbin + 4
                     ligne = LineInput(1)
-                    For m = 1 To mCtrlC
+                    For m = 1 To 14
                         ' Fixed-width fields of 9 characters start at column 5. Field m starts at
                         ' 5+(m-1)*9, so field 3 starts at 23. Zero values are shown blank.
                         tempVar = Mid(ligne, 5 + (m - 1) * 9, 9)
@@ -307,15 +307,15 @@ Partial Module WindRose
                 Xmouth.Value = "Weibull C"
                 Xmouth = .Cells(i + nbin + 5, j)
                 Xmouth.Value = "Avail."
-                .Range(.Cells(i + 2, j + 1), .Cells(i + nbin + 1, j + mCtrlC)).NumberFormat = "0.0%"
-                .Range(.Cells(i + nbin + 2, j + 1), .Cells(i + nbin + 3, j + mCtrlC)).NumberFormat = "0.00"
-                .Range(.Cells(i + nbin + 4, j + 1), .Cells(i + nbin + 5, j + mCtrlC)).NumberFormat = "0.0"
-                rng = .Range(.Cells(i + 1, j), .Cells(i + nbin + 5, j + mCtrlC))
+                .Range(.Cells(i + 2, j + 1), .Cells(i + nbin + 1, j + 14)).NumberFormat = "0.0%"
+                .Range(.Cells(i + nbin + 2, j + 1), .Cells(i + nbin + 3, j + 14)).NumberFormat = "0.00"
+                .Range(.Cells(i + nbin + 4, j + 1), .Cells(i + nbin + 5, j + 14)).NumberFormat = "0.0"
+                rng = .Range(.Cells(i + 1, j), .Cells(i + nbin + 5, j + 14))
                 With rng
                     .RowHeight = 10.5 'The default is 10.5
                     With .Columns(1) 'wind speed column
-                        .Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
-                        .Borders(CType(mPow, Excel.XlBordersIndex)).Weight = Excel.XlBorderWeight.xlMedium
+                        .Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+                        .Borders(Excel.XlBordersIndex.xlEdgeRight).Weight = Excel.XlBorderWeight.xlMedium
                         .HorizontalAlignment = Excel.Constants.xlRight
                         .Font.Color = RGB(83, 141, 213)
                         .Font.Bold = True
@@ -327,7 +327,7 @@ Partial Module WindRose
                     .Borders.LineStyle = Excel.XlLineStyle.xlDouble
                     .Borders.Weight = Excel.XlBorderWeight.xlThick
                     .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                    .Borders(CType(mRPM, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlLineStyleNone
+                    .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                     For n = 2 To nbin Step 4
                         .Rows(n).Interior.Color = RGB(242, 242, 242)
                         .Rows(n + 1).Interior.Color = RGB(242, 242, 242)
@@ -337,8 +337,8 @@ Partial Module WindRose
                     .Rows((nbin + 2) & ":" & (nbin + 5)).Interior.Color = RGB(221, 221, 221)
                     .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Bold = True
                     .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Color = ColorTranslator.ToOle(Color.Black)
-                    .Columns(1).Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
-                    .Columns(3).Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
+                    .Columns(1).Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+                    .Columns(3).Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
                 End With
                 rng = Nothing
 
@@ -376,10 +376,10 @@ Partial Module WindRose
                     End If
                     Xmouth.Font.Color = ColorTranslator.ToOle(Color.Gray)
                     Xmouth.Font.Bold = True
-                    Xmouth.Font.Size = mRPM
+                    Xmouth.Font.Size = 11
                     Xmouth = Nothing
 
-                    .Rows(i).RowHeight = InputTable2Col0 'defaults= 10.5
+                    .Rows(i).RowHeight = 20 'defaults= 10.5
                     Xmouth = .Cells(i + 1, j)
                     Xmouth.Value = "m/s"
                     ' Handle 2 is used because handle 1 still holds 12dd.txt open.
@@ -387,7 +387,7 @@ Partial Module WindRose
                     ligne = LineInput(2)
                     For n = 1 To nbin + 4
                         ligne = LineInput(2)
-                        For m = 1 To mCtrlC
+                        For m = 1 To 14
                             tempVar = Mid(ligne, 5 + (m - 1) * 9, 9)
                             .Cells(i + 1 + n, j + m).Value = IIf(tempVar <> 0.0, tempVar, "")
                         Next m
@@ -414,15 +414,15 @@ Partial Module WindRose
                     Xmouth.Value = "Weibull C"
                     Xmouth = .Cells(i + nbin + 5, j)
                     Xmouth.Value = "Avail."
-                    .Range(.Cells(i + 2, j + 1), .Cells(i + nbin + 1, j + mCtrlC)).NumberFormat = "0.0%"
-                    .Range(.Cells(i + nbin + 2, j + 1), .Cells(i + nbin + 3, j + mCtrlC)).NumberFormat = "0.00"
-                    .Range(.Cells(i + nbin + 4, j + 1), .Cells(i + nbin + 5, j + mCtrlC)).NumberFormat = "0.0"
-                    rng = .Range(.Cells(i + 1, j), .Cells(i + nbin + 5, j + mCtrlC))
+                    .Range(.Cells(i + 2, j + 1), .Cells(i + nbin + 1, j + 14)).NumberFormat = "0.0%"
+                    .Range(.Cells(i + nbin + 2, j + 1), .Cells(i + nbin + 3, j + 14)).NumberFormat = "0.00"
+                    .Range(.Cells(i + nbin + 4, j + 1), .Cells(i + nbin + 5, j + 14)).NumberFormat = "0.0"
+                    rng = .Range(.Cells(i + 1, j), .Cells(i + nbin + 5, j + 14))
                     With rng
                         .RowHeight = 10.5 'The default is 10.5
                         With .Columns(1) 'wind speed column
-                            .Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
-                            .Borders(CType(mPow, Excel.XlBordersIndex)).Weight = Excel.XlBorderWeight.xlMedium
+                            .Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+                            .Borders(Excel.XlBordersIndex.xlEdgeRight).Weight = Excel.XlBorderWeight.xlMedium
                             .HorizontalAlignment = Excel.Constants.xlRight
                             .Font.Color = ColorTranslator.ToOle(Color.Gray)
                             .Font.Bold = True
@@ -434,7 +434,7 @@ Partial Module WindRose
                         .Borders.LineStyle = Excel.XlLineStyle.xlDouble
                         .Borders.Weight = Excel.XlBorderWeight.xlThick
                         .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                        .Borders(CType(mRPM, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlLineStyleNone
+                        .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                         For n = 2 To nbin Step 4
                             .Rows(n).Interior.Color = RGB(242, 242, 242)
                             .Rows(n + 1).Interior.Color = RGB(242, 242, 242)
@@ -442,8 +442,8 @@ Partial Module WindRose
                         .Rows((nbin + 2) & ":" & (nbin + 5)).Interior.Color = RGB(221, 221, 221)
                         .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Bold = True
                         .Rows((nbin + 2) & ":" & (nbin + 5)).Font.Color = ColorTranslator.ToOle(Color.Black)
-                        .Columns(1).Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
-                        .Columns(3).Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
+                        .Columns(1).Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+                        .Columns(3).Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
                     End With
                     rng = Nothing
                 End If
@@ -460,24 +460,24 @@ Partial Module WindRose
                     Xmouth.Value = IIf(GR = True, "Πίνακας κατανομής δεδομένων σε format WASP.TAB", "Data distribution - format WASP.TAB")
                     Xmouth.Font.Color = RGB(79, 98, 40)
                     Xmouth.Font.Bold = True
-                    Xmouth.Font.Size = mRPM
+                    Xmouth.Font.Size = 11
                     Xmouth = Nothing
 
-                    .Rows(i).RowHeight = InputTable2Col0 'defaults= 10.5
+                    .Rows(i).RowHeight = 20 'defaults= 10.5
                     ' Handle 1 is still open on 12dd.txt for the per-month blocks read below, so
                     ' this read must use another file number.
-                    FileOpen(mRPM, "Wasp.tab", OpenMode.Input)
+                    FileOpen(11, "Wasp.tab", OpenMode.Input)
                     n = 0
                     ' Each line goes into column j as a single text cell, one row per line. The
                     ' next section starts nbin+6 rows lower whatever the line count, so the file
                     ' is expected to fit in nbin+5 lines.
-                    Do Until EOF(mRPM)
-                        ligne = LineInput(mRPM)
+                    Do Until EOF(11)
+                        ligne = LineInput(11)
                         n = n + 1
                         Xmouth = .Cells(i + n, j)
                         Xmouth.Value = Trim(ligne)
                     Loop
-                    FileClose(mRPM)
+                    FileClose(11)
                 End If
                 ' WaSP.tab at hubheight
                 oXL.StatusBar = "Preparing the Tables Sheet...(WaSP.tab at hub height)"
@@ -489,10 +489,10 @@ Partial Module WindRose
                     Xmouth.Value = IIf(GR = True, "Πίνακας κατανομής δεδομένων στο ύψος πλήμνης σε format WASP.TAB", "Data distribution at hub-height - format WASP.TAB") & " "
                     Xmouth.Font.Color = RGB(79, 98, 40)
                     Xmouth.Font.Bold = True
-                    Xmouth.Font.Size = mRPM
+                    Xmouth.Font.Size = 11
                     Xmouth = Nothing
 
-                    .Rows(i).RowHeight = InputTable2Col0 'defaults= 10.5
+                    .Rows(i).RowHeight = 20 'defaults= 10.5
                     FileOpen(12, "Wasp-hh.tab", OpenMode.Input)
                     n = 0
                     Do Until EOF(12)
@@ -517,10 +517,10 @@ Partial Module WindRose
                 End If
                 Xmouth.Font.Color = RGB(128, 0, 0)
                 Xmouth.Font.Bold = True
-                Xmouth.Font.Size = mRPM
+                Xmouth.Font.Size = 11
                 Xmouth = Nothing
 
-                .Rows(i).RowHeight = InputTable2Col0 'defaults= 10.5
+                .Rows(i).RowHeight = 20 'defaults= 10.5
                 i = i + 2
                 For iMonth = 1 To 12
                     oXL.StatusBar = "Preparing the Tables Sheet...(events/Ubin/DirSector for " & MonthName(iMonth)
@@ -542,10 +542,10 @@ Partial Module WindRose
                     Xmouth.Value = oXL.Worksheets("Tempdata").Cells(iMonth + 1, 26).value & IIf(GR = True, ": Αριθμός δεδομένων ανά διεύθυνση και ταχύτητα ανέμου", ": Number of data vs wind speed & direction")
                     Xmouth.Font.Color = RGB(128, 0, 0)
                     Xmouth.Font.Bold = True
-                    Xmouth.Font.Size = mRPM
+                    Xmouth.Font.Size = 11
                     Xmouth = Nothing
 
-                    .Rows(i).RowHeight = InputTable2Col0 'defaults= 10.5
+                    .Rows(i).RowHeight = 20 'defaults= 10.5
                     ' A month with no data gets only a one-line count and moves down one row.
                     ' Otherwise it gets a full table that moves down nbin+4 rows.
                     If ndd(NT + 1, nbin + 1) <> 0 Then
@@ -574,8 +574,8 @@ Partial Module WindRose
                         With rng
                             .RowHeight = 10.5 'The default is 10.5
                             With .Columns(1) 'wind speed column
-                                .Borders(CType(mPow, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlContinuous
-                                .Borders(CType(mPow, Excel.XlBordersIndex)).Weight = Excel.XlBorderWeight.xlMedium
+                                .Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+                                .Borders(Excel.XlBordersIndex.xlEdgeRight).Weight = Excel.XlBorderWeight.xlMedium
                                 .HorizontalAlignment = Excel.Constants.xlRight
                                 .Font.Color = RGB(128, 0, 0)
                                 .Font.Bold = True
@@ -587,7 +587,7 @@ Partial Module WindRose
                             .Borders.LineStyle = Excel.XlLineStyle.xlDouble
                             .Borders.Weight = Excel.XlBorderWeight.xlThick
                             .Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlLineStyleNone
-                            .Borders(CType(mRPM, Excel.XlBordersIndex)).LineStyle = Excel.XlLineStyle.xlLineStyleNone
+                            .Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlLineStyleNone
                             For n = 2 To nbin Step 4
                                 .Rows(n).Interior.Color = RGB(255, 255, 204)
                                 .Rows(n + 1).Interior.Color = RGB(255, 255, 204)
@@ -642,9 +642,9 @@ Partial Module WindRose
             ' below the crane-table section offset.
             i = i + 4
             Xmouth = .Cells(i, j)
-            Xmouth.Font.Color = RGB(InputTable4Col0, 102, 255)
+            Xmouth.Font.Color = RGB(51, 102, 255)
             Xmouth.Font.Bold = True
-            Xmouth.Font.Size = mRPM
+            Xmouth.Font.Size = 11
             Xmouth.Value = IIf(GR = True, "Μέγ. αριθμός διαδοχικών περιστροφών ανεμοδείκτη", "Max. successive wind vane rotations")
             Xmouth = Nothing
             Xmouth = .Cells(i + 1, j)
