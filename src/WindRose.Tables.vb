@@ -17,7 +17,7 @@ Partial Module WindRose
         oXL.StatusBar = "Preparing the Tables Sheet..."
 
         Dim i As Integer, j As Integer, k As Integer, m As Integer, n As Integer, o As Integer
-        Dim TablesSheet As Object, RoseSheet As Object, Xmouth As Object
+        Dim TablesSheet As Object, RoseSheet As Object, aCell As Object
         Dim events(NT, nbin, 5) As Single, DDvsUF(NT, nbin) As Integer, tot(nbin, 5) As Single, ntot(nbin) As Integer
         Dim totUF(NT, 5) As Single, ntotUF(NT) As Integer, l As Integer
         Dim iMonth As Integer, ndd(,) As Integer
@@ -80,31 +80,31 @@ Partial Module WindRose
         o = m
         ' 1_Total distribution
         With TablesSheet
-            Xmouth = .Cells(i, j)
+            aCell = .Cells(i, j)
             If GR = True Then
-                Xmouth.Value = "Αριθμός δεδομένων ανά διεύθυνση και ταχύτητα ανέμου"
+                aCell.Value = "Αριθμός δεδομένων ανά διεύθυνση και ταχύτητα ανέμου"
             Else
-                Xmouth.Value = "Number of data vs wind speed & direction"
+                aCell.Value = "Number of data vs wind speed & direction"
             End If
-            Xmouth.Font.Color = RGB(128, 0, 0)
-            Xmouth.Font.Bold = True
-            Xmouth.Font.Size = 11
-            Xmouth = Nothing
+            aCell.Font.Color = RGB(128, 0, 0)
+            aCell.Font.Bold = True
+            aCell.Font.Size = 11
+            aCell = Nothing
 
             .Rows(i).RowHeight = 20 'defaults= 10.5
-            Xmouth = .Cells(i + 1, j)
-            Xmouth.Value = "m/s"
+            aCell = .Cells(i + 1, j)
+            aCell.Value = "m/s"
             For m = 1 To NT ' total # of direction sectors
                 For n = 1 To nbin
                     If DDvsUF(m, n) > 0 Then .Cells(i + 1 + n, j + m).Value = DDvsUF(m, n)
                 Next n
             Next m
             For n = 1 To nbin
-                Xmouth = .Cells(i + 1 + n, j)
+                aCell = .Cells(i + 1 + n, j)
                 ' The leading apostrophe stores the label as text, so Excel does not turn a range
                 ' such as "3-4" into a date. The last bin has no upper edge. With Ubin(1)=0 and
                 ' Ubin(2)=1 the first label is "0-1".
-                Xmouth.Value = "'" & Format(Ubin(n), "0") & "-" & IIf(n <> nbin, Format(Ubin(n + 1), "0"), "   ")
+                aCell.Value = "'" & Format(Ubin(n), "0") & "-" & IIf(n <> nbin, Format(Ubin(n + 1), "0"), "   ")
                 .Cells(i + 1 + n, j + NT + 1).Value = IIf(ntot(n) > 0, ntot(n), "")
             Next n
             For m = 1 To NT
@@ -115,8 +115,8 @@ Partial Module WindRose
             Next m
 
             .Cells(i + 1, j + NT + 1).Value = IIf(GR = True, "Σύνολο", "Total")
-            Xmouth = .Cells(i + nbin + 2, j)
-            Xmouth.Value = IIf(GR = True, "Σύνολο", "Total")
+            aCell = .Cells(i + nbin + 2, j)
+            aCell.Value = IIf(GR = True, "Σύνολο", "Total")
             .Cells(i + nbin + 2, j + NT + 1).Value = NP
             .Range(.Cells(i + 2, j + 1), .Cells(i + nbin + 2, j + NT + 1)).NumberFormat = "0"
 
@@ -161,47 +161,47 @@ Partial Module WindRose
             End With
             rng = Nothing
 
-            Xmouth = .Cells(i + nbin + 3, j)
+            aCell = .Cells(i + nbin + 3, j)
             If GR = True Then
                 If SameNumUDIRHeights = True Then
                     ' Str puts a leading space before a positive number, which is why the text has
                     ' no space before the height.
-                    Xmouth.Value = "Τα διαστήματα ταχυτήτων και οι τομείς διευθύνσεων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ."
+                    aCell.Value = "Τα διαστήματα ταχυτήτων και οι τομείς διευθύνσεων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ."
                 Else
-                    Xmouth.Value = "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ." & IIf(nInstr(2) > 1, "  (η διεύθυνση δίδεται από τον ανεμοδείκτη n°" & Str(RefInstr(2)) & ").", "")
+                    aCell.Value = "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ." & IIf(nInstr(2) > 1, "  (η διεύθυνση δίδεται από τον ανεμοδείκτη n°" & Str(RefInstr(2)) & ").", "")
                 End If
             Else
                 If SameNumUDIRHeights = True Then
-                    Xmouth.Value = "Wind speed bins and dir.sectors refer to" & Str(Hagl(RefInstr(1))) & "m height"
+                    aCell.Value = "Wind speed bins and dir.sectors refer to" & Str(Hagl(RefInstr(1))) & "m height"
                 Else
-                    Xmouth.Value = "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height" & IIf(nInstr(2) > 1, ".  Direction sectors are based to vane n°" & Str(RefInstr(2)) & ".", ".")
+                    aCell.Value = "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height" & IIf(nInstr(2) > 1, ".  Direction sectors are based to vane n°" & Str(RefInstr(2)) & ".", ".")
                 End If
             End If
-            With Xmouth.Font
+            With aCell.Font
                 .Color = ColorTranslator.ToOle(Color.Silver)
                 .Bold = False
             End With
-            Xmouth = Nothing
+            aCell = Nothing
             ' Suitable days for crane works
             oXL.StatusBar = "Preparing the Tables Sheet...(Suitable days for O&M)"
             j = 2
             ' The crane table uses a fixed start of row nbin+6. The first table ends with its note
             ' at row nbin+3.
             i = nbin + 6
-            Xmouth = .Cells(i, j)
-            Xmouth.Font.Color = RGB(64, 49, 81) 'Colour of title row
-            Xmouth.Font.Bold = True '-title row font
-            Xmouth.Font.Size = 11
+            aCell = .Cells(i, j)
+            aCell.Font.Color = RGB(64, 49, 81) 'Colour of title row
+            aCell.Font.Bold = True '-title row font
+            aCell.Font.Size = 11
             If GR = True Then
-                Xmouth.Value = "Αριθμός κατάλληλων ημερών για εργασίες με γερανό ( Uhub < 4bft συνεχώς, μεταξύ 7:00-17:00 )"
+                aCell.Value = "Αριθμός κατάλληλων ημερών για εργασίες με γερανό ( Uhub < 4bft συνεχώς, μεταξύ 7:00-17:00 )"
             Else
-                Xmouth.Value = "Number of suitable days for crane works ( Uhub < 4bft non-stop, between 7:00-17:00 )"
+                aCell.Value = "Number of suitable days for crane works ( Uhub < 4bft non-stop, between 7:00-17:00 )"
             End If
             ' Characters with only a start position covers the rest of the text, so everything
             ' from "(" onward is not bold.
-            tempVar = InStr(1, Xmouth.Value, "(", CompareMethod.Text)
-            Xmouth.Characters(tempVar).Font.Bold = False
-            Xmouth = Nothing
+            tempVar = InStr(1, aCell.Value, "(", CompareMethod.Text)
+            aCell.Characters(tempVar).Font.Bold = False
+            aCell = Nothing
             .Rows(i).RowHeight = 20 'defaults= 10.5
 
             For m = 1 To 12
@@ -256,20 +256,20 @@ Partial Module WindRose
             ' Everything up to the matching End If depends on 12dd.txt, including the per-month
             ' tables. Handle 1 stays open on this file until those tables have been read.
             If Dir("12dd.txt", vbNormal) <> "" Then 'only when all 12 months are available
-                Xmouth = .Cells(i, j)
+                aCell = .Cells(i, j)
                 If GR = True Then
-                    Xmouth.Value = "Κατανομή ταχυτήτων - Συνολικά και ανά μήνα"
+                    aCell.Value = "Κατανομή ταχυτήτων - Συνολικά και ανά μήνα"
                 Else
-                    Xmouth.Value = "Total and Monthly wind speed distributions"
+                    aCell.Value = "Total and Monthly wind speed distributions"
                 End If
-                Xmouth.Font.Color = RGB(83, 141, 213)
-                Xmouth.Font.Bold = True '-bold
-                Xmouth.Font.Size = 11
-                Xmouth = Nothing
+                aCell.Font.Color = RGB(83, 141, 213)
+                aCell.Font.Bold = True '-bold
+                aCell.Font.Size = 11
+                aCell = Nothing
 
                 .Rows(i).RowHeight = 20 'defaults= 10.5
-                Xmouth = .Cells(i + 1, j)
-                Xmouth.Value = "m/s"
+                aCell = .Cells(i + 1, j)
+                aCell.Value = "m/s"
                 'reads monthly data
                 FileOpen(1, "12dd.txt", OpenMode.Input)
                 ligne = LineInput(1)
@@ -289,8 +289,8 @@ Partial Module WindRose
                     If n > nbin And Ok12mois = False Then .Cells(i + 1 + n, j + 2).Value = ""
                 Next n
                 For n = 1 To nbin
-                    Xmouth = .Cells(i + 1 + n, j)
-                    Xmouth.Value = "'" & Format(Ubin(n), "0") & "-" & IIf(n <> nbin, Format(Ubin(n + 1), "0"), "   ")
+                    aCell = .Cells(i + 1 + n, j)
+                    aCell.Value = "'" & Format(Ubin(n), "0") & "-" & IIf(n <> nbin, Format(Ubin(n + 1), "0"), "   ")
                 Next n
                 .Cells(i + 1, j + 1).Value = IIf(GR = True, "Σύνολο", "Total")
                 ' Column j+1 holds the total, j+2 the 12-month values, and j+3 onward the months.
@@ -299,14 +299,14 @@ Partial Module WindRose
                 For m = 1 To 12
                     .Cells(i + 1, j + 2 + m).Value = NamesOfMonths(m)
                 Next m
-                Xmouth = .Cells(i + nbin + 2, j)
-                Xmouth.Value = "Umean"
-                Xmouth = .Cells(i + nbin + 3, j)
-                Xmouth.Value = "Weibull k"
-                Xmouth = .Cells(i + nbin + 4, j)
-                Xmouth.Value = "Weibull C"
-                Xmouth = .Cells(i + nbin + 5, j)
-                Xmouth.Value = "Avail."
+                aCell = .Cells(i + nbin + 2, j)
+                aCell.Value = "Umean"
+                aCell = .Cells(i + nbin + 3, j)
+                aCell.Value = "Weibull k"
+                aCell = .Cells(i + nbin + 4, j)
+                aCell.Value = "Weibull C"
+                aCell = .Cells(i + nbin + 5, j)
+                aCell.Value = "Avail."
                 .Range(.Cells(i + 2, j + 1), .Cells(i + nbin + 1, j + 14)).NumberFormat = "0.0%"
                 .Range(.Cells(i + nbin + 2, j + 1), .Cells(i + nbin + 3, j + 14)).NumberFormat = "0.00"
                 .Range(.Cells(i + nbin + 4, j + 1), .Cells(i + nbin + 5, j + 14)).NumberFormat = "0.0"
@@ -342,25 +342,25 @@ Partial Module WindRose
                 End With
                 rng = Nothing
 
-                Xmouth = .Cells(i + nbin + 6, j)
+                aCell = .Cells(i + nbin + 6, j)
                 If GR = True Then
                     If SameNumUDIRHeights = True Then
-                        Xmouth.Value = "Τα διαστήματα ταχυτήτων και οι τομείς διευθύνσεων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ."
+                        aCell.Value = "Τα διαστήματα ταχυτήτων και οι τομείς διευθύνσεων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ."
                     Else
-                        Xmouth.Value = "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ." & IIf(nInstr(2) > 1, "  (η διεύθυνση δίδεται από τον ανεμοδείκτη n°" & Str(RefInstr(2)) & ").", "")
+                        aCell.Value = "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ." & IIf(nInstr(2) > 1, "  (η διεύθυνση δίδεται από τον ανεμοδείκτη n°" & Str(RefInstr(2)) & ").", "")
                     End If
                 Else
                     If SameNumUDIRHeights = True Then
-                        Xmouth.Value = "Wind speed bins and dir.sectors refer to" & Str(Hagl(RefInstr(1))) & "m height"
+                        aCell.Value = "Wind speed bins and dir.sectors refer to" & Str(Hagl(RefInstr(1))) & "m height"
                     Else
-                        Xmouth.Value = "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height" & IIf(nInstr(2) > 1, ".  Direction sectors are based to vane n°" & Str(RefInstr(2)) & ".", ".")
+                        aCell.Value = "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height" & IIf(nInstr(2) > 1, ".  Direction sectors are based to vane n°" & Str(RefInstr(2)) & ".", ".")
                     End If
                 End If
-                With Xmouth.Font
+                With aCell.Font
                     .Color = ColorTranslator.ToOle(Color.Silver)
                     .Bold = False
                 End With
-                Xmouth = Nothing
+                aCell = Nothing
 
                 ' Monthly distribution at hub height
                 j = 1
@@ -368,20 +368,20 @@ Partial Module WindRose
                 ' leaves one blank row. The offset is applied even when the hub file is missing.
                 i = i + nbin + 8
                 If Dir("12dd-hub.txt", vbNormal) <> "" Then
-                    Xmouth = .Cells(i, j)
+                    aCell = .Cells(i, j)
                     If GR = True Then
-                        Xmouth.Value = "Κατανομή ταχυτήτων - Συνολικά και ανά μήνα στο ύψος των" & Str(HubHeight) & "μ"
+                        aCell.Value = "Κατανομή ταχυτήτων - Συνολικά και ανά μήνα στο ύψος των" & Str(HubHeight) & "μ"
                     Else
-                        Xmouth.Value = "Total and Monthly wind speed distributions calculated at hub-height (" & Str(HubHeight) & "m )"
+                        aCell.Value = "Total and Monthly wind speed distributions calculated at hub-height (" & Str(HubHeight) & "m )"
                     End If
-                    Xmouth.Font.Color = ColorTranslator.ToOle(Color.Gray)
-                    Xmouth.Font.Bold = True
-                    Xmouth.Font.Size = 11
-                    Xmouth = Nothing
+                    aCell.Font.Color = ColorTranslator.ToOle(Color.Gray)
+                    aCell.Font.Bold = True
+                    aCell.Font.Size = 11
+                    aCell = Nothing
 
                     .Rows(i).RowHeight = 20 'defaults= 10.5
-                    Xmouth = .Cells(i + 1, j)
-                    Xmouth.Value = "m/s"
+                    aCell = .Cells(i + 1, j)
+                    aCell.Value = "m/s"
                     ' Handle 2 is used because handle 1 still holds 12dd.txt open.
                     FileOpen(2, "12dd-hub.txt", OpenMode.Input)
                     ligne = LineInput(2)
@@ -397,8 +397,8 @@ Partial Module WindRose
                     FileClose(2)
                     If erasefiles = True Then Kill("12dd-hub.txt")
                     For n = 1 To nbin
-                        Xmouth = .Cells(i + 1 + n, j)
-                        Xmouth.Value = "'" & Format(Ubin(n), "0") & "-" & IIf(n <> nbin, Format(Ubin(n + 1), "0"), "   ")
+                        aCell = .Cells(i + 1 + n, j)
+                        aCell.Value = "'" & Format(Ubin(n), "0") & "-" & IIf(n <> nbin, Format(Ubin(n + 1), "0"), "   ")
                     Next n
                     .Cells(i + 1, j + 1).Value = IIf(GR = True, "Σύνολο", "Total")
                     .Cells(i + 1, j + 2).Value = IIf(GR = True, "12μ μ.ο.", "12month")
@@ -406,14 +406,14 @@ Partial Module WindRose
                     For m = 1 To 12
                         .Cells(i + 1, j + 2 + m).Value = NamesOfMonths(m)
                     Next m
-                    Xmouth = .Cells(i + nbin + 2, j)
-                    Xmouth.Value = "Umean"
-                    Xmouth = .Cells(i + nbin + 3, j)
-                    Xmouth.Value = "Weibull k"
-                    Xmouth = .Cells(i + nbin + 4, j)
-                    Xmouth.Value = "Weibull C"
-                    Xmouth = .Cells(i + nbin + 5, j)
-                    Xmouth.Value = "Avail."
+                    aCell = .Cells(i + nbin + 2, j)
+                    aCell.Value = "Umean"
+                    aCell = .Cells(i + nbin + 3, j)
+                    aCell.Value = "Weibull k"
+                    aCell = .Cells(i + nbin + 4, j)
+                    aCell.Value = "Weibull C"
+                    aCell = .Cells(i + nbin + 5, j)
+                    aCell.Value = "Avail."
                     .Range(.Cells(i + 2, j + 1), .Cells(i + nbin + 1, j + 14)).NumberFormat = "0.0%"
                     .Range(.Cells(i + nbin + 2, j + 1), .Cells(i + nbin + 3, j + 14)).NumberFormat = "0.00"
                     .Range(.Cells(i + nbin + 4, j + 1), .Cells(i + nbin + 5, j + 14)).NumberFormat = "0.0"
@@ -456,12 +456,12 @@ Partial Module WindRose
                 i = i + nbin + 8
 
                 If Dir("Wasp.tab", vbNormal) <> "" Then
-                    Xmouth = .Cells(i, j)
-                    Xmouth.Value = IIf(GR = True, "Πίνακας κατανομής δεδομένων σε format WASP.TAB", "Data distribution - format WASP.TAB")
-                    Xmouth.Font.Color = RGB(79, 98, 40)
-                    Xmouth.Font.Bold = True
-                    Xmouth.Font.Size = 11
-                    Xmouth = Nothing
+                    aCell = .Cells(i, j)
+                    aCell.Value = IIf(GR = True, "Πίνακας κατανομής δεδομένων σε format WASP.TAB", "Data distribution - format WASP.TAB")
+                    aCell.Font.Color = RGB(79, 98, 40)
+                    aCell.Font.Bold = True
+                    aCell.Font.Size = 11
+                    aCell = Nothing
 
                     .Rows(i).RowHeight = 20 'defaults= 10.5
                     ' Handle 1 is still open on 12dd.txt for the per-month blocks read below, so
@@ -474,8 +474,8 @@ Partial Module WindRose
                     Do Until EOF(11)
                         ligne = LineInput(11)
                         n = n + 1
-                        Xmouth = .Cells(i + n, j)
-                        Xmouth.Value = Trim(ligne)
+                        aCell = .Cells(i + n, j)
+                        aCell.Value = Trim(ligne)
                     Loop
                     FileClose(11)
                 End If
@@ -485,12 +485,12 @@ Partial Module WindRose
                 i = i + nbin + 6
 
                 If Dir("Wasp-hh.tab", vbNormal) <> "" Then 'file created only at hub height
-                    Xmouth = .Cells(i, j)
-                    Xmouth.Value = IIf(GR = True, "Πίνακας κατανομής δεδομένων στο ύψος πλήμνης σε format WASP.TAB", "Data distribution at hub-height - format WASP.TAB") & " "
-                    Xmouth.Font.Color = RGB(79, 98, 40)
-                    Xmouth.Font.Bold = True
-                    Xmouth.Font.Size = 11
-                    Xmouth = Nothing
+                    aCell = .Cells(i, j)
+                    aCell.Value = IIf(GR = True, "Πίνακας κατανομής δεδομένων στο ύψος πλήμνης σε format WASP.TAB", "Data distribution at hub-height - format WASP.TAB") & " "
+                    aCell.Font.Color = RGB(79, 98, 40)
+                    aCell.Font.Bold = True
+                    aCell.Font.Size = 11
+                    aCell = Nothing
 
                     .Rows(i).RowHeight = 20 'defaults= 10.5
                     FileOpen(12, "Wasp-hh.tab", OpenMode.Input)
@@ -498,8 +498,8 @@ Partial Module WindRose
                     Do Until EOF(12)
                         ligne = LineInput(12)
                         n = n + 1
-                        Xmouth = .Cells(i + n, j)
-                        Xmouth.Value = Trim(ligne)
+                        aCell = .Cells(i + n, j)
+                        aCell.Value = Trim(ligne)
                     Loop
                     FileClose(12)
                 End If
@@ -509,16 +509,16 @@ Partial Module WindRose
                 j = 1
                 i = i + nbin + 6
                 'Monthly distrib. headings
-                Xmouth = .Cells(i, j)
+                aCell = .Cells(i, j)
                 If GR = True Then
-                    Xmouth.Value = "Κατανομές δεδομένων ανά μήνα"
+                    aCell.Value = "Κατανομές δεδομένων ανά μήνα"
                 Else
-                    Xmouth.Value = "Data distributions per Month"
+                    aCell.Value = "Data distributions per Month"
                 End If
-                Xmouth.Font.Color = RGB(128, 0, 0)
-                Xmouth.Font.Bold = True
-                Xmouth.Font.Size = 11
-                Xmouth = Nothing
+                aCell.Font.Color = RGB(128, 0, 0)
+                aCell.Font.Bold = True
+                aCell.Font.Size = 11
+                aCell = Nothing
 
                 .Rows(i).RowHeight = 20 'defaults= 10.5
                 i = i + 2
@@ -537,28 +537,28 @@ Partial Module WindRose
                             ndd(m, n) = Mid(ligne, 5 + (m - 1) * 6, 6)
                         Next m
                     Next n
-                    Xmouth = .Cells(i, j)
+                    aCell = .Cells(i, j)
                     'month name and title
-                    Xmouth.Value = oXL.Worksheets("Tempdata").Cells(iMonth + 1, 26).value & IIf(GR = True, ": Αριθμός δεδομένων ανά διεύθυνση και ταχύτητα ανέμου", ": Number of data vs wind speed & direction")
-                    Xmouth.Font.Color = RGB(128, 0, 0)
-                    Xmouth.Font.Bold = True
-                    Xmouth.Font.Size = 11
-                    Xmouth = Nothing
+                    aCell.Value = oXL.Worksheets("Tempdata").Cells(iMonth + 1, 26).value & IIf(GR = True, ": Αριθμός δεδομένων ανά διεύθυνση και ταχύτητα ανέμου", ": Number of data vs wind speed & direction")
+                    aCell.Font.Color = RGB(128, 0, 0)
+                    aCell.Font.Bold = True
+                    aCell.Font.Size = 11
+                    aCell = Nothing
 
                     .Rows(i).RowHeight = 20 'defaults= 10.5
                     ' A month with no data gets only a one-line count and moves down one row.
                     ' Otherwise it gets a full table that moves down nbin+4 rows.
                     If ndd(NT + 1, nbin + 1) <> 0 Then
-                        Xmouth = .Cells(i + 1, j)
-                        Xmouth.Value = "m/s"
+                        aCell = .Cells(i + 1, j)
+                        aCell.Value = "m/s"
                         For m = 1 To NT
                             For n = 1 To nbin
                                 If ndd(m, n) > 0 Then .Cells(i + 1 + n, j + m).Value = ndd(m, n)
                             Next n
                         Next m
                         For n = 1 To nbin
-                            Xmouth = .Cells(i + 1 + n, j)
-                            Xmouth.Value = "'" & Format(Ubin(n), "0") & "-" & IIf(n <> nbin, Format(Ubin(n + 1), "0"), "   ")
+                            aCell = .Cells(i + 1 + n, j)
+                            aCell.Value = "'" & Format(Ubin(n), "0") & "-" & IIf(n <> nbin, Format(Ubin(n + 1), "0"), "   ")
                             .Cells(i + 1 + n, j + NT + 1).Value = IIf(ndd(NT + 1, n) > 0, ndd(NT + 1, n), "")
                         Next n
                         For m = 1 To NT
@@ -566,8 +566,8 @@ Partial Module WindRose
                             .Cells(i + 1 + nbin + 1, j + m).Value = IIf(ndd(m, nbin + 1) > 0, ndd(m, nbin + 1), "")
                         Next m
                         .Cells(i + 1, j + NT + 1).Value = IIf(GR = True, "Σύνολο", "Total")
-                        Xmouth = .Cells(i + nbin + 2, j)
-                        Xmouth.Value = IIf(GR = True, "Σύνολο", "Total")
+                        aCell = .Cells(i + nbin + 2, j)
+                        aCell.Value = IIf(GR = True, "Σύνολο", "Total")
                         .Cells(i + nbin + 2, j + NT + 1).Value = ndd(NT + 1, nbin + 1)
                         .Range(.Cells(i + 2, j + 1), .Cells(i + nbin + 2, j + NT + 1)).NumberFormat = "0"
                         rng = .Range(.Cells(i + 1, j), .Cells(i + nbin + 2, j + NT + 1))
@@ -601,33 +601,33 @@ Partial Module WindRose
                             .Cells(1, NT + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                         End With
                         rng = Nothing
-                        Xmouth = .Cells(i + nbin + 3, j)
+                        aCell = .Cells(i + nbin + 3, j)
                         If GR = True Then
                             If SameNumUDIRHeights = True Then
-                                Xmouth.Value = "Τα διαστήματα ταχυτήτων και οι τομείς διευθύνσεων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ."
+                                aCell.Value = "Τα διαστήματα ταχυτήτων και οι τομείς διευθύνσεων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ."
                             Else
-                                Xmouth.Value = "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ." & IIf(nInstr(2) > 1, "  (η διεύθυνση δίδεται από τον ανεμοδείκτη n°" & Str(RefInstr(2)) & ").", "")
+                                aCell.Value = "Τα διαστήματα ταχυτήτων αφορούν το ύψος των" & Str(Hagl(RefInstr(1))) & "μ." & IIf(nInstr(2) > 1, "  (η διεύθυνση δίδεται από τον ανεμοδείκτη n°" & Str(RefInstr(2)) & ").", "")
                             End If
                         Else
                             If SameNumUDIRHeights = True Then
-                                Xmouth.Value = "Wind speed bins and dir.sectors refer to" & Str(Hagl(RefInstr(1))) & "m height"
+                                aCell.Value = "Wind speed bins and dir.sectors refer to" & Str(Hagl(RefInstr(1))) & "m height"
                             Else
-                                Xmouth.Value = "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height" & IIf(nInstr(2) > 1, ".  Direction sectors are based to vane n°" & Str(RefInstr(2)) & ".", ".")
+                                aCell.Value = "Wind speed bins refer to" & Str(Hagl(RefInstr(1))) & "m height" & IIf(nInstr(2) > 1, ".  Direction sectors are based to vane n°" & Str(RefInstr(2)) & ".", ".")
                             End If
                         End If
-                        With Xmouth.Font
+                        With aCell.Font
                             .Color = ColorTranslator.ToOle(Color.Silver)
                             .Bold = False
                         End With
-                        Xmouth = Nothing
+                        aCell = Nothing
                         ' The table spans title (i) to note (i+nbin+3), so the next month's title
                         ' follows directly below the note.
                         i = i + nbin + 4
                     Else
-                        Xmouth = .Cells(i, j + 2)
+                        aCell = .Cells(i, j + 2)
                         ' Str adds a leading space, so an empty month reads " 0 data".
-                        Xmouth.Value = Str(ndd(NT + 1, nbin + 1)) & " data"
-                        Xmouth = Nothing
+                        aCell.Value = Str(ndd(NT + 1, nbin + 1)) & " data"
+                        aCell = Nothing
                         i = i + 1
                     End If
                 Next iMonth
@@ -641,16 +641,16 @@ Partial Module WindRose
             ' The rotation block is written even without 12dd.txt. In that case it sits four rows
             ' below the crane-table section offset.
             i = i + 4
-            Xmouth = .Cells(i, j)
-            Xmouth.Font.Color = RGB(51, 102, 255)
-            Xmouth.Font.Bold = True
-            Xmouth.Font.Size = 11
-            Xmouth.Value = IIf(GR = True, "Μέγ. αριθμός διαδοχικών περιστροφών ανεμοδείκτη", "Max. successive wind vane rotations")
-            Xmouth = Nothing
-            Xmouth = .Cells(i + 1, j)
-            Xmouth.Value = IIf(GR = True, "αριστερόστροφα (Α-Β-Δ)", "counter-clockwise (E-N-W)")
-            Xmouth = .Cells(i + 2, j)
-            Xmouth.Value = IIf(GR = True, "δεξιόστροφα (Δ-Β-Α)", "clockwise (W-N-E)")
+            aCell = .Cells(i, j)
+            aCell.Font.Color = RGB(51, 102, 255)
+            aCell.Font.Bold = True
+            aCell.Font.Size = 11
+            aCell.Value = IIf(GR = True, "Μέγ. αριθμός διαδοχικών περιστροφών ανεμοδείκτη", "Max. successive wind vane rotations")
+            aCell = Nothing
+            aCell = .Cells(i + 1, j)
+            aCell.Value = IIf(GR = True, "αριστερόστροφα (Α-Β-Δ)", "counter-clockwise (E-N-W)")
+            aCell = .Cells(i + 2, j)
+            aCell.Value = IIf(GR = True, "δεξιόστροφα (Δ-Β-Α)", "clockwise (W-N-E)")
             .Cells(i + 1, j + 6).Value = -rot_minus
             .Cells(i + 2, j + 6).Value = rot_plus
         End With '#####   With TablesSheet    " ######
@@ -689,7 +689,7 @@ Partial Module WindRose
             Next m
             .ChartTitle.Text = IIf(GR = True, "Κατανομή δεδομένων ανά διεύθυνση και ταχύτητα ανέμου", "Data distribution vs Wind Speed & Wind Direction")
         End With
-        Xmouth = Nothing
+        aCell = Nothing
         TablesSheet = Nothing
         RoseSheet = Nothing
     End Sub
