@@ -17,7 +17,7 @@ Partial Module WindRose
         oXL.StatusBar = "Preparing the Tables Sheet..."
 
         Dim i As Integer, j As Integer, k As Integer, m As Integer, n As Integer, o As Integer
-        Dim TablesSheet As Object, RoseSheet As Object, aCell As Object
+        Dim TablesSheet As Object, aCell As Object
         Dim events(NT, nbin, 5) As Single, DDvsUF(NT, nbin) As Integer, tot(nbin, 5) As Single, ntot(nbin) As Integer
         Dim totUF(NT, 5) As Single, ntotUF(NT) As Integer, l As Integer
         Dim iMonth As Integer, ndd(,) As Integer
@@ -659,7 +659,6 @@ Partial Module WindRose
         oXL.StatusBar = "Preparing Tables & 3D Sheet..."
         ' Uses the saved corner to activate the grand-total cell of the first table.
         TablesSheet.Cells(k + nbin + 2, l + NT + 1).Activate()
-        RoseSheet = oXL.ActiveWorkbook.Worksheets("Tables")
         i = k : j = l
         '-----------------3D DATA ROSE-----------------------------------------
         With oXL.Worksheets("3D").ChartObjects("Chart 2").Chart
@@ -691,7 +690,6 @@ Partial Module WindRose
         End With
         aCell = Nothing
         TablesSheet = Nothing
-        RoseSheet = Nothing
     End Sub
 
 End Module
