@@ -117,19 +117,19 @@ Partial Module WindRose
             Next
 
             'Method1:
-            .cells(1, startchartcol + 4).formula = "=1.226 * EXP(-0.0000310898 * Input!" & NumRC(mTime, 21) & ") / 1.225"
+            .cells(1, startchartcol + 4).formula = "=1.226 * EXP(-0.0000310898 * Input!" & NumRC(15, 21) & ") / 1.225"
             .cells(1, startchartcol + 5).value = "Method1"
 
             'Method2:
-            .cells(2, startchartcol + 4).formula = "=((273+15) / (273+Input!" & NumRC(17, 52) & ")) * (1 - GammaRate * Input!" & NumRC(mTime, 21) & " / (273 + 15)) ^ (9.81 / GammaRate / 287.05)"
+            .cells(2, startchartcol + 4).formula = "=((273+15) / (273+Input!" & NumRC(17, 52) & ")) * (1 - GammaRate * Input!" & NumRC(15, 21) & " / (273 + 15)) ^ (9.81 / GammaRate / 287.05)"
             .cells(2, startchartcol + 5).value = "Method2"
 
             'Method3:
-            .cells(3, startchartcol + 4).formula = "=AVERAGE(Input!" & NR(3, 52, mCtrlC, 52) & ") / 1.225"
+            .cells(3, startchartcol + 4).formula = "=AVERAGE(Input!" & NR(3, 52, 14, 52) & ") / 1.225"
             .cells(3, startchartcol + 5).value = "Method3"
 
             ' Input row 11 picks Method 1 to 3. Any other value gives #REF!.
-            .cells(4, startchartcol + 4).formula = "=INDEX(" & NR(1, startchartcol + 4, 3, startchartcol + 4) & ", Input!" & NumRC(mRPM, WindRose.InputHiddenCol) & ")"
+            .cells(4, startchartcol + 4).formula = "=INDEX(" & NR(1, startchartcol + 4, 3, startchartcol + 4) & ", Input!" & NumRC(11, WindRose.InputHiddenCol) & ")"
             ' The speed factor is the density ratio to the power -1/3, which keeps power equal.
             ' For example, a ratio of 0.9 gives about 1.036.
             .cells(4, startchartcol + 5).formula = "=" & NumRC(4, startchartcol + 4) & "^-0.33333333"

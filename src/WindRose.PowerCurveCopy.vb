@@ -24,12 +24,12 @@ Partial Module WindRose
         Wsheet_sce = oxl.ActiveWorkbook.Worksheets("PowerCurve")
         curSheet = oxl.ActiveWorkbook.Worksheets("Input")
 
-        iPC = curSheet.Cells(InputTable2Col0, InputHiddenCol).Value
+        iPC = curSheet.Cells(20, InputHiddenCol).Value
         ' If the stored curve index points at a blank name, it falls back to curve 1 and saves
         ' that.
-        If curSheet.Cells(InputTable2Col0 + iPC, InputHiddenCol).Value = "" Then
+        If curSheet.Cells(20 + iPC, InputHiddenCol).Value = "" Then
             iPC = 1
-            curSheet.Cells(InputTable2Col0, InputHiddenCol).Value = iPC
+            curSheet.Cells(20, InputHiddenCol).Value = iPC
         End If
         ' Each curve takes two columns: speed in jadet and power in jadet + 1. Curve 3 uses
         ' columns 5 and 6.
@@ -52,7 +52,7 @@ Partial Module WindRose
             Exit Sub
         End If
 
-        iPC = curSheet.Cells(InputTable2Col0, InputHiddenCol).Value
+        iPC = curSheet.Cells(20, InputHiddenCol).Value
         jadet = iPC * 2 - 1
 
         HubHeight = Wsheet_sce.Cells(2, jadet + 1).Value
@@ -99,7 +99,7 @@ Partial Module WindRose
         Next iPC
 
         'NOW START PREPARING THE Power CURVES WITH/WITHOUT Density DEFICIT
-        arow = mTime : acol = 21
+        arow = 15 : acol = 21
         Hasl = Correlate.Value(curSheet.Cells(arow, acol).Value)
         oxl.Worksheets("TempData").Range("AH1..AI105").ClearContents()
         oxl.Worksheets("TempData").Cells(1, 34).Value = "Dens. Corr. U[m/s]"
@@ -107,7 +107,7 @@ Partial Module WindRose
 
         acol = 52
         arow = 3
-        Density_method = curSheet.Cells(mRPM, InputHiddenCol).Value
+        Density_method = curSheet.Cells(11, InputHiddenCol).Value
         If Density_method = 1 Then
             ' With Hasl = 0 this gives 1.226/1.225 ≈ 1.0008.
             fact = 1.226 * Math.Exp(-0.0000310898 * Hasl) / 1.225
