@@ -95,10 +95,10 @@ Partial Module WindRose
         oxl.Worksheets("Input").cells(19, WindRose.InputHiddenCol).formula = "=INDEX(AllWTs," & NumRC(startchartrow - 1, WindRose.InputHiddenCol) & ") & ""  "" & OFFSET(PowerCurve!A1,1,2*WTNum-2) & OFFSET(PowerCurve!A1,1,2*WTNum-1) & ""  "" & OFFSET(PowerCurve!A1,2,2*WTNum-2) & OFFSET(PowerCurve!A1,2,2*WTNum-1)"
         With oxl.Worksheets("Input").ChartObjects("Chart 1").Chart
             .ChartTitle.Text = "=Input!" & NumRC(startchartrow - 2, WindRose.InputHiddenCol)
-            .SeriesCollection(1).XValues = "PowerCurve!" & NR(6, startchartcol, DataStopRow, startchartcol)
-            .SeriesCollection(1).Values = "PowerCurve!" & NR(6, startchartcol + 1, DataStopRow, startchartcol + 1)
-            .SeriesCollection(2).XValues = "PowerCurve!" & NR(6, startchartcol + 2, DataStopRow, startchartcol + 2)
-            .SeriesCollection(2).Values = "PowerCurve!" & NR(6, startchartcol + 3, DataStopRow, startchartcol + 3)
+            .SeriesCollection(1).XValues = "PowerCurve!" & NR(DataStartRow, startchartcol, DataStopRow, startchartcol)
+            .SeriesCollection(1).Values = "PowerCurve!" & NR(DataStartRow, startchartcol + 1, DataStopRow, startchartcol + 1)
+            .SeriesCollection(2).XValues = "PowerCurve!" & NR(DataStartRow, startchartcol + 2, DataStopRow, startchartcol + 2)
+            .SeriesCollection(2).Values = "PowerCurve!" & NR(DataStartRow, startchartcol + 3, DataStopRow, startchartcol + 3)
             .Axes(XlAxisType.xlCategory).AxisTitle.Caption = "=PowerCurve!" & NumRC(5, startchartcol)
             .Axes(XlAxisType.xlValue).AxisTitle.Caption = "=PowerCurve!" & NumRC(5, startchartcol + 1)
         End With
@@ -137,7 +137,7 @@ Partial Module WindRose
             .cells(5, startchartcol + 2).value = "UdensCorr [m/s]"
             .cells(5, startchartcol + 3).value = "PdensCorr [kW]"
 
-            For x = 6 To DataStopRow
+            For x = DataStartRow To DataStopRow
                 Dim temp2 As String = NumRC(x, startchartcol) & " * " & NumRC1(4, startchartcol + 5)
                 Dim temp3 As String = NumRC(x, startchartcol + 1) & " * " & NumRC1(4, startchartcol + 4)
                 ' For "stall" in row 4 of the copied power column, speed stays and power scales

@@ -65,7 +65,7 @@ Partial Module WindRose
 
         'Check/read the Power Curve values
         npc = 0 : PCpMax = -9999
-        arow = 6
+        arow = DataStartRow
         tempVar = Trim(Wsheet_sce.Cells(arow, jadet).Value)
         ' Points start at row 6 and stop at the first blank speed cell.
         Do While tempVar <> ""
@@ -93,7 +93,7 @@ Partial Module WindRose
                 Wsheet_sce.Activate()
                 ' Point iPC sits on row iPC + 5, so this selects the earlier point of the bad
                 ' pair.
-                oxl.Cells(iPC + 6 - 2, jadet).Select()
+                oxl.Cells(iPC + DataStartRow - 2, jadet).Select()
                 Exit Sub
             End If
         Next iPC
