@@ -14,7 +14,7 @@ Partial Module WindRose
     Sub PowerCurveCopy()
         Dim iPC As Integer
         Dim Wsheet_sce As Excel.Worksheet
-        Dim jadet As Integer
+        Dim PCcol As Integer
         Dim iType As Integer
 
         Dim tmpU, tmpP, fact As Single
@@ -31,11 +31,11 @@ Partial Module WindRose
             iPC = 1
             curSheet.Cells(20, InputHiddenCol).Value = iPC
         End If
-        ' Each curve takes two columns: speed in jadet and power in jadet + 1. Curve 3 uses
+        ' Each curve takes two columns: speed in PCcol and power in PCcol + 1. Curve 3 uses
         ' columns 5 and 6.
-        jadet = iPC * 2 - 1
+        PCcol = iPC * 2 - 1
 
-        tempVar = oxl.Worksheets("PowerCurve").Cells(4, jadet + 1).Value
+        tempVar = oxl.Worksheets("PowerCurve").Cells(4, PCcol + 1).Value
         ' Stall is tested first, so a label holding both words counts as stall.
         If InStr(1, LCase(tempVar), "stall", CompareMethod.Text) <> 0 Then
             tempChar = "stall"
@@ -48,38 +48,38 @@ Partial Module WindRose
                    "Two types are expected: STALL or PITCH" & CrLf & CrLf & _
                    "It will be used to apply the correction of the Power Curve due to air-density", MsgBoxStyle.Critical)
             oxl.Worksheets("PowerCurve").Activate()
-            oxl.Cells(4, jadet + 1).Select()
+            oxl.Cells(4, PCcol + 1).Select()
             Exit Sub
         End If
 
         iPC = curSheet.Cells(20, InputHiddenCol).Value
-        jadet = iPC * 2 - 1
+        PCcol = iPC * 2 - 1
 
-        HubHeight = Wsheet_sce.Cells(2, jadet + 1).Value
+        HubHeight = Wsheet_sce.Cells(2, PCcol + 1).Value
         If HubHeight <= 0 Or HubHeight > 300 Then    'Hub Height falls out of the normal range
             MsgBox("Tower height is beyond the set limits. Value=" & HubHeight, MsgBoxStyle.Critical)
             Wsheet_sce.Activate()
-            oxl.Cells(2, jadet + 1).Select()
+            oxl.Cells(2, PCcol + 1).Select()
             Exit Sub
         End If
 
         'Check/read the Power Curve values
         npc = 0 : PCpMax = -9999
         arow = DataStartRow
-        tempVar = Trim(Wsheet_sce.Cells(arow, jadet).Value)
+        tempVar = Trim(Wsheet_sce.Cells(arow, PCcol).Value)
         ' Points start at row 6 and stop at the first blank speed cell.
         Do While tempVar <> ""
             npc = npc + 1
             PCu(npc) = tempVar
-            PCp(npc) = Wsheet_sce.Cells(arow, jadet + 1).Value
+            PCp(npc) = Wsheet_sce.Cells(arow, PCcol + 1).Value
             If PCpMax < PCp(npc) Then
                 PCpMax = PCp(npc)
             End If
             arow = arow + 1
-            tempVar = Trim(Wsheet_sce.Cells(arow, jadet).Value)
+            tempVar = Trim(Wsheet_sce.Cells(arow, PCcol).Value)
         Loop
 
-        WTname = Trim(Wsheet_sce.Cells(1, jadet).Value)
+        WTname = Trim(Wsheet_sce.Cells(1, PCcol).Value)
 
         ' At least 4 points are needed.
         If npc <= 3 Then
@@ -93,7 +93,7 @@ Partial Module WindRose
                 Wsheet_sce.Activate()
                 ' Point iPC sits on row iPC + 5, so this selects the earlier point of the bad
                 ' pair.
-                oxl.Cells(iPC + DataStartRow - 2, jadet).Select()
+                oxl.Cells(iPC + DataStartRow - 2, PCcol).Select()
                 Exit Sub
             End If
         Next iPC
