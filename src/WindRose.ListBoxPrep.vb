@@ -13,7 +13,7 @@ Partial Module WindRose
     ''' </summary>
     Public Sub listbox_prep()
         Dim x, y As Integer
-        Dim strDecSep As String
+        Dim strListSep As String
         Dim startchartrow As Integer = 21
         Dim startchartcol As Integer = 257
         arow = startchartrow
@@ -37,7 +37,7 @@ Partial Module WindRose
         Catch er As Exception
             MsgBox("Failed to update the Input's sheet wind turbines list box")
         End Try
-        strDecSep = oxl.International(Excel.XlApplicationInternational.xlListSeparator)
+        strListSep = oxl.International(Excel.XlApplicationInternational.xlListSeparator)
 
         Try
             With oxl.ActiveWorkbook
@@ -50,7 +50,7 @@ Partial Module WindRose
         Try
             With oxl.ActiveWorkbook
 
-                .Names.Add("WTlist", "=OFFSET(AllWTs" & strDecSep & " 0" & strDecSep & " 0" & strDecSep & " COUNTA(AllWTs)-COUNTBLANK(AllWTs)" & strDecSep & " 1)")
+                .Names.Add("WTlist", "=OFFSET(AllWTs" & strListSep & " 0" & strListSep & " 0" & strListSep & " COUNTA(AllWTs)-COUNTBLANK(AllWTs)" & strListSep & " 1)")
             End With
         Catch er As Exception
             MsgBox("Failed to create the Named list: WTlist")
