@@ -441,9 +441,7 @@ Partial Module WindRose
         Next k
         For i = 1 To 2
             For k = 1 To ni + 1
-                ' mCtrlB is not stored in the file. It must already hold the same value it had at
-                ' write time, or the offsets after this point drift.
-                For j = 0 To mCtrlB
+                For j = 0 To 13
                     For z = 1 To NT + 1
                         wbl(z, j, k, i) = BitConverter.ToSingle(BinaryCache, K1)
                         K1 = K1 + 4
@@ -470,10 +468,9 @@ Partial Module WindRose
             curSheet.Cells(1, 26) = "Διάφορα"
             For i = 1 To 12
                 ' Format with "MMMM" and "MMM" follows the current culture, so this branch yields
-                ' Greek names only under a Greek culture. MaxFiles only supplies the year, and it
-                ' must form a valid date.
-                curSheet.Cells(i + 1, 26) = Format(DateSerial(MaxFiles, i, 1), "MMMM")
-                curSheet.Cells(i + 13, 26) = Format(DateSerial(MaxFiles, i, 1), "MMM")
+                ' Greek names only under a Greek culture. The year 2000 only makes a valid date.
+                curSheet.Cells(i + 1, 26) = Format(DateSerial(2000, i, 1), "MMMM")
+                curSheet.Cells(i + 13, 26) = Format(DateSerial(2000, i, 1), "MMM")
             Next
             ' NamesOfMonths is hard-coded here and does not depend on the culture used above.
             NamesOfMonths(1) = "Ιαν"
