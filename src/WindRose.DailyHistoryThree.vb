@@ -18,8 +18,7 @@ Partial Module WindRose
                 .Cells(1, 8).Value = "Ελάχιστο"
                 .Cells(1, 9).Value = "Μέγιστη ταχύτητα " & Format(TimeStep / 60, "#") & "λεπτου ημέρας"
                 .Cells(1, 36).Value = "Μέγιστη Ριπή ημέρας"
-                ' DataStopRow (105) is used here as a column number.
-                .Cells(1, DataStopRow).Value = "Τομέας Μέσης διεύθυνσης ημέρας"
+                .Cells(1, 105).Value = "Τομέας Μέσης διεύθυνσης ημέρας"
                 .Cells(1, 106).Value = "Μέση διεύθυνση ημέρας"
                 .Cells(1, 107).Value = "Ελάχιστo διεύθυνσης ημέρας"
                 .Cells(1, 108).Value = "Μέγιστο διεύθυνσης ημέρας"
@@ -32,7 +31,7 @@ Partial Module WindRose
                 .Cells(1, 8).Value = "Daily Min (" & Format(TimeStep / 60, "#") & "min data)"
                 .Cells(1, 9).Value = "Daily Max (" & Format(TimeStep / 60, "#") & "min data)"
                 .Cells(1, 36).Value = "Max Gust of day"
-                .Cells(1, DataStopRow).Value = "Daily Mean Sector"
+                .Cells(1, 105).Value = "Daily Mean Sector"
                 .Cells(1, 106).Value = "Daily Mean Direction"
                 .Cells(1, 107).Value = "Daily Min Direction"
                 .Cells(1, 108).Value = "Daily Max Direction"
@@ -73,7 +72,7 @@ Partial Module WindRose
                     If ReadInstr(6) Then .Cells(i + 2, 36).Value = qd(qUgust, RefInstr(1), 4, d, m, y - ifd1) 'max Gust of day
 
                     tempSng = qd(qDir, RefInstr(2), 1, d, m, y - ifd1)   'Tav Dir
-                    .Cells(i + 2, DataStopRow).Value = IIf(GR, GRdirs(SectorIndex(tempSng)), Dirs(SectorIndex(tempSng)))  'Dir sector
+                    .Cells(i + 2, 105).Value = IIf(GR, GRdirs(SectorIndex(tempSng)), Dirs(SectorIndex(tempSng)))  'Dir sector
                     .Cells(i + 2, 106).Value = tempSng              'Tav Dir
                     .Cells(i + 2, 107).Value = qd(qDir, RefInstr(2), 3, d, m, y - ifd1)  'min Dir
                     .Cells(i + 2, 108).Value = qd(qDir, RefInstr(2), 4, d, m, y - ifd1)   'max Dir
