@@ -18,11 +18,11 @@ Partial Module WindRose
             ' TimeStep is in seconds; for 600 this shows "10".
             curSheet.Cells(1, 9).Value = "Μέγιστη ταχύτητα " & Format(TimeStep / 60, "#") & "λεπτου ημέρας"
             curSheet.Cells(1, 36).Value = "Μέγιστη Ριπή ημέρας"
-            curSheet.Cells(1, DataStopRow).Value = "Τομέας Μέσης διεύθυνσης ημέρας"
-            curSheet.Cells(1, DataStopRow + 1).Value = "Μέση διεύθυνση ημέρας"
-            curSheet.Cells(1, DataStopRow + 2).Value = "Ελάχιστo διεύθυνσης ημέρας"
-            curSheet.Cells(1, DataStopRow + 3).Value = "Μέγιστο διεύθυνσης ημέρας"
-            curSheet.Cells(1, DataStopRow + 4).Value = "% Πληρότητα ημέρας"
+            curSheet.Cells(1, 105).Value = "Τομέας Μέσης διεύθυνσης ημέρας"
+            curSheet.Cells(1, 106).Value = "Μέση διεύθυνση ημέρας"
+            curSheet.Cells(1, 107).Value = "Ελάχιστo διεύθυνσης ημέρας"
+            curSheet.Cells(1, 108).Value = "Μέγιστο διεύθυνσης ημέρας"
+            curSheet.Cells(1, 109).Value = "% Πληρότητα ημέρας"
             oxl.Worksheets("TimeCharts").ChartObjects("DayChart").Chart.Axes(2).AxisTitle.Caption = "Ταχύτητα ανέμου (m/s)"
             oxl.Worksheets("TimeCharts").ChartObjects("DayChart").Chart.ChartTitle.Text = "Διακύμανση της ταχύτητας ανέμου ανά ημέρα"
         Else
@@ -31,11 +31,11 @@ Partial Module WindRose
             curSheet.Cells(1, 8).Value = "Daily Min (" & Format(TimeStep / 60, "#") & "min data)"
             curSheet.Cells(1, 9).Value = "Daily Max (" & Format(TimeStep / 60, "#") & "min data)"
             curSheet.Cells(1, 36).Value = "Max Gust of day"
-            curSheet.Cells(1, DataStopRow).Value = "Daily Mean Sector"
-            curSheet.Cells(1, DataStopRow + 1).Value = "Daily Mean Direction"
-            curSheet.Cells(1, DataStopRow + 2).Value = "Daily Min Direction"
-            curSheet.Cells(1, DataStopRow + 3).Value = "Daily Max Direction"
-            curSheet.Cells(1, DataStopRow + 4).Value = "Daily % full"
+            curSheet.Cells(1, 105).Value = "Daily Mean Sector"
+            curSheet.Cells(1, 106).Value = "Daily Mean Direction"
+            curSheet.Cells(1, 107).Value = "Daily Min Direction"
+            curSheet.Cells(1, 108).Value = "Daily Max Direction"
+            curSheet.Cells(1, 109).Value = "Daily % full"
             oxl.Worksheets("TimeCharts").ChartObjects("DayChart").Chart.Axes(2).AxisTitle.Caption = "Wind speed (m/s)"
             oxl.Worksheets("TimeCharts").ChartObjects("DayChart").Chart.ChartTitle.Text = "Variation of the wind speed per day"
         End If
@@ -72,14 +72,14 @@ Partial Module WindRose
                 tempSng = qd(qDir, RefInstr(2), 1, Day1, Month1, Year1 - ifd1)
                 ' IIf evaluates both arguments, so both GRdirs and Dirs must accept the index
                 ' SectorIndex returns.
-                curSheet.Cells(tday + 2, DataStopRow).Value = IIf(GR, GRdirs(SectorIndex(tempSng)), Dirs(SectorIndex(tempSng)))
-                curSheet.Cells(tday + 2, DataStopRow + 1).Value = tempSng
-                curSheet.Cells(tday + 2, DataStopRow + 2).Value = qd(qDir, RefInstr(2), 3, Day1, Month1, Year1 - ifd1)
-                curSheet.Cells(tday + 2, DataStopRow + 3).Value = qd(qDir, RefInstr(2), 4, Day1, Month1, Year1 - ifd1)
+                curSheet.Cells(tday + 2, 105).Value = IIf(GR, GRdirs(SectorIndex(tempSng)), Dirs(SectorIndex(tempSng)))
+                curSheet.Cells(tday + 2, 106).Value = tempSng
+                curSheet.Cells(tday + 2, 107).Value = qd(qDir, RefInstr(2), 3, Day1, Month1, Year1 - ifd1)
+                curSheet.Cells(tday + 2, 108).Value = qd(qDir, RefInstr(2), 4, Day1, Month1, Year1 - ifd1)
                 ' Completeness counts valid direction samples against those expected per day, with
                 ' TimeStep in seconds: for TimeStep = 600 that is 3600 / 600 * 24 = 144, so 72
                 ' valid samples give 50.
-                curSheet.Cells(tday + 2, DataStopRow + 4).Value = nqd(qDir, RefInstr(2), Day1, Month1, Year1 - ifd1) / (3600 / TimeStep * 24) * 100
+                curSheet.Cells(tday + 2, 109).Value = nqd(qDir, RefInstr(2), Day1, Month1, Year1 - ifd1) / (3600 / TimeStep * 24) * 100
                 curSheet.Cells(tday + 2, 101).Value = curSheet.Cells(tday + 2, 7).Value
                 curSheet.Cells(tday + 2, 102).Value = curSheet.Cells(tday + 2, 8).Value
                 curSheet.Cells(tday + 2, 103).Value = curSheet.Cells(tday + 2, 9).Value
@@ -88,7 +88,7 @@ Partial Module WindRose
             tday = tday + 1
         Loop
         ' Columns 100 to 109 take the fill of column 6, which also covers the direction columns
-        ' from DataStopRow.
+        ' from column 105.
         For RowWrite = 100 To 109
             curSheet.Columns(RowWrite).Interior.ColorIndex = curSheet.Columns(6).Interior.ColorIndex
         Next
