@@ -6,7 +6,7 @@ Imports Microsoft.Office.Interop
 
 Partial Module WindRose
     Sub Prep_DailyHistory0()
-        Dim Year1, Month1, Day1, RowWrite As Integer
+        Dim Year1, Month1, Day1, iCol As Integer
         Dim CurrDay As Date
         oxl.StatusBar = "Preparing Daily History chart..."
         curSheet = oxl.Worksheets("Tempdata")
@@ -89,8 +89,8 @@ Partial Module WindRose
         Loop
         ' Columns 100 to 109 take the fill of column 6, which also covers the direction columns
         ' from column 105.
-        For RowWrite = 100 To 109
-            curSheet.Columns(RowWrite).Interior.ColorIndex = curSheet.Columns(6).Interior.ColorIndex
+        For iCol = 100 To 109
+            curSheet.Columns(iCol).Interior.ColorIndex = curSheet.Columns(6).Interior.ColorIndex
         Next
         curSheet = Nothing
     End Sub
