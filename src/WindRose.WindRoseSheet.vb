@@ -215,7 +215,7 @@ Partial Module WindRose
         curSheet.Range(curSheet.Cells(1, 37), curSheet.Cells(846 + 65, 37)).NumberFormat = "General"
 
 
-        rng = curSheet.Range(curSheet.Cells(1, InputHiddenCol), curSheet.Cells(846, InputHiddenCol))
+        rng = curSheet.Range(curSheet.Cells(1, 49), curSheet.Cells(846, 49))
         rng.Value = gustdat
         gustdat = Nothing
         curSheet = Nothing
