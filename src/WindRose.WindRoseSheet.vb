@@ -96,9 +96,9 @@ Partial Module WindRose
 
         ' Must run before the loop, which reads wdc64, wdc1 and GrDirs. NT = 64 with 1-based
         ' indexing, so wd64 needs index 65.
-        WindDirSectorNames(64, wd64, wdc64, wdc1, GrDirs, False)
+        WindDirSectorNames(NT64, wd64, wdc64, wdc1, GrDirs, False)
 
-        oxl.StatusBar = "Preparing the " & CStr(64) & " sectors Polar Charts..."
+        oxl.StatusBar = "Preparing the " & CStr(NT64) & " sectors Polar Charts..."
         curSheet = oxl.Worksheets("Tempdata")
 
         Dim res(910, 2)
@@ -156,7 +156,7 @@ Partial Module WindRose
             Else : j = iMon
             End If
 
-            For iSec = 1 To 64
+            For iSec = 1 To NT64
                 i = i + 1
 
 
