@@ -90,13 +90,13 @@ Partial Module WindRose
 
         Dim i, j As Integer
 
-        Dim wdc1(64) As String
+        Dim DirNames(64) As String
         Dim GrDirs(64) As String
 
 
-        ' Must run before the loop, which reads wdc64, wdc1 and GrDirs. NT = 64 with 1-based
+        ' Must run before the loop, which reads wdc64, DirNames and GrDirs. NT = 64 with 1-based
         ' indexing, so wd64 needs index 65.
-        WindDirSectorNames(NT64, wd64, wdc64, wdc1, GrDirs, False)
+        WindDirSectorNames(NT64, wd64, wdc64, DirNames, GrDirs, False)
 
         oxl.StatusBar = "Preparing the " & CStr(NT64) & " sectors Polar Charts..."
         curSheet = oxl.Worksheets("Tempdata")
@@ -161,7 +161,7 @@ Partial Module WindRose
 
 
                 If dir_names_as_letters Then
-                    res(i, 0) = Trim(CStr(IIf(GR, GrDirs(iSec), wdc1(iSec))))
+                    res(i, 0) = Trim(CStr(IIf(GR, GrDirs(iSec), DirNames(iSec))))
                 Else
                     ' With 64 sectors the centres step by 5.625°, so only every eighth sector (0,
                     ' 45, 90, ...) gets a label. Str adds a leading space, giving " 45".
@@ -178,7 +178,7 @@ Partial Module WindRose
 
 
                     If dir_names_as_letters Then
-                        res(i, 0) = Trim(CStr(IIf(GR, GrDirs(iSec), wdc1(iSec))))
+                        res(i, 0) = Trim(CStr(IIf(GR, GrDirs(iSec), DirNames(iSec))))
                     Else
                         res(i, 0) = IIf(wdc64(iSec) Mod 45 = 0, wdc64(iSec), "")
                     End If
@@ -219,7 +219,7 @@ Partial Module WindRose
         rng.Value = gustdat
         gustdat = Nothing
         curSheet = Nothing
-        wdc1 = Nothing
+        DirNames = Nothing
         GrDirs = Nothing
     End Sub
     ''' <summary>
