@@ -3,9 +3,8 @@ Partial Module WindRose
 
     Public Sub ReadTableWithPeriodsToExclude(ByRef NeedToExit As Boolean)
 
-        Dim TempWs2Excel As Object
-        Dim TempWs2Excel2 As Object
-        Dim e2Ss As Integer
+        Dim InputSheet As Object
+        Dim iPeriod As Integer
 
         'Check if it has previously excluded periods 
         tempChar = CStr(oxl.Worksheets("Input").Cells(1, InputTable6Col0).Value)
@@ -14,8 +13,8 @@ Partial Module WindRose
         If tempChar <> "Time Periods to Exclude" Then
             ' Erase Previously selected Input Periods
             'Format Table with Periods to Exclude 
-            TempWs2Excel = oxl.Worksheets("Input")
-            With TempWs2Excel
+            InputSheet = oxl.Worksheets("Input")
+            With InputSheet
                 rng = .Range(.Cells(1, InputTable6Col0), .Cells(3 * 100 + 1, InputTable6Col0 + 1))
                 With rng
                     .Borders.LineStyle = Excel.XlLineStyle.xlDouble
@@ -64,16 +63,16 @@ Partial Module WindRose
         WriteLine(100, "Exclude data in between time periods (including both limits):")
         WriteLine(100, "dd/MM/yyyy HH:mm:ss - dd/MM/yyyy HH:mm:ss")
 
-        TempWs2Excel2 = oxl.Worksheets("Input")
-        rng = TempWs2Excel2.Range(TempWs2Excel2.Cells(1, InputTable6Col0), TempWs2Excel2.Cells(3 * 100 + 1, InputTable6Col0 + 1))
+        InputSheet = oxl.Worksheets("Input")
+        rng = InputSheet.Range(InputSheet.Cells(1, InputTable6Col0), InputSheet.Cells(3 * 100 + 1, InputTable6Col0 + 1))
 
         With rng
-            ' Data starts at row 3, so e2Ss runs over rows 3 to 300; row 301 of the formatted
+            ' Data starts at row 3, so iPeriod runs over rows 3 to 300; row 301 of the formatted
             ' range is never read.
-            For e2Ss = 1 To 100 * 3 - 2
+            For iPeriod = 1 To 100 * 3 - 2
 
-                tempVar1 = .Cells(e2Ss + 2, 1).value
-                tempVar2 = .Cells(e2Ss + 2, 2).value
+                tempVar1 = .Cells(iPeriod + 2, 1).value
+                tempVar2 = .Cells(iPeriod + 2, 2).value
 
                 ' The first blank FROM cell ends the list, so ranges below a gap are ignored.
                 If Trim(tempVar1) = "" Then
@@ -86,8 +85,8 @@ Partial Module WindRose
                     MsgBox("The value: " & tempVar1 & " is NOT a valid date", MsgBoxStyle.Critical)
                     oxl.Worksheets("Input").Activate()
                     ' oxl.Cells points at the active sheet, so Input must be activated first; row
-                    ' 1 + e2Ss + 1 is the sheet row of the faulty entry.
-                    oxl.Cells(1 + e2Ss + 1, InputTable6Col0).Activate()
+                    ' 1 + iPeriod + 1 is the sheet row of the faulty entry.
+                    oxl.Cells(1 + iPeriod + 1, InputTable6Col0).Activate()
                     Exit For
 
                 ElseIf IsDate(tempVar2) = False Then
@@ -95,7 +94,7 @@ Partial Module WindRose
 
                     MsgBox("The value: " & tempVar2 & " is NOT a valid date", MsgBoxStyle.Critical)
                     oxl.Worksheets("Input").Activate()
-                    oxl.Cells(1 + e2Ss + 1, InputTable6Col0 + 1).Activate()
+                    oxl.Cells(1 + iPeriod + 1, InputTable6Col0 + 1).Activate()
                     Exit For
 
                 ElseIf tempVar2 <= tempVar1 Then
@@ -103,12 +102,12 @@ Partial Module WindRose
 
                     MsgBox("Check the dates to exclude.", MsgBoxStyle.Critical)
                     oxl.Worksheets("Input").Activate()
-                    oxl.Cells(1 + e2Ss + 1, InputTable6Col0).Activate()
+                    oxl.Cells(1 + iPeriod + 1, InputTable6Col0).Activate()
                     Exit For
                 End If
                 ' Dates are saved as day/month regardless of the sheet's month/day display.
                 WriteLine(100, Format(tempVar1, "dd/MM/yyyy HH:mm:ss") & " - " & Format(tempVar2, "dd/MM/yyyy HH:mm:ss"))
-            Next e2Ss
+            Next iPeriod
         End With
         ' Reached after every Exit For, so the file is always closed.
         FileClose(100)
