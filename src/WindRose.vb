@@ -114,10 +114,6 @@ Partial Module WindRose
 
     'Indicators of presence of various parameters
     Public Const nqMax As Integer = 16 ' max num of physical quantities (instruments)
-    ''' <summary>
-    ''' This must stay equal to the literal 12 used in the per-file column and correction arrays
-    ''' below.
-    ''' </summary>
     Public Const MaxInstr As Integer = 12 'max number of instruments per quantity
     Public qU, qDir, qUsdv, qTemp, qSR, qUgust, qPress, qHum, qIncl, qPow, qRPM, qCtrlA, qCtrlB, qCtrlC, qUhub, qWTE, nq As Integer
 
@@ -139,7 +135,7 @@ Partial Module WindRose
     Public Const mDate As Integer = 16
     Public Const mSkip As Integer = 17
     ''' <summary>
-    ''' mQuant equals mSkip, and both are the top index of the arrays sized 17 below.
+    ''' mQuant equals mSkip, and both are the top index of the per-quantity arrays below.
     ''' </summary>
     Public Const mQuant As Integer = 17
     Public Const mCol As Integer = 1
@@ -231,16 +227,16 @@ Partial Module WindRose
     ''' <summary>
     ''' Index 0 exists but a file index can run up to MaxFiles.
     ''' </summary>
-    Public Ucol(MaxFiles, 12), DIRcol(MaxFiles, 12), SDVcol(MaxFiles, 12), Tcol(MaxFiles), Dcol(MaxFiles) As Integer
-    Public Thetacol(MaxFiles, 12), SRcol(MaxFiles, 12), Umaxcol(MaxFiles, 12), Sigcol(MaxFiles, 12) As Integer
-    Public corUm(MaxFiles, 12), corUof(MaxFiles, 12), corDm(MaxFiles, 12), corDof(MaxFiles, 12), corTm(MaxFiles), corTof(MaxFiles) As Single
-    Public corThetam(MaxFiles, 12), corThetaof(MaxFiles, 12), corSRm(MaxFiles, 12), corSRof(MaxFiles, 12) As Single
-    Public corUmaxm(MaxFiles, 12), corUmaxof(MaxFiles, 12), corSigm(MaxFiles, 12), corSigof(MaxFiles, 12) As Single
+    Public Ucol(MaxFiles, MaxInstr), DIRcol(MaxFiles, MaxInstr), SDVcol(MaxFiles, MaxInstr), Tcol(MaxFiles), Dcol(MaxFiles) As Integer
+    Public Thetacol(MaxFiles, MaxInstr), SRcol(MaxFiles, MaxInstr), Umaxcol(MaxFiles, MaxInstr), Sigcol(MaxFiles, MaxInstr) As Integer
+    Public corUm(MaxFiles, MaxInstr), corUof(MaxFiles, MaxInstr), corDm(MaxFiles, MaxInstr), corDof(MaxFiles, MaxInstr), corTm(MaxFiles), corTof(MaxFiles) As Single
+    Public corThetam(MaxFiles, MaxInstr), corThetaof(MaxFiles, MaxInstr), corSRm(MaxFiles, MaxInstr), corSRof(MaxFiles, MaxInstr) As Single
+    Public corUmaxm(MaxFiles, MaxInstr), corUmaxof(MaxFiles, MaxInstr), corSigm(MaxFiles, MaxInstr), corSigof(MaxFiles, MaxInstr) As Single
     Public ErrorOccured As Boolean
     Public PathOfData As String
     Public MinHoursOfData As Single
     Public MinNumOfData As Integer
-    Public Hagl(12), Hasl, HighestHeight, LowestHeight As Single
+    Public Hagl(MaxInstr), Hasl, HighestHeight, LowestHeight As Single
     Public speedup(,,), Coeffa, HubHeight, PCp(100), PCu(100), PCpMax, Cap_Factor, TemperMean, GammaRate As Single
     Public NamesOfMonths(12) As String
     Public npc, Density_method, WBL_method As Integer
@@ -265,19 +261,18 @@ Partial Module WindRose
     Public DescParameters(nv - 1) As String
     Public ParamID(nv - 1) As Integer
     Public fname(MaxFiles) As String
-    Public nInstr(17), RefInstr(17) As Integer
-    Public ReadInstr(17) As Boolean
+    Public nInstr(mQuant), RefInstr(mQuant) As Integer
+    Public ReadInstr(mQuant) As Boolean
     ''' <summary>
-    ''' Upper bounds are inclusive, so MaxFiles = 2000 gives indices 0 to 2000, and 17 gives room
-    ''' for index mQuant.
+    ''' Upper bounds are inclusive, so MaxFiles = 2000 gives indices 0 to 2000.
     ''' </summary>
-    Public InstrStyle(17, 12, MaxFiles), nColumns(17, 3, MaxFiles), skiplines(MaxFiles) As Integer
-    Public ColDesc(17), ColUnits(17), ColDeviceDesc(17) As String
+    Public InstrStyle(mQuant, MaxInstr, MaxFiles), nColumns(mQuant, mWhat, MaxFiles), skiplines(MaxFiles) As Integer
+    Public ColDesc(mQuant), ColUnits(mQuant), ColDeviceDesc(mQuant) As String
     ''' <summary>
     ''' Fixed bounds allocate 18 x 4 x 13 x 2001 = 1,872,936 Singles (about 7.5 MB) when the module
     ''' is loaded, before any file is read.
     ''' </summary>
-    Public sCols(17, mWhat, MaxInstr, MaxFiles) As Single
+    Public sCols(mQuant, mWhat, MaxInstr, MaxFiles) As Single
     Public PerCentPossibleData As Single
     Public StrArr1() As String
     Public PNGrow, PNGrow_Shear As Integer
