@@ -57,23 +57,23 @@ Partial Module WindRose
         ' The header is fixed-width. Val reads only the leading number and gives 0 for a blank
         ' field, so a short line yields zeros rather than an error. With nPwrCurv at 0, no bin
         ' lines are read.
-        PowerClassWidth = VB.Val(Mid(ligne, 1, mPow))
-        QCSdev = VB.Val(Mid(ligne, mRPM, mPow))
-        RefU = VB.Val(Mid(ligne, 21, mPow))
-        CtrlU = VB.Val(Mid(ligne, 31, mPow))
-        oldir = VB.Val(Mid(ligne, 41, mPow))
-        RefInst = VB.Val(Mid(ligne, InputTable4Col0, mPow))
-        nPwrCurv = VB.Val(Mid(ligne, 61, mPow))
+        PowerClassWidth = VB.Val(Mid(ligne, 1, 10))
+        QCSdev = VB.Val(Mid(ligne, 11, 10))
+        RefU = VB.Val(Mid(ligne, 21, 10))
+        CtrlU = VB.Val(Mid(ligne, 31, 10))
+        oldir = VB.Val(Mid(ligne, 41, 10))
+        RefInst = VB.Val(Mid(ligne, 51, 10))
+        nPwrCurv = VB.Val(Mid(ligne, 61, 10))
         ligne = LineInput(1)
         ' Unlike Val, CInt throws on a blank or non-numeric field, and New Date throws on an
         ' impossible date. Seconds are always 0.
-        RefDate(0) = New Date(CInt(Mid(ligne, 8, 4)), CInt(Mid(ligne, 5, 2)), CInt(Mid(ligne, 2, 2)), CInt(Mid(ligne, mCtrlB, 2)), CInt(Mid(ligne, 16, 2)), 0) 'dd/mm/YYYY HH:MM:SS
+        RefDate(0) = New Date(CInt(Mid(ligne, 8, 4)), CInt(Mid(ligne, 5, 2)), CInt(Mid(ligne, 2, 2)), CInt(Mid(ligne, 13, 2)), CInt(Mid(ligne, 16, 2)), 0) 'dd/mm/YYYY HH:MM:SS
         RefDate(1) = New Date(CInt(Mid(ligne, 27, 4)), CInt(Mid(ligne, 24, 2)), CInt(Mid(ligne, 21, 2)), CInt(Mid(ligne, 32, 2)), CInt(Mid(ligne, 35, 2)), 0) 'dd/mm/YYYY HH:MM:SS
         ' The line after the regression period is read and discarded. The next line holds the
         ' application period.
         ligne = LineInput(1)
         ligne = LineInput(1)
-        CtrlDate(0) = New Date(CInt(Mid(ligne, 8, 4)), CInt(Mid(ligne, 5, 2)), CInt(Mid(ligne, 2, 2)), CInt(Mid(ligne, mCtrlB, 2)), CInt(Mid(ligne, 16, 2)), 0) 'dd/mm/YYYY HH:MM:SS
+        CtrlDate(0) = New Date(CInt(Mid(ligne, 8, 4)), CInt(Mid(ligne, 5, 2)), CInt(Mid(ligne, 2, 2)), CInt(Mid(ligne, 13, 2)), CInt(Mid(ligne, 16, 2)), 0) 'dd/mm/YYYY HH:MM:SS
         CtrlDate(1) = New Date(CInt(Mid(ligne, 27, 4)), CInt(Mid(ligne, 24, 2)), CInt(Mid(ligne, 21, 2)), CInt(Mid(ligne, 32, 2)), CInt(Mid(ligne, 35, 2)), 0) 'dd/mm/YYYY HH:MM:SS
         ' Discards the line that follows the application period.
         ligne = LineInput(1)
@@ -96,37 +96,37 @@ Partial Module WindRose
         For i = 1 To nInstr(qU)
             If i <> RefInstr(qU) Then
                 ligne = LineInput(1)
-                ir(i) = VB.Val(Mid(ligne, 1, mPow))
+                ir(i) = VB.Val(Mid(ligne, 1, 10))
                 If ir(i) > 2 Then
                     For j = 1 To nPwrCurv
                         ligne = LineInput(1)
                         If Trim(ligne) <> "" Then
-                            ControlU(j, i) = VB.Val(Mid(ligne, mRPM, mPow))
-                            ControlU_N(j, i) = VB.Val(Mid(ligne, 21, mPow))
-                            ControlBinMask(j, i) = VB.Val(Mid(ligne, 31, mPow))
-                            RefBinMaskQCUref(j, i) = VB.Val(Mid(ligne, 41, mPow))
-                            RefNewData(j, i) = VB.Val(Mid(ligne, InputTable4Col0, mPow))
+                            ControlU(j, i) = VB.Val(Mid(ligne, 11, 10))
+                            ControlU_N(j, i) = VB.Val(Mid(ligne, 21, 10))
+                            ControlBinMask(j, i) = VB.Val(Mid(ligne, 31, 10))
+                            RefBinMaskQCUref(j, i) = VB.Val(Mid(ligne, 41, 10))
+                            RefNewData(j, i) = VB.Val(Mid(ligne, 51, 10))
                             ' The record count is the index of the last non-blank line. A blank
                             ' line before it leaves a zero row that is still written.
                             nRefRecords(i) = j
                         End If
                     Next
                     ligne = LineInput(1)
-                    SlopeAnnexKOverall(i) = VB.Val(Mid(ligne, mRPM, mPow))
-                    OffsetAnnexKOverall(i) = VB.Val(Mid(ligne, 21, mPow))
-                    R2AnnexKOverall(i) = VB.Val(Mid(ligne, 31, mPow))
+                    SlopeAnnexKOverall(i) = VB.Val(Mid(ligne, 11, 10))
+                    OffsetAnnexKOverall(i) = VB.Val(Mid(ligne, 21, 10))
+                    R2AnnexKOverall(i) = VB.Val(Mid(ligne, 31, 10))
                     ligne = LineInput(1)
-                    irCtrl(i) = VB.Val(Mid(ligne, 1, mPow))
+                    irCtrl(i) = VB.Val(Mid(ligne, 1, 10))
                     For j = 1 To nPwrCurv
                         ligne = LineInput(1)
                         If Trim(ligne) <> "" Then
-                            SlopeAnnexK(j, i) = VB.Val(Mid(ligne, mRPM, mPow))
-                            OffsetAnnexK(j, i) = VB.Val(Mid(ligne, 21, mPow))
-                            ControlBinN(j, i) = VB.Val(Mid(ligne, 31, mPow))
-                            R2AnnexK(j, i) = VB.Val(Mid(ligne, 41, mPow))
-                            RefUQCUcGamma(j, i) = VB.Val(Mid(ligne, InputTable4Col0, mPow))
-                            RefUQCUcSigma(j, i) = VB.Val(Mid(ligne, 61, mPow))
-                            RefUQCUcDelta(j, i) = VB.Val(Mid(ligne, 71, mPow))
+                            SlopeAnnexK(j, i) = VB.Val(Mid(ligne, 11, 10))
+                            OffsetAnnexK(j, i) = VB.Val(Mid(ligne, 21, 10))
+                            ControlBinN(j, i) = VB.Val(Mid(ligne, 31, 10))
+                            R2AnnexK(j, i) = VB.Val(Mid(ligne, 41, 10))
+                            RefUQCUcGamma(j, i) = VB.Val(Mid(ligne, 51, 10))
+                            RefUQCUcSigma(j, i) = VB.Val(Mid(ligne, 61, 10))
+                            RefUQCUcDelta(j, i) = VB.Val(Mid(ligne, 71, 10))
                             nControlRecords(i) = j
                         End If
                     Next
@@ -249,7 +249,7 @@ Partial Module WindRose
         ' Only this chart is formatted in full. The others are duplicates of it, so any style
         ' change belongs here. There must be at least one control anemometer, or slot 1 does not
         ' exist.
-        shtChrt(1) = oxl.Sheets("AnnexK").ChartObjects.Add(0, mPow, 380, 380)
+        shtChrt(1) = oxl.Sheets("AnnexK").ChartObjects.Add(0, 10, 380, 380)
         'Chart Selction
         shtChrt(1).Chart.SeriesCollection.NewSeries
         ' Series 1 holds δ per bin on the primary axes, and series 2 holds control against
@@ -411,7 +411,7 @@ Partial Module WindRose
             'Charts Selection
             With .ChartGroups(1)
                 .Overlap = 100
-                .GapWidth = NumColsSearch
+                .GapWidth = 50
                 .HasSeriesLines = False
             End With
         End With

@@ -100,13 +100,13 @@ Partial Module WindRose
             ' field raises an error.
             Ndir = Mid(ligne, 1, 4)
             tempChar = Mid(ligne, 8, 3)
-            tempVar1 = Mid(ligne, mRPM, mPow)
-            width = Val(Mid(ligne, 21, mPow))
-            Ev1 = Val(Mid(ligne, 31, mPow))
-            Ev2 = Val(Mid(ligne, 41, mPow))
-            Ev3 = Val(Mid(ligne, InputTable4Col0, mPow))
-            V1 = Val(Mid(ligne, 61, mPow))
-            V2 = Val(Mid(ligne, 71, mPow))
+            tempVar1 = Mid(ligne, 11, 10)
+            width = Val(Mid(ligne, 21, 10))
+            Ev1 = Val(Mid(ligne, 31, 10))
+            Ev2 = Val(Mid(ligne, 41, 10))
+            Ev3 = Val(Mid(ligne, 51, 10))
+            V1 = Val(Mid(ligne, 61, 10))
+            V2 = Val(Mid(ligne, 71, 10))
             Dim Rcol As Integer
             If GR Then
                 ' The label read from columns 8-10 is replaced by the Dirs/GRdirs entry for i.

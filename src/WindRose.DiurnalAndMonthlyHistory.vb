@@ -41,7 +41,7 @@ Partial Module WindRose
             ligne = LineInput(4)
             d5(i, 0) = Val(Mid(ligne, 1, 3))
             d5(i, 1) = Val(Mid(ligne, 4, 8))
-            d5(i, 2) = Val(Mid(ligne, mCtrlB, mCtrlC))
+            d5(i, 2) = Val(Mid(ligne, 13, 14))
         Next i
         FileClose(4)
         If EraseFiles Then Kill("rose.hou")  ' removes temporary file for data table
@@ -62,15 +62,15 @@ Partial Module WindRose
                 If j = 1 Then d5(jj - 1, 0) = curSheet.Cells(i + 1, 26).Value
                 d5(jj, 0) = Val(Mid(ligne, 4, 3))
                 d5(jj, 1) = Val(Mid(ligne, 7, 8))
-                d5(jj, 2) = Val(Mid(ligne, mTime, mCtrlC))
+                d5(jj, 2) = Val(Mid(ligne, 15, 14))
             Next j
         Next i
         FileClose(4)
         If EraseFiles Then Kill("rose.12m") ' removes temporary file for data table
 
         ' ... End of first part ...
-        rng = curSheet.Range(curSheet.Cells(1, mPow), curSheet.Cells(325, 12))
-        ' d5 is 325 rows by 3 columns, matching columns mPow to 12. It is written in one
+        rng = curSheet.Range(curSheet.Cells(1, 10), curSheet.Cells(325, 12))
+        ' d5 is 325 rows by 3 columns, matching columns 10 to 12. It is written in one
         ' assignment instead of cell by cell.
         rng.Value = d5
         d5 = Nothing
@@ -92,7 +92,7 @@ Partial Module WindRose
         curSheet = oxl.Worksheets("Tempdata")
         If GR Then
             curSheet.Cells(1, 57).Value = "Ημερομηνία"
-            curSheet.Cells(1, InputTable6Col0).Value = "Μέση τιμή μήνα"
+            curSheet.Cells(1, 58).Value = "Μέση τιμή μήνα"
             curSheet.Cells(1, 59).Value = "Πληρότητα %"
             curSheet.Cells(1, 60).Value = "Μέγιστη ταχύτητα " & Format(TimeStep / 60, "#") & "λεπτου μήνα"
             ' Add-in colonnes optionnelles	si rafales
@@ -100,7 +100,7 @@ Partial Module WindRose
             curSheet.Cells(1, 110).Value = "Αναμενόμενη παραγωγή Α/Γ (" & WTname & ") ανά μήνα"
         Else
             curSheet.Cells(1, 57).Value = "Date"
-            curSheet.Cells(1, InputTable6Col0).Value = "Monthly Mean"
+            curSheet.Cells(1, 58).Value = "Monthly Mean"
             curSheet.Cells(1, 59).Value = "% full"
             curSheet.Cells(1, 60).Value = "Max " & Format(TimeStep / 60, "#") & "min value"
             ' Add-in columns if Gust present
@@ -116,7 +116,7 @@ Partial Module WindRose
                 If annee = Year(DateOfLastData) And imois > Month(DateOfLastData) Then Exit For
                 l += 1
                 curSheet.Cells(l, 57).Value = DateSerial(annee, imois, 1)
-                curSheet.Cells(l, InputTable6Col0).Value = qm(qU, RefInstr(1), 1, imois, annee - ifd1)
+                curSheet.Cells(l, 58).Value = qm(qU, RefInstr(1), 1, imois, annee - ifd1)
                 tempVar1 = DateSerial(annee, imois, 1)
                 tempVar2 = DateAdd(DateInterval.Month, 1, CType(tempVar1, Date))
                 ' TimeStep is in seconds. A 30-day month with TimeStep 600 expects 2592000 / 600 =

@@ -44,8 +44,8 @@ Partial Module WindRose
                 ligne = LineInput(4)
 
                 tempChar = Mid(ligne, 5, 3)
-                MAV = Val(Mid(ligne, 8, mCtrlC))
-                MAX = Val(Mid(ligne, InputTable3Col0, mCtrlC))
+                MAV = Val(Mid(ligne, 8, 14))
+                MAX = Val(Mid(ligne, 23, 14))
 
                 ' Each month takes NT+1 rows on TempData: a title row, then one row per direction.
                 ' For example, with NT=16 and n=1, the title is on row 18 and the data on rows 19

@@ -68,8 +68,8 @@ Partial Module WindRose
         ' from a previous run.
         NewSheetDistr.Range(NR(19, 1, 83, 7)).Borders.LineStyle = Excel.XlLineStyle.xlLineStyleNone
         NewSheetDistr.Range(NR(19, 1, 19 + NT, 7)).BorderAround(ColorIndex:=Excel.XlColorIndex.xlColorIndexAutomatic, Weight:=Excel.XlBorderWeight.xlMedium)
-        ' InputTable2Col0 is 20, so NT = 12 clears rows 32 to 84 below the table.
-        NewSheetDistr.Range(NR(InputTable2Col0 + NT, 1, 84, 7)) = ""
+        ' NT = 12 clears rows 32 to 84 below the table.
+        NewSheetDistr.Range(NR(20 + NT, 1, 84, 7)) = ""
         NewSheetDistr.activate
         NewSheetDistr.Range("A18").Select
         NewSheetDistr = Nothing
@@ -92,7 +92,7 @@ Partial Module WindRose
         On Error GoTo L0
         With oxl.Worksheets("Input").DropDowns("Drop Down 3")
             .ListFillRange = Correlate.IndexToString(21, InputHiddenCol) & ":" & Correlate.IndexToString(151, InputHiddenCol)
-            .LinkedCell = Correlate.IndexToString(InputTable2Col0, InputHiddenCol)
+            .LinkedCell = Correlate.IndexToString(20, InputHiddenCol)
             .OnAction = "ThisWorkBook.PowerCurveCopy"
             .Name = "SelectPC"
         End With
@@ -100,7 +100,7 @@ Partial Module WindRose
 L0:
         With oxl.Worksheets("Input").DropDowns("SelectPC")
             .ListFillRange = Correlate.IndexToString(21, InputHiddenCol) & ":" & Correlate.IndexToString(151, InputHiddenCol)
-            .LinkedCell = Correlate.IndexToString(InputTable2Col0, InputHiddenCol)
+            .LinkedCell = Correlate.IndexToString(20, InputHiddenCol)
             .OnAction = "ThisWorkBook.PowerCurveCopy"
         End With
 L1:

@@ -14,7 +14,7 @@ Partial Module WindRose
         oxl.Worksheets("Shear").Activate()
 
         ' PNGrow is shared by the module and ends one row below the last image placed. Each pair
-        ' of images sits in columns B and L, then moves down mTime rows, e.g. start 5 gives B5/L5,
+        ' of images sits in columns B and L, then moves down 15 rows, e.g. start 5 gives B5/L5,
         ' then row 20.
         PNGrow = PNGrow_Shear
 
@@ -26,7 +26,7 @@ Partial Module WindRose
                 InsertPictureInRange("Shear", "uh" & Format(j + 1, "0") & ".png", oxl.Range("L" & Format(PNGrow, "0")), False)
                 If EraseFiles = True Then Kill("uh" & Format(j, "0") & ".png")
                 If EraseFiles = True Then Kill("uh" & Format(j + 1, "0") & ".png")
-                PNGrow = PNGrow + mTime
+                PNGrow = PNGrow + 15
             Next j
 
             If nInstr(1) = nInstr(2) Then
@@ -35,7 +35,7 @@ Partial Module WindRose
                     InsertPictureInRange("Shear", "dh" & Format(j + 1, "0") & ".png", oxl.Range("L" & Format(PNGrow, "0")), False)
                     If EraseFiles = True Then Kill("dh" & Format(j, "0") & ".png")
                     If EraseFiles = True Then Kill("dh" & Format(j + 1, "0") & ".png")
-                    PNGrow = PNGrow + mTime
+                    PNGrow = PNGrow + 15
                 Next j
             End If
         End If
@@ -47,13 +47,13 @@ Partial Module WindRose
         If EraseFiles = True Then Kill("ws1.png")
         If EraseFiles = True Then Kill("ws4.png")
 
-        PNGrow = PNGrow + mTime
+        PNGrow = PNGrow + 15
         InsertPictureInRange("Shear", "ws2.png", oxl.Range("B" & Format(PNGrow, "0")), False)
         InsertPictureInRange("Shear", "ws3.png", oxl.Range("L" & Format(PNGrow, "0")), False)
         If EraseFiles = True Then Kill("ws2.png")
         If EraseFiles = True Then Kill("ws3.png")
 
-        PNGrow = PNGrow + mTime
+        PNGrow = PNGrow + 15
 
         If qUsdv > 0 Then
             InsertPictureInRange("Shear", "TIvsShear1.png", oxl.Range("B" & Format(PNGrow, "0")), False)
@@ -61,7 +61,7 @@ Partial Module WindRose
             ' These files are deleted only if Dir finds them.
             If EraseFiles And (Dir("TIvsShear1.png") <> "") Then Kill("TIvsShear1.png")
             If EraseFiles And (Dir("TIvsShear2.png") <> "") Then Kill("TIvsShear2.png")
-            PNGrow = PNGrow + mTime
+            PNGrow = PNGrow + 15
         End If
 
         If nInstr(4) >= 1 Then
@@ -74,7 +74,7 @@ Partial Module WindRose
                 InsertPictureInRange("Shear", "ws_temp_dir2.png", oxl.Range("L" & Format(PNGrow, "0")), False)
                 If EraseFiles = True Then Kill("ws_temp_dir2.png")
             End If
-            PNGrow = PNGrow + mTime
+            PNGrow = PNGrow + 15
         End If
 
         If qUsdv > 0 Then
