@@ -549,7 +549,7 @@ Partial Module WindRose
     Private Sub WriteDLLcall()
         Using w As New IO.BinaryWriter(IO.File.Create("DLLcall.bin"))
             w.Write(UBound(zz)) : WriteArray(w, zz, 0)
-            w.Write(NT) : w.Write(nbin) : w.Write(64)
+            w.Write(NT) : w.Write(nbin) : w.Write(NT64)
             WriteArray(w, wd64, 1)
             WriteArray(w, St64, 0, 1) : WriteArray(w, Se64, 0, 1) : WriteArray(w, Umean64, 0, 1) : WriteArray(w, Umax64, 0, 1) : WriteArray(w, Ugust64, 0, 1)
             w.Write(npc) : WriteArray(w, PCu, 1) : WriteArray(w, PCp, 1)

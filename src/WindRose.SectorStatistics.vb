@@ -12,14 +12,14 @@ Partial Module WindRose
     Private Sub SectorStatistics()
         Dim rU As Integer = RefInstr(mU), rD As Integer = RefInstr(mDir), r, s, b, mo, h, v, k, s64 As Integer
         Dim u, d, x As Single, t As Date, cum, lo, hi, prev As Double, have As Boolean
-        Dim Cnt(12, NT), En(12, NT), C64(12, 64), E64(12, 64), Cls(NT, 4) As Double, Cnt12(12, NT, nbin), Bd(12, nbin) As Integer
-        Dim U64(12, 64)(), UB(NT, nbin)(), UBb(nbin)(), UBs(NT)(), W(NT + 1, 12, ni + 1)(), UM(12)(), HU(12, 23)(), HE(12, 23)() As Double
+        Dim Cnt(12, NT), En(12, NT), C64(12, NT64), E64(12, NT64), Cls(NT, 4) As Double, Cnt12(12, NT, nbin), Bd(12, nbin) As Integer
+        Dim U64(12, NT64)(), UB(NT, nbin)(), UBb(nbin)(), UBs(NT)(), W(NT + 1, 12, ni + 1)(), UM(12)(), HU(12, 23)(), HE(12, 23)() As Double
         Dim WS(NT, nbin, 23, 12)(), WSh(NT, nbin, 23)(), WSud(NT, nbin)(), WSd(NT)(), WSu(nbin)(), SU(NT, nbin)() As Double
-        Dim G64(12, 64) As Single
+        Dim G64(12, NT64) As Single
         ' Per day from the first one (Day0): the hub-height speeds from 07:00 to 17:00 and those of 5.5 m/s or more.
         Dim Day0 As Date = RecTime(1).Date, nDays As Integer = (RecTime(RecN).Date - Day0).Days, DayN(nDays), DayWindy(nDays) As Integer
         Dim Dirs1(65), GrDirs1(65) As String
-        WindDirSectorNames(64, wd64, wdc64, Dirs1, GrDirs1, False)
+        WindDirSectorNames(NT64, wd64, wdc64, Dirs1, GrDirs1, False)
         NP = 0 : rot_plus = 0 : rot_minus = 0
         For r = 1 To RecN
             t = RecTime(r) : mo = t.Month : h = t.Hour
@@ -51,7 +51,7 @@ Partial Module WindRose
             End If
             If Single.IsNaN(u) Or Single.IsNaN(d) Then Continue For
             NP += 1
-            s = SectorOf(d, NT) : s64 = SectorOf(d, 64) : b = BinOf(u)
+            s = SectorOf(d, NT) : s64 = SectorOf(d, NT64) : b = BinOf(u)
             For Each z In {0, mo}
                 Cnt(z, s) += 1 : En(z, s) += u ^ 3 : C64(z, s64) += 1 : E64(z, s64) += u ^ 3 : StatAdd(U64(z, s64), u, False)
                 G64(z, s64) = Math.Max(G64(z, s64), If(Single.IsNaN(RecVal(mUgust, rU, r)), 0, RecVal(mUgust, rU, r)))
@@ -71,13 +71,13 @@ Partial Module WindRose
         Dim nm As Integer = 0, MonthTotal As Double
         For mo = 1 To 12
             MonthTotal = 0
-            For k = 1 To 64 : MonthTotal += C64(mo, k) : Next
+            For k = 1 To NT64 : MonthTotal += C64(mo, k) : Next
             If MonthTotal > 0 Then nm += 1
         Next
-        For k = 1 To 64
+        For k = 1 To NT64
             St64(13, k) = 0 : Se64(13, k) = 0
             For mo = 0 To 12
-                St64(mo, k) = Share(C64, mo, k, 64) : Se64(mo, k) = Share(E64, mo, k, 64)
+                St64(mo, k) = Share(C64, mo, k, NT64) : Se64(mo, k) = Share(E64, mo, k, NT64)
                 Umean64(mo, k) = StatOf(U64(mo, k), 1, False) : Umax64(mo, k) = StatOf(U64(mo, k), 4, False) : Ugust64(mo, k) = G64(mo, k)
                 If mo > 0 Then St64(13, k) += St64(mo, k) / Math.Max(1, nm) : Se64(13, k) += Se64(mo, k) / Math.Max(1, nm)
             Next
