@@ -46,7 +46,7 @@ Partial Module WindRose
         objSheet.Move(after:=oxl.ActiveWorkbook.Worksheets.Item("Shear"))
 
         Dim i, j As Integer
-        Dim PowerClassWidth, QCSdev, RefU, CtrlU As Single
+        Dim DirFrom, DirTo, Ulow, Uhigh As Single
         Dim oldir, RefInst, ir(nInstr(qU)), irCtrl(nInstr(qU)), nPwrCurv As Integer
         Dim RefDate(1), CtrlDate(1) As Date
 
@@ -57,10 +57,10 @@ Partial Module WindRose
         ' The header is fixed-width. Val reads only the leading number and gives 0 for a blank
         ' field, so a short line yields zeros rather than an error. With nPwrCurv at 0, no bin
         ' lines are read.
-        PowerClassWidth = VB.Val(Mid(ligne, 1, 10))
-        QCSdev = VB.Val(Mid(ligne, 11, 10))
-        RefU = VB.Val(Mid(ligne, 21, 10))
-        CtrlU = VB.Val(Mid(ligne, 31, 10))
+        DirFrom = VB.Val(Mid(ligne, 1, 10))
+        DirTo = VB.Val(Mid(ligne, 11, 10))
+        Ulow = VB.Val(Mid(ligne, 21, 10))
+        Uhigh = VB.Val(Mid(ligne, 31, 10))
         oldir = VB.Val(Mid(ligne, 41, 10))
         RefInst = VB.Val(Mid(ligne, 51, 10))
         nPwrCurv = VB.Val(Mid(ligne, 61, 10))
@@ -78,12 +78,12 @@ Partial Module WindRose
         ' Discards the line that follows the application period.
         ligne = LineInput(1)
 
-        Dim ControlU(nPwrCurv, nInstr(qU)), ControlU_N(nPwrCurv, nInstr(qU)) As Single
-        Dim ControlBinMask(nPwrCurv, nInstr(qU)) As Integer
-        ' RefBinMaskQCUref is filled with j up to nPwrCurv, so its first bound nbin must be at
+        Dim RefUfrom(nPwrCurv, nInstr(qU)), RefUto(nPwrCurv, nInstr(qU)) As Single
+        Dim RefBinN(nPwrCurv, nInstr(qU)) As Integer
+        ' RefUctrlAve is filled with j up to nPwrCurv, so its first bound nbin must be at
         ' least nPwrCurv. Index 0 of every array is unused.
-        Dim RefBinMaskQCUref(nbin, nInstr(qU)), RefNewData(nPwrCurv, nInstr(qU)), R2AnnexK(nPwrCurv, nInstr(qU)) As Single
-        Dim SlopeAnnexK(nPwrCurv, nInstr(qU)), OffsetAnnexK(nPwrCurv, nInstr(qU)) As Single
+        Dim RefUctrlAve(nbin, nInstr(qU)), RefUrefAve(nPwrCurv, nInstr(qU)), CtrlUctrlAve(nPwrCurv, nInstr(qU)) As Single
+        Dim CtrlUfrom(nPwrCurv, nInstr(qU)), CtrlUto(nPwrCurv, nInstr(qU)) As Single
         Dim ControlBinN(nPwrCurv, nInstr(qU)) As Integer
         Dim RefUQCUcGamma(nPwrCurv, nInstr(qU)), RefUQCUcSigma(nPwrCurv, nInstr(qU)), RefUQCUcDelta(nPwrCurv, nInstr(qU)) As Single
         Dim SlopeAnnexKOverall(nInstr(qU)), OffsetAnnexKOverall(nInstr(qU)), R2AnnexKOverall(nInstr(qU)) As Single
@@ -101,11 +101,11 @@ Partial Module WindRose
                     For j = 1 To nPwrCurv
                         ligne = LineInput(1)
                         If Trim(ligne) <> "" Then
-                            ControlU(j, i) = VB.Val(Mid(ligne, 11, 10))
-                            ControlU_N(j, i) = VB.Val(Mid(ligne, 21, 10))
-                            ControlBinMask(j, i) = VB.Val(Mid(ligne, 31, 10))
-                            RefBinMaskQCUref(j, i) = VB.Val(Mid(ligne, 41, 10))
-                            RefNewData(j, i) = VB.Val(Mid(ligne, 51, 10))
+                            RefUfrom(j, i) = VB.Val(Mid(ligne, 11, 10))
+                            RefUto(j, i) = VB.Val(Mid(ligne, 21, 10))
+                            RefBinN(j, i) = VB.Val(Mid(ligne, 31, 10))
+                            RefUctrlAve(j, i) = VB.Val(Mid(ligne, 41, 10))
+                            RefUrefAve(j, i) = VB.Val(Mid(ligne, 51, 10))
                             ' The record count is the index of the last non-blank line. A blank
                             ' line before it leaves a zero row that is still written.
                             nRefRecords(i) = j
@@ -120,10 +120,10 @@ Partial Module WindRose
                     For j = 1 To nPwrCurv
                         ligne = LineInput(1)
                         If Trim(ligne) <> "" Then
-                            SlopeAnnexK(j, i) = VB.Val(Mid(ligne, 11, 10))
-                            OffsetAnnexK(j, i) = VB.Val(Mid(ligne, 21, 10))
+                            CtrlUfrom(j, i) = VB.Val(Mid(ligne, 11, 10))
+                            CtrlUto(j, i) = VB.Val(Mid(ligne, 21, 10))
                             ControlBinN(j, i) = VB.Val(Mid(ligne, 31, 10))
-                            R2AnnexK(j, i) = VB.Val(Mid(ligne, 41, 10))
+                            CtrlUctrlAve(j, i) = VB.Val(Mid(ligne, 41, 10))
                             RefUQCUcGamma(j, i) = VB.Val(Mid(ligne, 51, 10))
                             RefUQCUcSigma(j, i) = VB.Val(Mid(ligne, 61, 10))
                             RefUQCUcDelta(j, i) = VB.Val(Mid(ligne, 71, 10))
@@ -158,13 +158,13 @@ Partial Module WindRose
             objSheet.Cells(arow + 2, acol + 4).Value = "Uref_ave[m/s]"
 
             For j = 1 To nRefRecords(i)
-                objSheet.Cells(arow + 2 + j, acol).Value = ControlU(j, i)
-                objSheet.Cells(arow + 2 + j, acol + 1).Value = ControlU_N(j, i)
-                objSheet.Cells(arow + 2 + j, acol + 2).Value = ControlBinMask(j, i)
+                objSheet.Cells(arow + 2 + j, acol).Value = RefUfrom(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 1).Value = RefUto(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 2).Value = RefBinN(j, i)
                 ' A bin needs at least 1800 / TimeStep records to count as good. For example,
                 ' TimeStep 600 needs 3. The division is not integer, so 700 gives 2.57 and 3
                 ' records are still needed.
-                If ControlBinMask(j, i) >= 1800 / TimeStep Then
+                If RefBinN(j, i) >= 1800 / TimeStep Then
                     objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                 Else
                     objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Red)
@@ -172,8 +172,8 @@ Partial Module WindRose
                     ' to decide whether a chart gets data.
                     nLowBins(i) += 1
                 End If
-                objSheet.Cells(arow + 2 + j, acol + 3).Value = RefBinMaskQCUref(j, i)
-                objSheet.Cells(arow + 2 + j, acol + 4).Value = RefNewData(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 3).Value = RefUctrlAve(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 4).Value = RefUrefAve(j, i)
             Next
             ' The row ranges are kept because the charts reference them after arow has moved on.
             AnnexKRefStartRow(i) = arow + 3
@@ -202,25 +202,25 @@ Partial Module WindRose
             objSheet.Cells(arow + 2, acol + 7).Value = "Bin_label"
 
             For j = 1 To nControlRecords(i)
-                objSheet.Cells(arow + 2 + j, acol).Value = SlopeAnnexK(j, i)
-                objSheet.Cells(arow + 2 + j, acol + 1).Value = OffsetAnnexK(j, i)
+                objSheet.Cells(arow + 2 + j, acol).Value = CtrlUfrom(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 1).Value = CtrlUto(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 2).Value = ControlBinN(j, i)
                 If ControlBinN(j, i) >= 1800 / TimeStep Then
                     objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                 Else
                     objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Red)
                 End If
-                objSheet.Cells(arow + 2 + j, acol + 3).Value = R2AnnexK(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 3).Value = CtrlUctrlAve(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 4).Value = RefUQCUcGamma(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 5).Value = RefUQCUcSigma(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 6).Value = RefUQCUcDelta(j, i)
                 ' A value containing ".5" is labelled by its upper value as a number, for example
                 ' 4.5 becomes 5. Otherwise the label is the text "from-to". The leading apostrophe
                 ' keeps Excel from reading "4-5" as a date.
-                If InStr(Str(SlopeAnnexK(j, i)), ".5", CompareMethod.Text) Then
-                    objSheet.Cells(arow + 2 + j, acol + 7).Value = SlopeAnnexK(j, i) + 0.5
+                If InStr(Str(CtrlUfrom(j, i)), ".5", CompareMethod.Text) Then
+                    objSheet.Cells(arow + 2 + j, acol + 7).Value = CtrlUfrom(j, i) + 0.5
                 Else
-                    objSheet.Cells(arow + 2 + j, acol + 7).Value = "'" & LTrim(Str(SlopeAnnexK(j, i))) & "-" & LTrim(Str(OffsetAnnexK(j, i)))
+                    objSheet.Cells(arow + 2 + j, acol + 7).Value = "'" & LTrim(Str(CtrlUfrom(j, i))) & "-" & LTrim(Str(CtrlUto(j, i)))
                 End If
                 ' The red threshold 0.1 is also the smallest upper limit of the deviation axis.
                 If RefUQCUcDelta(j, i) < 0.1 Then
@@ -352,10 +352,10 @@ Partial Module WindRose
             End With
             With .Axes(Excel.XlAxisType.xlCategory, Excel.XlAxisGroup.xlSecondary)
                 .HasTitle = True
-                ' Both secondary axes use the same RefU..CtrlU range, so the control and reference
+                ' Both secondary axes use the same Ulow..Uhigh range, so the control and reference
                 ' speeds are drawn on equal scales.
-                .MinimumScale = RefU
-                .MaximumScale = CtrlU
+                .MinimumScale = Ulow
+                .MaximumScale = Uhigh
                 .MajorUnit = 1
                 With .AxisTitle
                     .Caption = "?"
@@ -393,8 +393,8 @@ Partial Module WindRose
             End With
             With .Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlSecondary)
                 .HasTitle = True
-                .MinimumScale = RefU
-                .MaximumScale = CtrlU
+                .MinimumScale = Ulow
+                .MaximumScale = Uhigh
                 .MajorUnit = 1
                 With .AxisTitle
                     .Caption = "Anemometer at" & Str(Hagl(RefInstr(qU))) & "m  [m/s]"
@@ -471,7 +471,7 @@ Partial Module WindRose
                     If .Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlPrimary).MaximumScale < 0.1 Then .Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlPrimary).MaximumScale = 0.1
                     With .ChartTitle
                         If GR Then
-                            tempChar = " Επιτόπια επαλήθευση της λειτουργίας των ανεμομέτρων στα" & Str(Hagl(ic)) & "μ και στα" & Str(Hagl(RefInstr(qU))) & "μ" & Chr(10) & "( διευθύνσεις ανέμου: " & Str(PowerClassWidth) & "deg - " & Str(QCSdev) & "deg )" & Chr(10) & Chr(10) & "Περίοδος υπολογισμού της γραμμικής συσχέτισης: " & Format(RefDate(0), "Short Date") & " έως: " & Format(RefDate(1), "Short Date") & Chr(10) & "Περίοδος εφαρμογής αυτής: " & Format(CtrlDate(0), "Short Date") & " έως: " & Format(CtrlDate(1), "Short Date")
+                            tempChar = " Επιτόπια επαλήθευση της λειτουργίας των ανεμομέτρων στα" & Str(Hagl(ic)) & "μ και στα" & Str(Hagl(RefInstr(qU))) & "μ" & Chr(10) & "( διευθύνσεις ανέμου: " & Str(DirFrom) & "deg - " & Str(DirTo) & "deg )" & Chr(10) & Chr(10) & "Περίοδος υπολογισμού της γραμμικής συσχέτισης: " & Format(RefDate(0), "Short Date") & " έως: " & Format(RefDate(1), "Short Date") & Chr(10) & "Περίοδος εφαρμογής αυτής: " & Format(CtrlDate(0), "Short Date") & " έως: " & Format(CtrlDate(1), "Short Date")
                             .Text = tempChar
                             ' From the first word on, the title is set to size 7.
                             tempVar = InStr(1, tempChar, "Επιτόπια", vbTextCompare)
@@ -481,7 +481,7 @@ Partial Module WindRose
                             tempVar = InStr(1, tempChar, "(", vbTextCompare)
                             .Characters(tempVar).Font.Bold = False
                         Else
-                            tempChar = " In-Situ comparison of anemometers at" & Str(Hagl(ic)) & "m and at" & Str(Hagl(RefInstr(qU))) & "m" & Chr(10) & "( wind directions: " & Str(PowerClassWidth) & "deg - " & Str(QCSdev) & "deg )" & Chr(10) & Chr(10) & "Evaluation period (regression) from: " & Format(RefDate(0), "Short Date") & " to: " & Format(RefDate(1), "Short Date") & Chr(10) & "Application period (deviation results) from: " & Format(CtrlDate(0), "Short Date") & " to: " & Format(CtrlDate(1), "Short Date")
+                            tempChar = " In-Situ comparison of anemometers at" & Str(Hagl(ic)) & "m and at" & Str(Hagl(RefInstr(qU))) & "m" & Chr(10) & "( wind directions: " & Str(DirFrom) & "deg - " & Str(DirTo) & "deg )" & Chr(10) & Chr(10) & "Evaluation period (regression) from: " & Format(RefDate(0), "Short Date") & " to: " & Format(RefDate(1), "Short Date") & Chr(10) & "Application period (deviation results) from: " & Format(CtrlDate(0), "Short Date") & " to: " & Format(CtrlDate(1), "Short Date")
                             .Text = tempChar
                             tempVar = InStr(1, tempChar, "In-Situ", vbTextCompare)
                             With .Characters(tempVar).Font : .Bold = True : .Size = 7 : End With
@@ -495,8 +495,8 @@ Partial Module WindRose
         shtChrt(0).Delete()
         Erase shtChrt
 
-        ControlU = Nothing : ControlU_N = Nothing : ControlBinMask = Nothing : RefBinMaskQCUref = Nothing
-        R2AnnexK = Nothing : RefNewData = Nothing : SlopeAnnexK = Nothing : OffsetAnnexK = Nothing : ControlBinN = Nothing
+        RefUfrom = Nothing : RefUto = Nothing : RefBinN = Nothing : RefUctrlAve = Nothing
+        CtrlUctrlAve = Nothing : RefUrefAve = Nothing : CtrlUfrom = Nothing : CtrlUto = Nothing : ControlBinN = Nothing
         RefUQCUcGamma = Nothing : RefUQCUcSigma = Nothing : RefUQCUcDelta = Nothing
         SlopeAnnexKOverall = Nothing : OffsetAnnexKOverall = Nothing : R2AnnexKOverall = Nothing
         nRefRecords = Nothing : nControlRecords = Nothing : AnnexKRefStartRow = Nothing : AnnexKRefEndRow = Nothing : AnnexKCtrlStartRow = Nothing : AnnexKCtrlEndRow = Nothing : nLowBins = Nothing
