@@ -295,7 +295,7 @@ Partial Module WindRose
             With .SeriesCollection(1)
                 .AxisGroup = Excel.XlAxisGroup.xlPrimary
                 .Name = "Squared Sum of Deviations"
-                .ChartType = InputTable4Col0
+                .ChartType = Excel.XlChartType.xlColumnClustered
                 .Interior.ColorIndex = 31
                 .Border.LineStyle = Excel.XlLineStyle.xlLineStyleNone
             End With
