@@ -63,23 +63,23 @@ Partial Module WindRose
         T1bestDir = ""
         T2bestDir = ""
 
-        Dim col, c2
-        col = 2
+        Dim Row2, c2
+        Row2 = 2
         c2 = 40
         Dim Datarow As Integer
         If GR Then
-            TChart.Cells(col - 1, c2).Value = "Διεύθυνση"
-            TChart.Cells(col - 1, c2 + 1).Value = "Κατανομή δεδομένων"
-            TChart.Cells(col - 1, c2 + 2).Value = "Πιθανότητα στο χρόνο"
+            TChart.Cells(Row2 - 1, c2).Value = "Διεύθυνση"
+            TChart.Cells(Row2 - 1, c2 + 1).Value = "Κατανομή δεδομένων"
+            TChart.Cells(Row2 - 1, c2 + 2).Value = "Πιθανότητα στο χρόνο"
         Else
-            TChart.Cells(col - 1, c2).Value = "Wind Direction"
-            TChart.Cells(col - 1, c2 + 1).Value = "Data distribution"
-            TChart.Cells(col - 1, c2 + 2).Value = "Probability"
+            TChart.Cells(Row2 - 1, c2).Value = "Wind Direction"
+            TChart.Cells(Row2 - 1, c2 + 1).Value = "Data distribution"
+            TChart.Cells(Row2 - 1, c2 + 2).Value = "Probability"
         End If
-        TChart.Cells(col, c2 + 1).Value = Ucalm & "-5m/s"
-        TChart.Cells(col, c2 + 2).Value = "5-10m/s"
-        TChart.Cells(col, c2 + 3).Value = "10-15m/s"
-        TChart.Cells(col, c2 + 4).Value = ">15m/s"
+        TChart.Cells(Row2, c2 + 1).Value = Ucalm & "-5m/s"
+        TChart.Cells(Row2, c2 + 2).Value = "5-10m/s"
+        TChart.Cells(Row2, c2 + 3).Value = "10-15m/s"
+        TChart.Cells(Row2, c2 + 4).Value = ">15m/s"
         Dim width As Single
         Dim Ev1 As Single
         Dim Ev2 As Single
@@ -133,13 +133,13 @@ Partial Module WindRose
             TChart.Cells(Datarow, 17).Value = V2
             Datarow = Datarow + 1
 
-            TChart.Cells(col + i, c2).Value = Trim(tempChar)
+            TChart.Cells(Row2 + i, c2).Value = Trim(tempChar)
             ' Each speed-class share is scaled by the sector's share Ev1. For example, Ev1 = 0.1
             ' and Ev2 = 0.4 give 0.04.
-            TChart.Cells(col + i, c2 + 1).Value = Ev2 * Ev1
-            TChart.Cells(col + i, c2 + 2).Value = Ev3 * Ev1
-            TChart.Cells(col + i, c2 + 3).Value = V1 * Ev1
-            TChart.Cells(col + i, c2 + 4).Value = V2 * Ev1
+            TChart.Cells(Row2 + i, c2 + 1).Value = Ev2 * Ev1
+            TChart.Cells(Row2 + i, c2 + 2).Value = Ev3 * Ev1
+            TChart.Cells(Row2 + i, c2 + 3).Value = V1 * Ev1
+            TChart.Cells(Row2 + i, c2 + 4).Value = V2 * Ev1
             TChart.Cells(1 + Rcol, 4).Value = Trim(tempChar)
             ' Equal slice widths for the pie, e.g. 22.5 for NT = 16.
             TChart.Cells(1 + Rcol, 5).Value = 360.0# / NT
