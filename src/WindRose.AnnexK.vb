@@ -46,7 +46,7 @@ Partial Module WindRose
         objSheet.Move(after:=oxl.ActiveWorkbook.Worksheets.Item("Shear"))
 
         Dim i, j As Integer
-        Dim PowerClassWidth, QCSdev, RefU, CtrlU As Single
+        Dim DirFrom, DirTo, Ulow, Uhigh As Single
         Dim oldir, RefInst, ir(nInstr(qU)), irCtrl(nInstr(qU)), nPwrCurv As Integer
         Dim RefDate(1), CtrlDate(1) As Date
 
@@ -57,33 +57,33 @@ Partial Module WindRose
         ' The header is fixed-width. Val reads only the leading number and gives 0 for a blank
         ' field, so a short line yields zeros rather than an error. With nPwrCurv at 0, no bin
         ' lines are read.
-        PowerClassWidth = VB.Val(Mid(ligne, 1, mPow))
-        QCSdev = VB.Val(Mid(ligne, mRPM, mPow))
-        RefU = VB.Val(Mid(ligne, 21, mPow))
-        CtrlU = VB.Val(Mid(ligne, 31, mPow))
-        oldir = VB.Val(Mid(ligne, 41, mPow))
-        RefInst = VB.Val(Mid(ligne, InputTable4Col0, mPow))
-        nPwrCurv = VB.Val(Mid(ligne, 61, mPow))
+        DirFrom = VB.Val(Mid(ligne, 1, 10))
+        DirTo = VB.Val(Mid(ligne, 11, 10))
+        Ulow = VB.Val(Mid(ligne, 21, 10))
+        Uhigh = VB.Val(Mid(ligne, 31, 10))
+        oldir = VB.Val(Mid(ligne, 41, 10))
+        RefInst = VB.Val(Mid(ligne, 51, 10))
+        nPwrCurv = VB.Val(Mid(ligne, 61, 10))
         ligne = LineInput(1)
         ' Unlike Val, CInt throws on a blank or non-numeric field, and New Date throws on an
         ' impossible date. Seconds are always 0.
-        RefDate(0) = New Date(CInt(Mid(ligne, 8, 4)), CInt(Mid(ligne, 5, 2)), CInt(Mid(ligne, 2, 2)), CInt(Mid(ligne, mCtrlB, 2)), CInt(Mid(ligne, 16, 2)), 0) 'dd/mm/YYYY HH:MM:SS
+        RefDate(0) = New Date(CInt(Mid(ligne, 8, 4)), CInt(Mid(ligne, 5, 2)), CInt(Mid(ligne, 2, 2)), CInt(Mid(ligne, 13, 2)), CInt(Mid(ligne, 16, 2)), 0) 'dd/mm/YYYY HH:MM:SS
         RefDate(1) = New Date(CInt(Mid(ligne, 27, 4)), CInt(Mid(ligne, 24, 2)), CInt(Mid(ligne, 21, 2)), CInt(Mid(ligne, 32, 2)), CInt(Mid(ligne, 35, 2)), 0) 'dd/mm/YYYY HH:MM:SS
         ' The line after the regression period is read and discarded. The next line holds the
         ' application period.
         ligne = LineInput(1)
         ligne = LineInput(1)
-        CtrlDate(0) = New Date(CInt(Mid(ligne, 8, 4)), CInt(Mid(ligne, 5, 2)), CInt(Mid(ligne, 2, 2)), CInt(Mid(ligne, mCtrlB, 2)), CInt(Mid(ligne, 16, 2)), 0) 'dd/mm/YYYY HH:MM:SS
+        CtrlDate(0) = New Date(CInt(Mid(ligne, 8, 4)), CInt(Mid(ligne, 5, 2)), CInt(Mid(ligne, 2, 2)), CInt(Mid(ligne, 13, 2)), CInt(Mid(ligne, 16, 2)), 0) 'dd/mm/YYYY HH:MM:SS
         CtrlDate(1) = New Date(CInt(Mid(ligne, 27, 4)), CInt(Mid(ligne, 24, 2)), CInt(Mid(ligne, 21, 2)), CInt(Mid(ligne, 32, 2)), CInt(Mid(ligne, 35, 2)), 0) 'dd/mm/YYYY HH:MM:SS
         ' Discards the line that follows the application period.
         ligne = LineInput(1)
 
-        Dim ControlU(nPwrCurv, nInstr(qU)), ControlU_N(nPwrCurv, nInstr(qU)) As Single
-        Dim ControlBinMask(nPwrCurv, nInstr(qU)) As Integer
-        ' RefBinMaskQCUref is filled with j up to nPwrCurv, so its first bound nbin must be at
+        Dim RefUfrom(nPwrCurv, nInstr(qU)), RefUto(nPwrCurv, nInstr(qU)) As Single
+        Dim RefBinN(nPwrCurv, nInstr(qU)) As Integer
+        ' RefUctrlAve is filled with j up to nPwrCurv, so its first bound nbin must be at
         ' least nPwrCurv. Index 0 of every array is unused.
-        Dim RefBinMaskQCUref(nbin, nInstr(qU)), RefNewData(nPwrCurv, nInstr(qU)), R2AnnexK(nPwrCurv, nInstr(qU)) As Single
-        Dim SlopeAnnexK(nPwrCurv, nInstr(qU)), OffsetAnnexK(nPwrCurv, nInstr(qU)) As Single
+        Dim RefUctrlAve(nbin, nInstr(qU)), RefUrefAve(nPwrCurv, nInstr(qU)), CtrlUctrlAve(nPwrCurv, nInstr(qU)) As Single
+        Dim CtrlUfrom(nPwrCurv, nInstr(qU)), CtrlUto(nPwrCurv, nInstr(qU)) As Single
         Dim ControlBinN(nPwrCurv, nInstr(qU)) As Integer
         Dim RefUQCUcGamma(nPwrCurv, nInstr(qU)), RefUQCUcSigma(nPwrCurv, nInstr(qU)), RefUQCUcDelta(nPwrCurv, nInstr(qU)) As Single
         Dim SlopeAnnexKOverall(nInstr(qU)), OffsetAnnexKOverall(nInstr(qU)), R2AnnexKOverall(nInstr(qU)) As Single
@@ -96,37 +96,37 @@ Partial Module WindRose
         For i = 1 To nInstr(qU)
             If i <> RefInstr(qU) Then
                 ligne = LineInput(1)
-                ir(i) = VB.Val(Mid(ligne, 1, mPow))
+                ir(i) = VB.Val(Mid(ligne, 1, 10))
                 If ir(i) > 2 Then
                     For j = 1 To nPwrCurv
                         ligne = LineInput(1)
                         If Trim(ligne) <> "" Then
-                            ControlU(j, i) = VB.Val(Mid(ligne, mRPM, mPow))
-                            ControlU_N(j, i) = VB.Val(Mid(ligne, 21, mPow))
-                            ControlBinMask(j, i) = VB.Val(Mid(ligne, 31, mPow))
-                            RefBinMaskQCUref(j, i) = VB.Val(Mid(ligne, 41, mPow))
-                            RefNewData(j, i) = VB.Val(Mid(ligne, InputTable4Col0, mPow))
+                            RefUfrom(j, i) = VB.Val(Mid(ligne, 11, 10))
+                            RefUto(j, i) = VB.Val(Mid(ligne, 21, 10))
+                            RefBinN(j, i) = VB.Val(Mid(ligne, 31, 10))
+                            RefUctrlAve(j, i) = VB.Val(Mid(ligne, 41, 10))
+                            RefUrefAve(j, i) = VB.Val(Mid(ligne, 51, 10))
                             ' The record count is the index of the last non-blank line. A blank
                             ' line before it leaves a zero row that is still written.
                             nRefRecords(i) = j
                         End If
                     Next
                     ligne = LineInput(1)
-                    SlopeAnnexKOverall(i) = VB.Val(Mid(ligne, mRPM, mPow))
-                    OffsetAnnexKOverall(i) = VB.Val(Mid(ligne, 21, mPow))
-                    R2AnnexKOverall(i) = VB.Val(Mid(ligne, 31, mPow))
+                    SlopeAnnexKOverall(i) = VB.Val(Mid(ligne, 11, 10))
+                    OffsetAnnexKOverall(i) = VB.Val(Mid(ligne, 21, 10))
+                    R2AnnexKOverall(i) = VB.Val(Mid(ligne, 31, 10))
                     ligne = LineInput(1)
-                    irCtrl(i) = VB.Val(Mid(ligne, 1, mPow))
+                    irCtrl(i) = VB.Val(Mid(ligne, 1, 10))
                     For j = 1 To nPwrCurv
                         ligne = LineInput(1)
                         If Trim(ligne) <> "" Then
-                            SlopeAnnexK(j, i) = VB.Val(Mid(ligne, mRPM, mPow))
-                            OffsetAnnexK(j, i) = VB.Val(Mid(ligne, 21, mPow))
-                            ControlBinN(j, i) = VB.Val(Mid(ligne, 31, mPow))
-                            R2AnnexK(j, i) = VB.Val(Mid(ligne, 41, mPow))
-                            RefUQCUcGamma(j, i) = VB.Val(Mid(ligne, InputTable4Col0, mPow))
-                            RefUQCUcSigma(j, i) = VB.Val(Mid(ligne, 61, mPow))
-                            RefUQCUcDelta(j, i) = VB.Val(Mid(ligne, 71, mPow))
+                            CtrlUfrom(j, i) = VB.Val(Mid(ligne, 11, 10))
+                            CtrlUto(j, i) = VB.Val(Mid(ligne, 21, 10))
+                            ControlBinN(j, i) = VB.Val(Mid(ligne, 31, 10))
+                            CtrlUctrlAve(j, i) = VB.Val(Mid(ligne, 41, 10))
+                            RefUQCUcGamma(j, i) = VB.Val(Mid(ligne, 51, 10))
+                            RefUQCUcSigma(j, i) = VB.Val(Mid(ligne, 61, 10))
+                            RefUQCUcDelta(j, i) = VB.Val(Mid(ligne, 71, 10))
                             nControlRecords(i) = j
                         End If
                     Next
@@ -158,13 +158,13 @@ Partial Module WindRose
             objSheet.Cells(arow + 2, acol + 4).Value = "Uref_ave[m/s]"
 
             For j = 1 To nRefRecords(i)
-                objSheet.Cells(arow + 2 + j, acol).Value = ControlU(j, i)
-                objSheet.Cells(arow + 2 + j, acol + 1).Value = ControlU_N(j, i)
-                objSheet.Cells(arow + 2 + j, acol + 2).Value = ControlBinMask(j, i)
+                objSheet.Cells(arow + 2 + j, acol).Value = RefUfrom(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 1).Value = RefUto(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 2).Value = RefBinN(j, i)
                 ' A bin needs at least 1800 / TimeStep records to count as good. For example,
                 ' TimeStep 600 needs 3. The division is not integer, so 700 gives 2.57 and 3
                 ' records are still needed.
-                If ControlBinMask(j, i) >= 1800 / TimeStep Then
+                If RefBinN(j, i) >= 1800 / TimeStep Then
                     objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                 Else
                     objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Red)
@@ -172,8 +172,8 @@ Partial Module WindRose
                     ' to decide whether a chart gets data.
                     nLowBins(i) += 1
                 End If
-                objSheet.Cells(arow + 2 + j, acol + 3).Value = RefBinMaskQCUref(j, i)
-                objSheet.Cells(arow + 2 + j, acol + 4).Value = RefNewData(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 3).Value = RefUctrlAve(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 4).Value = RefUrefAve(j, i)
             Next
             ' The row ranges are kept because the charts reference them after arow has moved on.
             AnnexKRefStartRow(i) = arow + 3
@@ -202,25 +202,25 @@ Partial Module WindRose
             objSheet.Cells(arow + 2, acol + 7).Value = "Bin_label"
 
             For j = 1 To nControlRecords(i)
-                objSheet.Cells(arow + 2 + j, acol).Value = SlopeAnnexK(j, i)
-                objSheet.Cells(arow + 2 + j, acol + 1).Value = OffsetAnnexK(j, i)
+                objSheet.Cells(arow + 2 + j, acol).Value = CtrlUfrom(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 1).Value = CtrlUto(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 2).Value = ControlBinN(j, i)
                 If ControlBinN(j, i) >= 1800 / TimeStep Then
                     objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Black)
                 Else
                     objSheet.Cells(arow + 2 + j, acol + 2).Font.Color = ColorTranslator.ToOle(Color.Red)
                 End If
-                objSheet.Cells(arow + 2 + j, acol + 3).Value = R2AnnexK(j, i)
+                objSheet.Cells(arow + 2 + j, acol + 3).Value = CtrlUctrlAve(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 4).Value = RefUQCUcGamma(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 5).Value = RefUQCUcSigma(j, i)
                 objSheet.Cells(arow + 2 + j, acol + 6).Value = RefUQCUcDelta(j, i)
                 ' A value containing ".5" is labelled by its upper value as a number, for example
                 ' 4.5 becomes 5. Otherwise the label is the text "from-to". The leading apostrophe
                 ' keeps Excel from reading "4-5" as a date.
-                If InStr(Str(SlopeAnnexK(j, i)), ".5", CompareMethod.Text) Then
-                    objSheet.Cells(arow + 2 + j, acol + 7).Value = SlopeAnnexK(j, i) + 0.5
+                If InStr(Str(CtrlUfrom(j, i)), ".5", CompareMethod.Text) Then
+                    objSheet.Cells(arow + 2 + j, acol + 7).Value = CtrlUfrom(j, i) + 0.5
                 Else
-                    objSheet.Cells(arow + 2 + j, acol + 7).Value = "'" & LTrim(Str(SlopeAnnexK(j, i))) & "-" & LTrim(Str(OffsetAnnexK(j, i)))
+                    objSheet.Cells(arow + 2 + j, acol + 7).Value = "'" & LTrim(Str(CtrlUfrom(j, i))) & "-" & LTrim(Str(CtrlUto(j, i)))
                 End If
                 ' The red threshold 0.1 is also the smallest upper limit of the deviation axis.
                 If RefUQCUcDelta(j, i) < 0.1 Then
@@ -249,7 +249,7 @@ Partial Module WindRose
         ' Only this chart is formatted in full. The others are duplicates of it, so any style
         ' change belongs here. There must be at least one control anemometer, or slot 1 does not
         ' exist.
-        shtChrt(1) = oxl.Sheets("AnnexK").ChartObjects.Add(0, mPow, 380, 380)
+        shtChrt(1) = oxl.Sheets("AnnexK").ChartObjects.Add(0, 10, 380, 380)
         'Chart Selction
         shtChrt(1).Chart.SeriesCollection.NewSeries
         ' Series 1 holds δ per bin on the primary axes, and series 2 holds control against
@@ -295,7 +295,7 @@ Partial Module WindRose
             With .SeriesCollection(1)
                 .AxisGroup = Excel.XlAxisGroup.xlPrimary
                 .Name = "Squared Sum of Deviations"
-                .ChartType = InputTable4Col0
+                .ChartType = Excel.XlChartType.xlColumnClustered
                 .Interior.ColorIndex = 31
                 .Border.LineStyle = Excel.XlLineStyle.xlLineStyleNone
             End With
@@ -352,10 +352,10 @@ Partial Module WindRose
             End With
             With .Axes(Excel.XlAxisType.xlCategory, Excel.XlAxisGroup.xlSecondary)
                 .HasTitle = True
-                ' Both secondary axes use the same RefU..CtrlU range, so the control and reference
+                ' Both secondary axes use the same Ulow..Uhigh range, so the control and reference
                 ' speeds are drawn on equal scales.
-                .MinimumScale = RefU
-                .MaximumScale = CtrlU
+                .MinimumScale = Ulow
+                .MaximumScale = Uhigh
                 .MajorUnit = 1
                 With .AxisTitle
                     .Caption = "?"
@@ -393,8 +393,8 @@ Partial Module WindRose
             End With
             With .Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlSecondary)
                 .HasTitle = True
-                .MinimumScale = RefU
-                .MaximumScale = CtrlU
+                .MinimumScale = Ulow
+                .MaximumScale = Uhigh
                 .MajorUnit = 1
                 With .AxisTitle
                     .Caption = "Anemometer at" & Str(Hagl(RefInstr(qU))) & "m  [m/s]"
@@ -411,7 +411,7 @@ Partial Module WindRose
             'Charts Selection
             With .ChartGroups(1)
                 .Overlap = 100
-                .GapWidth = NumColsSearch
+                .GapWidth = 50
                 .HasSeriesLines = False
             End With
         End With
@@ -471,7 +471,7 @@ Partial Module WindRose
                     If .Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlPrimary).MaximumScale < 0.1 Then .Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlPrimary).MaximumScale = 0.1
                     With .ChartTitle
                         If GR Then
-                            tempChar = " Επιτόπια επαλήθευση της λειτουργίας των ανεμομέτρων στα" & Str(Hagl(ic)) & "μ και στα" & Str(Hagl(RefInstr(qU))) & "μ" & Chr(10) & "( διευθύνσεις ανέμου: " & Str(PowerClassWidth) & "deg - " & Str(QCSdev) & "deg )" & Chr(10) & Chr(10) & "Περίοδος υπολογισμού της γραμμικής συσχέτισης: " & Format(RefDate(0), "Short Date") & " έως: " & Format(RefDate(1), "Short Date") & Chr(10) & "Περίοδος εφαρμογής αυτής: " & Format(CtrlDate(0), "Short Date") & " έως: " & Format(CtrlDate(1), "Short Date")
+                            tempChar = " Επιτόπια επαλήθευση της λειτουργίας των ανεμομέτρων στα" & Str(Hagl(ic)) & "μ και στα" & Str(Hagl(RefInstr(qU))) & "μ" & Chr(10) & "( διευθύνσεις ανέμου: " & Str(DirFrom) & "deg - " & Str(DirTo) & "deg )" & Chr(10) & Chr(10) & "Περίοδος υπολογισμού της γραμμικής συσχέτισης: " & Format(RefDate(0), "Short Date") & " έως: " & Format(RefDate(1), "Short Date") & Chr(10) & "Περίοδος εφαρμογής αυτής: " & Format(CtrlDate(0), "Short Date") & " έως: " & Format(CtrlDate(1), "Short Date")
                             .Text = tempChar
                             ' From the first word on, the title is set to size 7.
                             tempVar = InStr(1, tempChar, "Επιτόπια", vbTextCompare)
@@ -481,7 +481,7 @@ Partial Module WindRose
                             tempVar = InStr(1, tempChar, "(", vbTextCompare)
                             .Characters(tempVar).Font.Bold = False
                         Else
-                            tempChar = " In-Situ comparison of anemometers at" & Str(Hagl(ic)) & "m and at" & Str(Hagl(RefInstr(qU))) & "m" & Chr(10) & "( wind directions: " & Str(PowerClassWidth) & "deg - " & Str(QCSdev) & "deg )" & Chr(10) & Chr(10) & "Evaluation period (regression) from: " & Format(RefDate(0), "Short Date") & " to: " & Format(RefDate(1), "Short Date") & Chr(10) & "Application period (deviation results) from: " & Format(CtrlDate(0), "Short Date") & " to: " & Format(CtrlDate(1), "Short Date")
+                            tempChar = " In-Situ comparison of anemometers at" & Str(Hagl(ic)) & "m and at" & Str(Hagl(RefInstr(qU))) & "m" & Chr(10) & "( wind directions: " & Str(DirFrom) & "deg - " & Str(DirTo) & "deg )" & Chr(10) & Chr(10) & "Evaluation period (regression) from: " & Format(RefDate(0), "Short Date") & " to: " & Format(RefDate(1), "Short Date") & Chr(10) & "Application period (deviation results) from: " & Format(CtrlDate(0), "Short Date") & " to: " & Format(CtrlDate(1), "Short Date")
                             .Text = tempChar
                             tempVar = InStr(1, tempChar, "In-Situ", vbTextCompare)
                             With .Characters(tempVar).Font : .Bold = True : .Size = 7 : End With
@@ -495,8 +495,8 @@ Partial Module WindRose
         shtChrt(0).Delete()
         Erase shtChrt
 
-        ControlU = Nothing : ControlU_N = Nothing : ControlBinMask = Nothing : RefBinMaskQCUref = Nothing
-        R2AnnexK = Nothing : RefNewData = Nothing : SlopeAnnexK = Nothing : OffsetAnnexK = Nothing : ControlBinN = Nothing
+        RefUfrom = Nothing : RefUto = Nothing : RefBinN = Nothing : RefUctrlAve = Nothing
+        CtrlUctrlAve = Nothing : RefUrefAve = Nothing : CtrlUfrom = Nothing : CtrlUto = Nothing : ControlBinN = Nothing
         RefUQCUcGamma = Nothing : RefUQCUcSigma = Nothing : RefUQCUcDelta = Nothing
         SlopeAnnexKOverall = Nothing : OffsetAnnexKOverall = Nothing : R2AnnexKOverall = Nothing
         nRefRecords = Nothing : nControlRecords = Nothing : AnnexKRefStartRow = Nothing : AnnexKRefEndRow = Nothing : AnnexKCtrlStartRow = Nothing : AnnexKCtrlEndRow = Nothing : nLowBins = Nothing
