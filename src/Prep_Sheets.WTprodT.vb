@@ -85,12 +85,12 @@ Partial Module Prep_Sheets
 
                 If nqm(qU, RefInstr(1), M, y - ifd1) > 0 Then
                     oxl.StatusBar = "Preparing the expected WT production per hour & day ..." & TempDataString
-                    Dim StartDateNextM As Date = DateSerial(y, M, 1)
-                    Dim StartDate As Date = DateAdd(DateInterval.Month, 1, StartDateNextM)
+                    Dim StartDate As Date = DateSerial(y, M, 1)
+                    Dim StartDateNextM As Date = DateAdd(DateInterval.Month, 1, StartDate)
                     ' Share of the month's possible time steps that have energy data; the date
                     ' difference is the month length in days. E.g. 30 days with a 600 s step gives
                     ' 30*24*3600/600 = 4320 possible records, so 2160 records give 50%.
-                    PerCentPossibleData = 100 * nqm(qWTE, 1, M, y - ifd1) / (((StartDate.ToOADate - StartDateNextM.ToOADate) * 24 * 3600) / TimeStep)
+                    PerCentPossibleData = 100 * nqm(qWTE, 1, M, y - ifd1) / (((StartDateNextM.ToOADate - StartDate.ToOADate) * 24 * 3600) / TimeStep)
                     If GR Then
                         WorkArray(0, 5) = "Σύνολο: " & Format(qm(qWTE, 1, 5, M, y - ifd1), "0") & "kWh  Μέση ταχύτητα: " & _
                             Format(qm(qU, RefInstr(1), 1, M, y - ifd1), "0.0") & "m/s  Πληρότητα δεδομένων: " & Format(PerCentPossibleData, "0.0") & "%"
