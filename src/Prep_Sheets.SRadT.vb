@@ -32,7 +32,7 @@ Partial Module Prep_Sheets
             ' A sheet named "PowerCurve" must already exist in the active workbook.
             curSheet = oxl.ActiveWorkbook.Worksheets.Add(Before:=oxl.Worksheets("PowerCurve"))
 
-            With CType(curSheet, Excel._Worksheet)
+            With curSheet
                 .Name = "SRadT"
                 .Rows.Font.Size = 6
                 .Rows.RowHeight = 8
@@ -43,7 +43,7 @@ Partial Module Prep_Sheets
             oxl.ActiveWindow.DisplayGridlines = False
 
             ' Write a header
-            With CType(curSheet, Excel._Worksheet).Cells(1, 6)
+            With curSheet.Cells(1, 6)
                 .Font.Bold = True
                 .Font.ColorIndex = 41
                 .Font.Size = 12
@@ -107,7 +107,7 @@ Partial Module Prep_Sheets
                         ' The day count comes from the OADate difference, so leap Februaries count
                         ' 29 days. For a 30-day month with TimeStep 600 s, 30*24*3600/600 = 4320
                         ' samples is 100%.
-                        PerCentPossibleData = CSng(100 * nqm(qSR, RefInstr(5), mo, yr - ifd1) / ((Dt1.ToOADate - Dt0.ToOADate) * 24 * 3600 / TimeStep))
+                        PerCentPossibleData = 100 * nqm(qSR, RefInstr(5), mo, yr - ifd1) / ((Dt1.ToOADate - Dt0.ToOADate) * 24 * 3600 / TimeStep)
                         If GR Then
                             ' Multiplying by TimeStep/3600 turns summed samples into Wh/m2, e.g.
                             ' one 500 sample at 600 s gives 83.3.
@@ -133,7 +133,7 @@ Partial Module Prep_Sheets
                     End If
 
                     ' The block is 33 rows by 26 columns, matching Head rows 0-32.
-                    rng = CType(curSheet, Excel._Worksheet).Range(CType(curSheet, Excel._Worksheet).Cells(r1, rngColumn), CType(curSheet, Excel._Worksheet).Cells(r1 + 33 - 1, rngColumn + 25))
+                    rng = curSheet.Range(curSheet.Cells(r1, rngColumn), curSheet.Cells(r1 + 33 - 1, rngColumn + 25))
 
                     With rng
                         .NumberFormat = "0"
