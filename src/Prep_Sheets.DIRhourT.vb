@@ -15,9 +15,9 @@ Partial Module Prep_Sheets
         curSheet = oxl.Worksheets("DIRhourT")
         ' Alerts are turned off so Excel does not ask before deleting the sheet, then turned back
         ' on.
-        oxl.DisplayAlerts = 0
+        oxl.DisplayAlerts = False
         curSheet.Delete()
-        oxl.DisplayAlerts = 1
+        oxl.DisplayAlerts = True
         curSheet = Nothing
         ' The rebuilt sheet goes right after DIRhourG.
         curSheet = oxl.ActiveWorkbook.Worksheets.Add(, oxl.Worksheets("DIRhourG"))
