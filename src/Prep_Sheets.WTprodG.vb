@@ -40,15 +40,15 @@ Partial Module Prep_Sheets
             With .Legend : .Position = Excel.XlLegendPosition.xlLegendPositionRight : .Font.Size = 7
                 .Interior.ColorIndex = Excel.XlColorIndex.xlColorIndexNone : End With
             .ChartArea.Border.LineStyle = Excel.XlLineStyle.xlLineStyleNone : .ChartArea.AutoScaleFont = False
-            Dim PW As Double = .ChartArea.Height
-            Dim PL As Double = .ChartArea.Width
+            Dim ChartHeight As Double = .ChartArea.Height
+            Dim ChartWidth As Double = .ChartArea.Width
             With .PlotArea
                 .Interior.color = ColorTranslator.ToOle(Color.Gainsboro)
                 ' Top0 and Left0 are never assigned, so they stay 0.
                 .Top = Top0 + 10
                 .Left = Left0 + 10
-                .Width = 0.88 * PL
-                .Height = 0.9 * PW
+                .Width = 0.88 * ChartWidth
+                .Height = 0.9 * ChartHeight
             End With
             ' Empty cells in the range leave gaps instead of plotting as zero.
             .DisplayBlanksAs = Excel.XlDisplayBlanksAs.xlNotPlotted
