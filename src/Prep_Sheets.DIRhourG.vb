@@ -18,25 +18,25 @@ Partial Module Prep_Sheets
 
         'delete old sheet
         k = 0
-        Do While k < CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets.Count
+        Do While k < oxl.ActiveWorkbook.Worksheets.Count
             k = k + 1
-            If CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets(k).Name = "DIRhourG" Then
-                CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets(k).Activate()
+            If oxl.ActiveWorkbook.Worksheets(k).Name = "DIRhourG" Then
+                oxl.ActiveWorkbook.Worksheets(k).Activate()
                 ' Alerts are off only around the delete so Excel does not ask the user to confirm
                 ' it.
-                oXl.DisplayAlerts = False
-                CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets(k).Delete()
-                oXl.DisplayAlerts = True
+                oxl.DisplayAlerts = False
+                oxl.ActiveWorkbook.Worksheets(k).Delete()
+                oxl.DisplayAlerts = True
             End If
         Loop
 
         'Create new sheet
-        wsChart = CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets.Add
+        wsChart = oxl.ActiveWorkbook.Worksheets.Add
         wsChart.Name = "DIRhourG"
 
         'create new charts
-        zo(1, 0) = oXl.Sheets("DIRhourG").ChartObjects.Add(5, 10, 500, 150)
-        ws20 = oXl.ActiveWorkbook.Worksheets("TempData")
+        zo(1, 0) = oxl.Sheets("DIRhourG").ChartObjects.Add(5, 10, 500, 150)
+        ws20 = oxl.ActiveWorkbook.Worksheets("TempData")
 
         zo(1, 0).chart.SeriesCollection.NewSeries()
         zo(1, 0).chart.SeriesCollection.NewSeries()
@@ -67,8 +67,8 @@ Partial Module Prep_Sheets
         End With
 
         'calculate chartarea size
-        ChartH = oXl.ActiveWorkbook.Worksheets("DIRhourG").ChartObjects(1).Chart.ChartArea.Height
-        ChartW = oXl.ActiveWorkbook.Worksheets("DIRhourG").ChartObjects(1).Chart.ChartArea.Width
+        ChartH = oxl.ActiveWorkbook.Worksheets("DIRhourG").ChartObjects(1).Chart.ChartArea.Height
+        ChartW = oxl.ActiveWorkbook.Worksheets("DIRhourG").ChartObjects(1).Chart.ChartArea.Width
 
         'resize and reposition plot area
         With zo(1, 0).Chart
@@ -289,7 +289,7 @@ Exit_:
             End With
 
             .Activate()
-            oXl.ActiveWindow.DisplayGridlines = False
+            oxl.ActiveWindow.DisplayGridlines = False
 
         End With
 
