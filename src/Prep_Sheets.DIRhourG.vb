@@ -14,7 +14,7 @@ Partial Module Prep_Sheets
         Dim Rta, Year1, i3, Yr As Integer
         Dim CaptionS As String
 
-        Dim co2, S1, S2, S3, tx1, ax As Object
+        Dim co2, S1, S2, S3, ax As Object
 
         'delete old sheet
         k = 0
@@ -257,8 +257,7 @@ Partial Module Prep_Sheets
                     ax = co2.ChartTitle
                     ' The title comes from column 30 of the row just above the month's block.
                     CaptionS = ws20.Cells(js - 1, 30).value
-                    tx1 = CaptionS
-                    ax.Text = tx1
+                    ax.Text = CaptionS
                     ax.Font.Bold = True
 
                     ax = Nothing
