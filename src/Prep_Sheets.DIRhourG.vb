@@ -14,7 +14,7 @@ Partial Module Prep_Sheets
         Dim Rta, Year1, i3, Yr As Integer
         Dim CaptionS As String
 
-        Dim co2, S1, S2, S3, ax As Object
+        Dim co2, S1, S2, S3, Title As Object
 
         'delete old sheet
         k = 0
@@ -254,13 +254,13 @@ Partial Module Prep_Sheets
                     S3.Values = "TempData!" & NR(js, 48, jf, 48)
                     S3 = Nothing
 
-                    ax = co2.ChartTitle
+                    Title = co2.ChartTitle
                     ' The title comes from column 30 of the row just above the month's block.
                     CaptionS = ws20.Cells(js - 1, 30).value
-                    ax.Text = CaptionS
-                    ax.Font.Bold = True
+                    Title.Text = CaptionS
+                    Title.Font.Bold = True
 
-                    ax = Nothing
+                    Title = Nothing
                     co2 = Nothing
                 End If
 
