@@ -2,7 +2,7 @@ Partial Module Prep_Sheets
     Public Sub Prep_DIRhourG()
 
         Dim c11 As Excel.Range, c12 As Excel.Range
-        Dim Rngf1, Rngt1, ChartH, ChartW As Double
+        Dim Top0, Left0, ChartH, ChartW As Double
         ' If the second instrument cannot be read, the sub exits before the existing sheet is
         ' touched.
         If Not ReadInstr(2) Then Exit Sub
@@ -77,8 +77,8 @@ Partial Module Prep_Sheets
             End With
 
             With .PlotArea
-                .Top = Rngf1 + 10
-                .Left = Rngt1 + 10
+                .Top = Top0 + 10
+                .Left = Left0 + 10
                 .Width = 0.9 * ChartW
                 .Height = 0.9 * ChartH
             End With 'plotarea
