@@ -76,7 +76,7 @@ Partial Module Prep_Sheets
 		With MaxSRadGChartsPerSheet(1).Chart
 			.HasTitle = True
 			.HasLegend = False
-			.ChartArea.Border.LineStyle = -4142
+			.ChartArea.Border.LineStyle = Excel.XlLineStyle.xlLineStyleNone
 			
 			Dim lT As Double = .ChartArea.Height
 			Dim wT As Double = .ChartArea.Width
@@ -117,7 +117,7 @@ Partial Module Prep_Sheets
 				.TickMarkSpacing = 1
 				With .AxisTitle
 					.Caption = "Day"
-					.VerticalAlignment = -4107
+					.VerticalAlignment = Excel.XlVAlign.xlVAlignBottom
 					With .Font
 						.Name = "Verdana"
 						.Bold = False
@@ -136,7 +136,7 @@ Partial Module Prep_Sheets
 				.HasMinorGridlines = False
 			End With
 			
-			With .Axes(2)
+			With .Axes(Excel.XlAxisType.xlValue)
 				.HasTitle = True
 				.CrossesAt = 0
 				.MinimumScale = 0
