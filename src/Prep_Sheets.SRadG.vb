@@ -38,19 +38,19 @@ Partial Module Prep_Sheets
 		
 		' Create chartsheet for, currently only the hourly, SRad grsphs.
 		' **************************************************************
-        Dim MaxSRadGChartsPerSheet(DateDiff("m", DateOf1stData, DateOfLastData) + 1) As Object
+        Dim SRadGcharts(DateDiff("m", DateOf1stData, DateOfLastData) + 1) As Object
 		' The new sheet is inserted before SRadT, so SRadT must already exist.
 		Dim SRadGchartsheet As Excel.Worksheet = oxl.ActiveWorkbook.Worksheets.Add(oxl.ActiveWorkbook.Worksheets("SRadT"))
 		With SRadGchartsheet
 			.Name = "SRadG"
 		End With
 		
-		MaxSRadGChartsPerSheet(1) = oxl.Sheets("SRadG").ChartObjects.Add(5, 10, 420, 150)
-        Dim SRadGsheet As Excel.Worksheet = oxl.ActiveWorkbook.Worksheets("SRadT")
+		SRadGcharts(1) = oxl.Sheets("SRadG").ChartObjects.Add(5, 10, 420, 150)
+        Dim SRadTsheet As Excel.Worksheet = oxl.ActiveWorkbook.Worksheets("SRadT")
 		
 		' Add all necessary series to all charts.
 		' ***************************************
-		MaxSRadGChartsPerSheet(1).Chart.SeriesCollection.NewSeries()
+		SRadGcharts(1).Chart.SeriesCollection.NewSeries()
 		
         Dim ErstStunde, LetzteStunde As Integer
         Dim y As Integer
@@ -69,11 +69,11 @@ Partial Module Prep_Sheets
 				.Size = 12
 			End With
 		End With
-		MaxSRadGChartsPerSheet(1).Top = 25
+		SRadGcharts(1).Top = 25
 		
 		' CODE SPECIFIC TO THIS DIAGRAM'S TYPE
 		' *******************************************************************************
-		With MaxSRadGChartsPerSheet(1).Chart
+		With SRadGcharts(1).Chart
 			.HasTitle = True
 			.HasLegend = False
 			.ChartArea.Border.LineStyle = Excel.XlLineStyle.xlLineStyleNone
@@ -185,12 +185,12 @@ Partial Module Prep_Sheets
 				If n >= 2 Then
 					' Duplicating chart 1 carries over all its formatting, so chart 1 must be
 					' fully set up before this loop runs.
-					MaxSRadGChartsPerSheet(n) = oxl.ActiveWorkbook.Worksheets("SRadG").ChartObjects(1).Duplicate()
+					SRadGcharts(n) = oxl.ActiveWorkbook.Worksheets("SRadG").ChartObjects(1).Duplicate()
 					' Charts stack with a 5-point gap. With height 150, the tops fall at 25, 180,
 					' 335 and so on.
-					MaxSRadGChartsPerSheet(n).Top = MaxSRadGChartsPerSheet(n - 1).Top + MaxSRadGChartsPerSheet(n - 1).Height + 5 'positions the top of the new chart relative to the position of the last drawn chart
+					SRadGcharts(n).Top = SRadGcharts(n - 1).Top + SRadGcharts(n - 1).Height + 5 'positions the top of the new chart relative to the position of the last drawn chart
 				End If
-				With MaxSRadGChartsPerSheet(n).Chart
+				With SRadGcharts(n).Chart
 					With .SeriesCollection(1)
 						' Each charted month takes a 33-row block in SRadT, counted by charts and
 						' not by calendar months. With ii = 1, chart 1 reads rows 4–34 and chart 2
@@ -201,7 +201,7 @@ Partial Module Prep_Sheets
 						' MaxSheetRows. The chart just created for that month is deleted, which
 						' for the first month is the template itself.
 						If LetzteStunde > MaxSheetRows Then
-							MaxSRadGChartsPerSheet(n).Delete()
+							SRadGcharts(n).Delete()
 							GoTo AllChartsDone
 						End If
 						' Day numbers come from column nn+1 and daily values from column nn+26.
@@ -260,9 +260,9 @@ AllChartsDone:
 			oxl.ActiveWindow.DisplayGridlines = False
 		End With
 		
-		SRadGsheet = Nothing
+		SRadTsheet = Nothing
 		SRadGchartsheet = Nothing
-		Erase MaxSRadGChartsPerSheet
+		Erase SRadGcharts
 		
 		
 	End Sub
