@@ -15,7 +15,7 @@ Partial Module Prep_Sheets
 	Public Sub Prep_SRadG()
 		
 		Dim n, ii, nn As Integer
-		Dim rng1, rng2 As Double
+		Dim Top0, Left0 As Double
 		
         ' Delete SRadG tabs, if any
         ' **************************
@@ -82,10 +82,10 @@ Partial Module Prep_Sheets
 			Dim wT As Double = .ChartArea.Width
 			With .PlotArea
 				.Interior.color = ColorTranslator.ToOle(System.Drawing.Color.Gainsboro)
-				' rng1 and rng2 are zero here, so the plot area sits 10 points in from the
+				' Top0 and Left0 are zero here, so the plot area sits 10 points in from the
 				' top-left corner.
-				.Top = rng1 + 10
-				.Left = rng2 + 10
+				.Top = Top0 + 10
+				.Left = Left0 + 10
 				.Width = wT
 				.Height = 0.9 * lT
 			End With
