@@ -2,7 +2,7 @@ Partial Module Prep_Sheets
     Public Sub Prep_DIRhourG()
 
         Dim c11 As Excel.Range, c12 As Excel.Range
-        Dim Rngf1, Rngt1, ChartH, ChartW As Double
+        Dim Top0, Left0, ChartH, ChartW As Double
         ' If the second instrument cannot be read, the sub exits before the existing sheet is
         ' touched.
         If Not ReadInstr(2) Then Exit Sub
@@ -14,29 +14,29 @@ Partial Module Prep_Sheets
         Dim Rta, Year1, i3, Yr As Integer
         Dim CaptionS As String
 
-        Dim co2, S1, S2, S3, tx1, ax As Object
+        Dim co2, S1, S2, S3, Title As Object
 
         'delete old sheet
         k = 0
-        Do While k < CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets.Count
+        Do While k < oxl.ActiveWorkbook.Worksheets.Count
             k = k + 1
-            If CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets(k).Name = "DIRhourG" Then
-                CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets(k).Activate()
+            If oxl.ActiveWorkbook.Worksheets(k).Name = "DIRhourG" Then
+                oxl.ActiveWorkbook.Worksheets(k).Activate()
                 ' Alerts are off only around the delete so Excel does not ask the user to confirm
                 ' it.
-                oXl.DisplayAlerts = False
-                CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets(k).Delete()
-                oXl.DisplayAlerts = True
+                oxl.DisplayAlerts = False
+                oxl.ActiveWorkbook.Worksheets(k).Delete()
+                oxl.DisplayAlerts = True
             End If
         Loop
 
         'Create new sheet
-        wsChart = CType(oXl.ActiveWorkbook, Excel._Workbook).Worksheets.Add
+        wsChart = oxl.ActiveWorkbook.Worksheets.Add
         wsChart.Name = "DIRhourG"
 
         'create new charts
-        zo(1, 0) = oXl.Sheets("DIRhourG").ChartObjects.Add(5, 10, 500, 150)
-        ws20 = oXl.ActiveWorkbook.Worksheets("TempData")
+        zo(1, 0) = oxl.Sheets("DIRhourG").ChartObjects.Add(5, 10, 500, 150)
+        ws20 = oxl.ActiveWorkbook.Worksheets("TempData")
 
         zo(1, 0).chart.SeriesCollection.NewSeries()
         zo(1, 0).chart.SeriesCollection.NewSeries()
@@ -67,8 +67,8 @@ Partial Module Prep_Sheets
         End With
 
         'calculate chartarea size
-        ChartH = oXl.ActiveWorkbook.Worksheets("DIRhourG").ChartObjects(1).Chart.ChartArea.Height
-        ChartW = oXl.ActiveWorkbook.Worksheets("DIRhourG").ChartObjects(1).Chart.ChartArea.Width
+        ChartH = oxl.ActiveWorkbook.Worksheets("DIRhourG").ChartObjects(1).Chart.ChartArea.Height
+        ChartW = oxl.ActiveWorkbook.Worksheets("DIRhourG").ChartObjects(1).Chart.ChartArea.Width
 
         'resize and reposition plot area
         With zo(1, 0).Chart
@@ -77,8 +77,8 @@ Partial Module Prep_Sheets
             End With
 
             With .PlotArea
-                .Top = Rngf1 + 10
-                .Left = Rngt1 + 10
+                .Top = Top0 + 10
+                .Left = Left0 + 10
                 .Width = 0.9 * ChartW
                 .Height = 0.9 * ChartH
             End With 'plotarea
@@ -254,14 +254,13 @@ Partial Module Prep_Sheets
                     S3.Values = "TempData!" & NR(js, 48, jf, 48)
                     S3 = Nothing
 
-                    ax = co2.ChartTitle
+                    Title = co2.ChartTitle
                     ' The title comes from column 30 of the row just above the month's block.
                     CaptionS = ws20.Cells(js - 1, 30).value
-                    tx1 = CaptionS
-                    ax.Text = tx1
-                    ax.Font.Bold = True
+                    Title.Text = CaptionS
+                    Title.Font.Bold = True
 
-                    ax = Nothing
+                    Title = Nothing
                     co2 = Nothing
                 End If
 
@@ -289,7 +288,7 @@ Exit_:
             End With
 
             .Activate()
-            oXl.ActiveWindow.DisplayGridlines = False
+            oxl.ActiveWindow.DisplayGridlines = False
 
         End With
 
