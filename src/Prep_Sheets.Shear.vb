@@ -164,12 +164,12 @@ Partial Module Prep_Sheets
 
             oxl.StatusBar = "Preparing the wind shear table..."
 
-            ' qHagl is a wind speed threshold in m/s. The loop stops at the first bin whose lower
+            ' Umin is a wind speed threshold in m/s. The loop stops at the first bin whose lower
             ' edge Ubin(j) is at least 3. With Ubin = 0,1,2,3,… this gives qbin = 4.
-            Dim qHagl As Single = 3
+            Dim Umin As Single = 3
             Dim qbin As Integer
             j = 1
-            While Ubin(j) < qHagl
+            While Ubin(j) < Umin
                 j = j + 1
             End While
             qbin = j       'qbin = the wind speed bin from which the shear averages are calculated
@@ -236,17 +236,17 @@ Partial Module Prep_Sheets
             With .Cells(rStart + nbin + 1, cStart + NT + 1)
                 .Value = qSU_bin
                 If GR Then
-                    .NoteText("Σταθμισμένη μέση τιμή για U >" & qHagl.ToString & "m/s, αναλογικά με την αριθμό των δεδομένων ανά ταχύτητα και διεύθυνση")
+                    .NoteText("Σταθμισμένη μέση τιμή για U >" & Umin.ToString & "m/s, αναλογικά με την αριθμό των δεδομένων ανά ταχύτητα και διεύθυνση")
                 Else
-                    .NoteText("Weighted mean value, for U >" & qHagl.ToString & "m/s, according to the number of data of each wind speed & direction bin")
+                    .NoteText("Weighted mean value, for U >" & Umin.ToString & "m/s, according to the number of data of each wind speed & direction bin")
                 End If
             End With
             With .Cells(rStart + nbin + 2, cStart + NT + 2)
                 .Value = qSSdv_u_bin
                 If GR Then
-                    .NoteText("Σταθμισμένος μ.ο. των τυπικών αποκλίσεων για U >" & qHagl.ToString & "m/s, αναλογικά με την αριθμό των δεδομένων ανά ταχύτητα και διεύθυνση")
+                    .NoteText("Σταθμισμένος μ.ο. των τυπικών αποκλίσεων για U >" & Umin.ToString & "m/s, αναλογικά με την αριθμό των δεδομένων ανά ταχύτητα και διεύθυνση")
                 Else
-                    .NoteText("Weighted average of the SDV values, for U >" & qHagl.ToString & "m/s, according to the number of data of each wind speed & direction bin")
+                    .NoteText("Weighted average of the SDV values, for U >" & Umin.ToString & "m/s, according to the number of data of each wind speed & direction bin")
                 End If
             End With
             ' Cells below MinNumOfData are left empty rather than zero, so the Average formulas
