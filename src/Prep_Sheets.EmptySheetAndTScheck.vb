@@ -78,7 +78,7 @@ Partial Module Prep_Sheets
             End If
         Loop
 
-        If Not Not ReadInstr(1) Then
+        If ReadInstr(1) Then
             'If requested Add Sheet TSCheck to the workbook right after the sheet "Results"
             Dim xNewPageTSc As Excel.Worksheet = oxl.ActiveWorkbook.Worksheets.Add
             xNewPageTSc.Name = "TScheck"
