@@ -47,7 +47,7 @@ Partial Module Prep_Sheets
         ' Arrays are indexed from 1; index 0 stays unused. In the third dimension only 1 (mean)
         ' and 2 (sdv) are filled.
         Dim z(NT, nbin, 5) As Single, ccc(NT, nbin) As Integer, GRMeanVal(nbin, 5) As Single, GRcc(nbin) As Integer, NTMeanVal(NT, 5) As Single, NTcc(NT) As Integer, uuu(nbin) As Single
-        Dim cc, s1, s2, s3, s4, s5, topp, chuhub As Integer
+        Dim cc, s1, s2, s3, s4, s5, topp As Integer
         Dim sum1, sum2 As Single
         Dim line As String
 
