@@ -9,18 +9,16 @@ Partial Module Prep_Sheets
 
         Dim i, j, k As Integer
         Dim FI_Temp As Excel.Worksheet
-        Dim n_Temp As Excel.Worksheet
-        Dim V_Temp As Excel.Worksheet
         Dim templine As String
-        Dim Sum_V24, Sum_V33, Utop1 As Single
-        Dim NumOfData, Point2, ubin0 As Integer
+        Dim WeightedMean, WeightedSdv, Umin As Single
+        Dim NumOfData, FirstBin, ubin0 As Integer
         Dim Dir, Bin As Integer
-        Dim UbinWei(,,) As Single
+        Dim DirUbinMean(,,) As Single
         Dim NumBin(,) As Integer
-        Dim AllDirUbinMean_V24(,) As Single
-        Dim AllDirUbinNum_V24() As Integer
-        Dim AllDirCalmMean_V24(,) As Single
-        Dim AllDirCalmNum_V24() As Integer
+        Dim AllDirUbinMean(,) As Single
+        Dim AllDirUbinNum() As Integer
+        Dim DirMean(,) As Single
+        Dim DirNum() As Integer
 
         k = 0
         ' Any FlowIncl sheet left from an earlier run is deleted first so the new sheet can take
@@ -50,7 +48,7 @@ Partial Module Prep_Sheets
 
         ' All arrays are used from index 1. Only slots 1 (mean) and 2 (sdv) of the last dimension
         ' are filled.
-        ReDim UbinWei(NT, nbin, 5), NumBin(NT, nbin), AllDirUbinMean_V24(nbin, 5), AllDirUbinNum_V24(nbin), AllDirCalmMean_V24(NT, 5), AllDirCalmNum_V24(NT)
+        ReDim DirUbinMean(NT, nbin, 5), NumBin(NT, nbin), AllDirUbinMean(nbin, 5), AllDirUbinNum(nbin), DirMean(NT, 5), DirNum(NT)
 
         ' The file layout is NT*nbin lines per sector and bin, then nbin lines for all sectors per
         ' bin, then NT lines per sector. Each line has three 10-character fields: mean (cols
@@ -60,22 +58,22 @@ Partial Module Prep_Sheets
         For i = 1 To NT
             For j = 1 To nbin
                 templine = LineInput(1)
-                UbinWei(i, j, 1) = Val(Mid(templine, 1, 10))
-                UbinWei(i, j, 2) = Val(Mid(templine, 11, 10))
+                DirUbinMean(i, j, 1) = Val(Mid(templine, 1, 10))
+                DirUbinMean(i, j, 2) = Val(Mid(templine, 11, 10))
                 NumBin(i, j) = Val(Mid(templine, 21, 10))
             Next j
         Next i
         For j = 1 To nbin
             templine = LineInput(1)
-            AllDirUbinMean_V24(j, 1) = Val(Mid(templine, 1, 10))
-            AllDirUbinMean_V24(j, 2) = Val(Mid(templine, 11, 10))
-            AllDirUbinNum_V24(j) = Val(Mid(templine, 21, 10))
+            AllDirUbinMean(j, 1) = Val(Mid(templine, 1, 10))
+            AllDirUbinMean(j, 2) = Val(Mid(templine, 11, 10))
+            AllDirUbinNum(j) = Val(Mid(templine, 21, 10))
         Next j
         For i = 1 To NT
             templine = LineInput(1)
-            AllDirCalmMean_V24(i, 1) = Val(Mid(templine, 1, 10))
-            AllDirCalmMean_V24(i, 2) = Val(Mid(templine, 11, 10))
-            AllDirCalmNum_V24(i) = Val(Mid(templine, 21, 10))
+            DirMean(i, 1) = Val(Mid(templine, 1, 10))
+            DirMean(i, 2) = Val(Mid(templine, 11, 10))
+            DirNum(i) = Val(Mid(templine, 21, 10))
         Next i
         FileClose(1)
         If EraseFiles = True Then Kill("FI_bin_stats.txt")
@@ -97,14 +95,14 @@ Partial Module Prep_Sheets
 
             i = 1
             j = 2
-            Utop1 = 5
+            Umin = 5
             ubin0 = 1
-            ' Point2 becomes the first bin whose lower edge is at least Utop1 (5 m/s). Ubin must
+            ' FirstBin becomes the first bin whose lower edge is at least Umin (5 m/s). Ubin must
             ' hold such a value, or the index runs past the array.
-            Do While Ubin(ubin0) < Utop1
+            Do While Ubin(ubin0) < Umin
                 ubin0 += 1
             Loop
-            Point2 = ubin0
+            FirstBin = ubin0
 
             With .Cells(j - 1, i)
                 If GR = True Then
@@ -120,16 +118,16 @@ Partial Module Prep_Sheets
             .Rows(j - 1).RowHeight = 20
             .Cells(j, i).Value = "m/s"
 
-            Sum_V24 = 0 : Sum_V33 = 0 : NumOfData = 0
+            WeightedMean = 0 : WeightedSdv = 0 : NumOfData = 0
 
-            ' This is a count-weighted mean over qualifying cells at or above Point2. For example,
-            ' cells 2.0 with 100 values and 4.0 with 300 give (200+1200)/400 = 3.5. Sum_V33
+            ' This is a count-weighted mean over qualifying cells at or above FirstBin. For example,
+            ' cells 2.0 with 100 values and 4.0 with 300 give (200+1200)/400 = 3.5. WeightedSdv
             ' weights the sdv column the same way.
             For Dir = 1 To NT
-                For Bin = Point2 To nbin
+                For Bin = FirstBin To nbin
                     If NumBin(Dir, Bin) >= MinNumOfData Then
-                        Sum_V24 += UbinWei(Dir, Bin, 1) * NumBin(Dir, Bin)
-                        Sum_V33 += UbinWei(Dir, Bin, 2) * NumBin(Dir, Bin)
+                        WeightedMean += DirUbinMean(Dir, Bin, 1) * NumBin(Dir, Bin)
+                        WeightedSdv += DirUbinMean(Dir, Bin, 2) * NumBin(Dir, Bin)
                         NumOfData += NumBin(Dir, Bin)
                     End If
                 Next Bin
@@ -137,8 +135,8 @@ Partial Module Prep_Sheets
 
             ' If no cell qualifies, both sums stay 0 and 0 is written to the sheet.
             If NumOfData > 0 Then
-                Sum_V24 /= NumOfData
-                Sum_V33 /= NumOfData
+                WeightedMean /= NumOfData
+                WeightedSdv /= NumOfData
             End If
 
             ' Cells under MinNumOfData stay empty, so the AVERAGE formula below skips them.
@@ -146,7 +144,7 @@ Partial Module Prep_Sheets
                 For Bin = 1 To nbin
                     If NumBin(Dir, Bin) >= MinNumOfData Then
                         .Cells(j +
-                        Bin, i + Dir).Value = UbinWei(Dir, Bin, 1)
+                        Bin, i + Dir).Value = DirUbinMean(Dir, Bin, 1)
                     End If
                 Next Bin
             Next Dir
@@ -161,28 +159,28 @@ Partial Module Prep_Sheets
                 Format(Ubin(Bin + 1), "0"), "   ")
                 .Cells(j + Bin,
                 i + NT + 1).Value = _
-                IIf(AllDirUbinNum_V24(Bin) >= MinNumOfData,
-                AllDirUbinMean_V24(Bin, 1), "")
+                IIf(AllDirUbinNum(Bin) >= MinNumOfData,
+                AllDirUbinMean(Bin, 1), "")
                 .Cells(j + Bin,
                 i + NT + 2).Value = _
-                IIf(AllDirUbinNum_V24(Bin) >= MinNumOfData,
-                AllDirUbinMean_V24(Bin, 2), "")
+                IIf(AllDirUbinNum(Bin) >= MinNumOfData,
+                AllDirUbinMean(Bin, 2), "")
             Next Bin
             For Dir = 1 To NT
                 .Cells(j,
                 i + Dir).Value = _
                 IIf(GR = True, GRdirs(Dir), Dirs(Dir))
-                ' The column mean covers only bins from Point2 up, the same rows left visible.
+                ' The column mean covers only bins from FirstBin up, the same rows left visible.
                 ' IFERROR gives "" when all of them are empty.
                 .Cells(j +
                 nbin + 1, i + Dir).Formula =
-                "=iferror(Average(" & IndexToString(j + Point2, i + Dir) _
+                "=iferror(Average(" & IndexToString(j + FirstBin, i + Dir) _
                 & ":" & IndexToString(j + nbin, i + Dir) & "),"""")"
                 ' The sdv cell is filled only when the mean formula produced a value.
                 If Trim(.Cells(j + nbin + 1, i + Dir).Value) <>
                 "" Then .Cells(j + nbin + 2, i + Dir).Value =
-                IIf(AllDirCalmNum_V24(Dir) >= MinNumOfData,
-                AllDirCalmMean_V24(Dir, 2), "")
+                IIf(DirNum(Dir) >= MinNumOfData,
+                DirMean(Dir, 2), "")
             Next Dir
             .Cells(j, i + NT + 1).Value = _
             IIf(GR = True, "μέση τιμή", "mean")
@@ -193,29 +191,29 @@ Partial Module Prep_Sheets
             .Cells(j + nbin + 2, i).Value = _
             IIf(GR = True, "τυπική απόκλιση", "sdv")
 
-            .Cells(j + nbin + 1, i + NT + 1).Value = Sum_V24
+            .Cells(j + nbin + 1, i + NT + 1).Value = WeightedMean
             .Cells(j + nbin + 2,
-            i + NT + 2).Value = Sum_V33
+            i + NT + 2).Value = WeightedSdv
 
             If GR = True Then
                 .Cells(j + nbin + 1, i + NT + 1). _
                 NoteText("Σταθμισμένη μέση τιμή για U >" _
-                & Utop1.ToString() & _
+                & Umin.ToString() & _
                 "m/s, αναλογικά με την αριθμό των δεδομένων ανά ταχύτητα και διεύθυνση")
                 .Cells(j + nbin + 2,
                 i + NT + 2). _
                 NoteText("Σταθμισμένη μέση τιμή για U >" _
-                & Utop1.ToString() & _
+                & Umin.ToString() & _
                 "m/s, αναλογικά με την αριθμό των δεδομένων ανά ταχύτητα και διεύθυνση")
             Else
                 .Cells(j + nbin + 1, i + NT + 1). _
                 NoteText("Weighted mean value, for U >" _
-                & Utop1.ToString() & _
+                & Umin.ToString() & _
                 "m/s, according to the number of data of each wind speed bin & dir. sector")
                 .Cells(j + nbin + 2,
                 i + NT + 2). _
                 NoteText("Weighted mean value, for U >" _
-                & Utop1.ToString() & _
+                & Umin.ToString() & _
                 "m/s, according to the number of data of each wind speed bin & dir. sector")
             End If
 
@@ -255,7 +253,7 @@ Partial Module Prep_Sheets
                 Excel.XlLineStyle.xlLineStyleNone
 
                 ' This bands two shaded rows in every four, counted from the first visible bins.
-                For Bin = Point2 + 3 To nbin Step 4
+                For Bin = FirstBin + 3 To nbin Step 4
                     .Rows(Bin).Interior.color = ColorTranslator.ToOle(Color.WhiteSmoke)
                     .Rows(Bin + 1).Interior.color = ColorTranslator.ToOle(Color.WhiteSmoke)
                 Next Bin
@@ -276,10 +274,10 @@ Partial Module Prep_Sheets
                 .Cells(1, NT + 3).Font.Color = ColorTranslator.ToOle(Color.Black)
             End With
             rng = Nothing
-            ' Rows for bins below Utop1 (bins 1 to Point2-1) are hidden. Their values stay in the
+            ' Rows for bins below Umin (bins 1 to FirstBin-1) are hidden. Their values stay in the
             ' sheet.
             .Rows(j + 1 &
-            ":" & j + Point2 - 1).EntireRow.Hidden = True
+            ":" & j + FirstBin - 1).EntireRow.Hidden = True
             With .Cells(j + nbin + 3, i + NT + 2)
                 If GR = True Then
                     .Value = "Για την αναγραφή, απαιτούνται δεδομένα τουλάχιστον" _
@@ -312,10 +310,8 @@ Partial Module Prep_Sheets
             End With
         End With
 
-        Erase UbinWei, NumBin, AllDirUbinMean_V24, AllDirUbinNum_V24, AllDirCalmMean_V24, AllDirCalmNum_V24
-        V_Temp = Nothing
+        Erase DirUbinMean, NumBin, AllDirUbinMean, AllDirUbinNum, DirMean, DirNum
         FI_Temp = Nothing
-        n_Temp = Nothing
 
 EndPrep_FlIncl:
 
