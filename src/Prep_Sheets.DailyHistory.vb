@@ -28,7 +28,7 @@ Module Prep_Sheets
         ' rows, which leaves one empty trailing row, and the target ranges are sized to match.
         Dim TempMainData(icnt, 3) As Object
         Dim TempGusts(icnt, 0) As Object
-        Dim TempPuttData(icnt, 4) As Object
+        Dim TempDirData(icnt, 4) As Object
 
         If GR Then
             TempMainData(0, 0) = "Ημερομηνία"
@@ -38,11 +38,11 @@ Module Prep_Sheets
 
             TempGusts(0, 0) = "Μέγιστη Ριπή ημέρας"
 
-            TempPuttData(0, 0) = "Τομέας Μέσης διεύθυνσης ημέρας"
-            TempPuttData(0, 1) = "Μέση διεύθυνση ημέρας"
-            TempPuttData(0, 2) = "Ελάχιστo διεύθυνσης ημέρας"
-            TempPuttData(0, 3) = "Μέγιστο διεύθυνσης ημέρας"
-            TempPuttData(0, 4) = "% Πληρότητα ημέρας"
+            TempDirData(0, 0) = "Τομέας Μέσης διεύθυνσης ημέρας"
+            TempDirData(0, 1) = "Μέση διεύθυνση ημέρας"
+            TempDirData(0, 2) = "Ελάχιστo διεύθυνσης ημέρας"
+            TempDirData(0, 3) = "Μέγιστο διεύθυνσης ημέρας"
+            TempDirData(0, 4) = "% Πληρότητα ημέρας"
 
         Else
 
@@ -53,11 +53,11 @@ Module Prep_Sheets
 
             TempGusts(0, 0) = "Max Gust of day"
 
-            TempPuttData(0, 0) = "Daily Mean Sector"
-            TempPuttData(0, 1) = "Daily Mean Direction"
-            TempPuttData(0, 2) = "Daily Min Direction"
-            TempPuttData(0, 3) = "Daily Max Direction"
-            TempPuttData(0, 4) = "Daily % full"
+            TempDirData(0, 0) = "Daily Mean Sector"
+            TempDirData(0, 1) = "Daily Mean Direction"
+            TempDirData(0, 2) = "Daily Min Direction"
+            TempDirData(0, 3) = "Daily Max Direction"
+            TempDirData(0, 4) = "Daily % full"
         End If
         '*************************************************************************
         '==============================================================
@@ -95,14 +95,14 @@ Module Prep_Sheets
 
                 ' IIf evaluates both arguments, so GRdirs and Dirs must both accept the index
                 ' returned by SectorIndex.
-                TempPuttData(i + 1, 0) = IIf(GR, GRdirs(SectorIndex(tempSng)), Dirs(SectorIndex(tempSng)))
-                TempPuttData(i + 1, 1) = tempSng
-                TempPuttData(i + 1, 2) = qd(qDir, RefInstr(2), 3, day, month, year - ifd1)
-                TempPuttData(i + 1, 3) = qd(qDir, RefInstr(2), 4, day, month, year - ifd1)
+                TempDirData(i + 1, 0) = IIf(GR, GRdirs(SectorIndex(tempSng)), Dirs(SectorIndex(tempSng)))
+                TempDirData(i + 1, 1) = tempSng
+                TempDirData(i + 1, 2) = qd(qDir, RefInstr(2), 3, day, month, year - ifd1)
+                TempDirData(i + 1, 3) = qd(qDir, RefInstr(2), 4, day, month, year - ifd1)
 
                 ' Expected samples per day is 3600 / TimeStep * 24 (TimeStep in seconds). For
                 ' example, TimeStep = 600 gives 144 samples, so 72 stored samples gives 50 %.
-                TempPuttData(i + 1, 4) = nqd(qDir, RefInstr(2), day, month, year - ifd1) / (3600 / TimeStep * 24) * 100      'samples per day = 86400/Timestep
+                TempDirData(i + 1, 4) = nqd(qDir, RefInstr(2), day, month, year - ifd1) / (3600 / TimeStep * 24) * 100      'samples per day = 86400/Timestep
             End If
             i = i + 1
         Loop
@@ -115,7 +115,7 @@ Module Prep_Sheets
         RR = curSheet.Range(NR(1, 104, icnt + 1, 104))
         RR.Value = TempGusts
         PRng = curSheet.Range(NR(1, 105, icnt + 1, 109))
-        PRng.Value = TempPuttData
+        PRng.Value = TempDirData
         '=====    Custom number formats    =====
 
         TRng.Columns(1).NumberFormat = "m/d/yyyy"
@@ -127,7 +127,7 @@ Module Prep_Sheets
 
         TempMainData = Nothing
         TempGusts = Nothing
-        TempPuttData = Nothing
+        TempDirData = Nothing
         TRng = Nothing
         RR = Nothing
         PRng = Nothing
