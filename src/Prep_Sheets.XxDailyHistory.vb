@@ -9,7 +9,7 @@ Partial Module Prep_Sheets
     Public Sub Prep_xx_DailyHistory()
         'And Daily max/min wind speed - direction
         oxl.StatusBar = "Preparing Daily average history..."
-        Dim d As Integer, m As Integer, y As Integer, i As Integer, nm As Integer, nd As Integer, Valid As Boolean
+        Dim d As Integer, m As Integer, y As Integer, i As Integer, Valid As Boolean
         ' Day span plus one covers both end days, plus one more for the header row. For data from
         ' 1 to 3 Jan, DateDiff gives 2, so Days is 4.
         Dim Days As Integer = CInt(DateDiff(DateInterval.Day, DateOf1stData, DateOfLastData, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 2)
@@ -56,31 +56,31 @@ Partial Module Prep_Sheets
         ' drop the last day.
         While Int(DateOf1stData.ToOADate()) + i <= Int(DateOfLastData.ToOADate())
             d1st = DateAdd(DateInterval.Day, i, DateOf1stData)
-            nm = Year(d1st)
-            nd = Month(d1st)
+            y = Year(d1st)
+            m = Month(d1st)
             d = Day(d1st)
             ' Integer serial keeps the date and drops the time.
             Data(i + 1, 0) = Int(d1st.ToOADate)
             ' Days with no speed samples keep blank cells, not zeros.
-            Valid = nqd(qU, RefInstr(1), d, nd, nm - ifd1) > 0
+            Valid = nqd(qU, RefInstr(1), d, m, y - ifd1) > 0
             If Valid Then
-                Data(i + 1, 1) = qd(qU, RefInstr(1), 1, d, nd, nm - ifd1)
-                Data(i + 1, 2) = qd(qU, RefInstr(1), 3, d, nd, nm - ifd1)
-                Data(i + 1, 3) = qd(qU, RefInstr(1), 4, d, nd, nm - ifd1)
+                Data(i + 1, 1) = qd(qU, RefInstr(1), 1, d, m, y - ifd1)
+                Data(i + 1, 2) = qd(qU, RefInstr(1), 3, d, m, y - ifd1)
+                Data(i + 1, 3) = qd(qU, RefInstr(1), 4, d, m, y - ifd1)
                 If ReadInstr(6) Then
                     ' The gust column is filled only when ReadInstr(6) is set.
-                    rng36.Cells(i + 2, 1).Value = qd(qUgust, RefInstr(1), 4, d, nd, nm - ifd1)
+                    rng36.Cells(i + 2, 1).Value = qd(qUgust, RefInstr(1), 4, d, m, y - ifd1)
                 End If
-                tempSng = qd(qDir, RefInstr(2), 1, d, nd, nm - ifd1)
+                tempSng = qd(qDir, RefInstr(2), 1, d, m, y - ifd1)
                 ' The sector label comes from the mean direction, in the list that matches GR.
                 rngm.Cells(i + 2, 1).Value = IIf(GR, GRdirs(SectorIndex(tempSng)), Dirs(SectorIndex(tempSng)))
                 rngm.Cells(i + 2, 2).Value = tempSng
-                rngm.Cells(i + 2, 3).Value = qd(qDir, RefInstr(2), 3, d, nd, nm - ifd1)
-                rngm.Cells(i + 2, 4).Value = qd(qDir, RefInstr(2), 4, d, nd, nm - ifd1)
+                rngm.Cells(i + 2, 3).Value = qd(qDir, RefInstr(2), 3, d, m, y - ifd1)
+                rngm.Cells(i + 2, 4).Value = qd(qDir, RefInstr(2), 4, d, m, y - ifd1)
                 ' Completeness is the day's direction sample count over the samples a full day
                 ' holds. With TimeStep 600 s a day holds 3600/600*24 = 144, so 72 samples give
                 ' 50%.
-                rngm.Cells(i + 2, 5).Value = CSng(nqd(qDir, RefInstr(2), d, nd, nm - ifd1)) / (3600 / TimeStep * 24) * 100
+                rngm.Cells(i + 2, 5).Value = CSng(nqd(qDir, RefInstr(2), d, m, y - ifd1)) / (3600 / TimeStep * 24) * 100
             End If
             i = i + 1
         End While
