@@ -255,8 +255,7 @@ Partial Module Correlate
         i += 1 : ParamID(i) = 61 : DescParameters(i) = "Remove Seasonal Bias (0=no, 1=yes):"
         i += 1 : ParamID(i) = 63 : DescParameters(i) = "Minimum hours of data, when binning data [h]:"
         i += 1 : ParamID(i) = 39 : DescParameters(i) = "Min. monthly completeness when using the 12 monthly distributions [%]:"
-        ' NUbinmax is 40, which keeps the IDs running 39, 40, 41 in this section.
-        i += 1 : ParamID(i) = NUbinmax : DescParameters(i) = "Wind Shear: Reject values of á (power law coef.), if R2 is less than:"
+        i += 1 : ParamID(i) = 40 : DescParameters(i) = "Wind Shear: Reject values of á (power law coef.), if R2 is less than:"
         i += 1 : ParamID(i) = 41 : DescParameters(i) = "Segment Length for calc. of Spectra and Autocorrelations [days]:"
         i += 1 : ParamID(i) = 42 : DescParameters(i) = "Allow the time interval between consecutive time steps to differ up to [%]:"
         i += 1 : ParamID(i) = 58 : DescParameters(i) = "Reject data if less than one time step separates them from the previous ones (0=no, 1=yes):"
