@@ -79,11 +79,10 @@ Public Class Import
         ' to import all the sheets or just some of them, read the Checked state
         Dim importInput, importPowerCurve, importWindCorr As Boolean
 
-        ' IIf returns Object, so each result is converted back to Boolean. The checked state alone
-        ' decides which sheets are imported.
-        importInput = IIf(CheckBox1.Checked, True, False)
-        importWindCorr = IIf(CheckBox2.Checked, True, False)
-        importPowerCurve = IIf(CheckBox3.Checked, True, False)
+        ' The checked state alone decides which sheets are imported.
+        importInput = CheckBox1.Checked
+        importWindCorr = CheckBox2.Checked
+        importPowerCurve = CheckBox3.Checked
 
         ' Every copy below assigns Range.Value, so only values reach the target. Formulas in the
         ' source arrive as their computed results.
