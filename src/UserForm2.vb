@@ -10,7 +10,7 @@ Partial Public Class UserForm2
     Sub PE_Graphs(ByRef temps() As Date)
         Dim j As Integer
         Dim DirTS() As Single, Umean(,) As Single, SE As Single, tem1(,) As Single, ws() As Single, m As Integer, In1 As Integer,
-        id As Integer, l As Integer, ZeroInitialize As Boolean, dd As Single, pp As Integer
+        id As Integer, l As Integer, dd As Single, pp As Integer
         Dim a As Single
         Dim MaxV_Ti As Single, MinV_Ti As Single, MinWS As Single, MaxWS As Single, MinWS1 As Single, MaxWS1 As Single
         Dim k_anem_ws() As Single, dk_anem_ws() As Single
@@ -46,7 +46,6 @@ Partial Public Class UserForm2
         ' without any message.
         Try
             Do Until l = NP
-                ZeroInitialize = False
                 DirTS(l) = binread.ReadSingle
                 SE = binread.ReadSingle
                 ws(l) = binread.ReadSingle
@@ -124,8 +123,6 @@ Partial Public Class UserForm2
                     .SubTitle = " U >" & Str(a) & "m/s "
                 End With
                 .peConfigure.BorderTypes = Enums.TABorder.SingleLine
-                Dim blue_Counts As Boolean
-                blue_Counts = True
                 .peGrid.Option.InvertedXAxis = True
                 .peGrid.Configure.ZeroDegreeOffset = 90
                 For l = 0 To 7
