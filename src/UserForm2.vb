@@ -13,7 +13,7 @@ Partial Public Class UserForm2
         id As Integer, l As Integer, dd As Single, pp As Integer
         Dim a As Single
         Dim MaxV_Ti As Single, MinV_Ti As Single, MinWS As Single, MaxWS As Single, MinWS1 As Single, MaxWS1 As Single
-        Dim k_anem_ws() As Single, dk_anem_ws() As Single
+        Dim DirSub1() As Single, TISub1() As Single
 
         If Not GR Then
             ' There are eight labels, one for each 45° grid line. Every chart copies indexes 0 to
@@ -237,16 +237,16 @@ Partial Public Class UserForm2
                         .peData.Y(Subset, NT) = .peData.Y(Subset, 0)
 
                         ' Subset 1's plotted points and speed limits are kept for the single-range
-                        ' chart ref_ti_in_bins.png. k_anem_ws holds the directions and dk_anem_ws
+                        ' chart ref_ti_in_bins.png. DirSub1 holds the directions and TISub1
                         ' the TI %, already -999 where a bin was nulled.
                         If Subset = 1 Then
                             If l = 0 Then
-                                ReDim k_anem_ws(NT - 1), dk_anem_ws(NT - 1)
+                                ReDim DirSub1(NT - 1), TISub1(NT - 1)
                                 MinWS1 = MinWS
                                 MaxWS1 = MaxWS
                             End If
-                            k_anem_ws(l) = .peData.X(Subset, l)
-                            dk_anem_ws(l) = .peData.Y(Subset, l)
+                            DirSub1(l) = .peData.X(Subset, l)
+                            TISub1(l) = .peData.Y(Subset, l)
                         End If
                     Next
                     .peString.SubsetLabels(Subset) = MinWS & "-" & MaxWS & "m/s"
@@ -330,8 +330,8 @@ Partial Public Class UserForm2
                 ' drawn as a line with annotation markers; any gap falls back to points plus line.
                 tempVar3 = True
                 For l = 0 To NT - 1
-                    .peData.X(0, l) = k_anem_ws(l)
-                    .peData.Y(0, l) = dk_anem_ws(l)
+                    .peData.X(0, l) = DirSub1(l)
+                    .peData.Y(0, l) = TISub1(l)
                     If .peData.X(0, l) = -999 Or .peData.Y(0, l) = -999 Then tempVar3 = False
                     If .peData.Y(0, l) > MaxV_Ti Then MaxV_Ti = .peData.Y(0, l)
                     If .peData.Y(0, l) < MinV_Ti Then MinV_Ti = .peData.Y(0, l)
@@ -404,7 +404,7 @@ Partial Public Class UserForm2
                 .Refresh()
             End With
 
-            Erase k_anem_ws, dk_anem_ws
+            Erase DirSub1, TISub1
 
             ' The per-height and ratio charts need at least two instruments in nInstr(3). The same
             ' test decides whether TowerShadow.bin holds the tem1 values.
@@ -755,14 +755,14 @@ Partial Public Class UserForm2
             ' below.
             .peString.SubTitle = Str(zz(377)) & "m/s < U <" & Str(zz(378)) & "m/s"
             .peConfigure.BorderTypes = Enums.TABorder.SingleLine
-            Dim blue_Counts As Boolean
+            Dim NoSectorData As Boolean
             .peData.NullDataValueX = -999
             .peData.NullDataValue = -999
             .pePlot.Option.NullDataGaps = True
             .peData.Points = NT + 1
 
             tempVar3 = True
-            blue_Counts = True
+            NoSectorData = True
             For m = 1 To NT
                 tempVar1 = 0 'int16
                 tempVar2 = 0 'double
@@ -784,9 +784,9 @@ Partial Public Class UserForm2
                 If tempVar1 >= MinNumOfData Then
                     .peData.Y(0, m - 1) =
              tempVar2 / tempVar1
-                    ' blue_Counts stays True only if every sector is null. The axis then uses a
+                    ' NoSectorData stays True only if every sector is null. The axis then uses a
                     ' fixed -1 to 1.
-                    blue_Counts = False
+                    NoSectorData = False
                 Else
                     .peData.X(0, m - 1) = -999
                     .peData.Y(0, m - 1) = -999
@@ -831,7 +831,7 @@ Partial Public Class UserForm2
             .peGrid.Configure.ManualScaleControlY = Enums.ManualScaleControl.None
             .peFunction.Reinitialize()
 
-            If blue_Counts Then
+            If NoSectorData Then
                 .peGrid.Configure.ManualMinY = -1
                 .peGrid.Configure.ManualMaxY = 1
                 .peGrid.Configure.ManualYAxisTicknLine = True
