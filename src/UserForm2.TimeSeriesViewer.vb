@@ -25,10 +25,7 @@ Partial Public Class UserForm2
         Dim tempSi As Single
         Dim tempT(NP - 1) As Integer
 
-        Dim stext As String
-        stext = "WindRose - Filtered time-series viewer"
-
-        Me.Text = stext
+        Me.Text = "WindRose - Filtered time-series viewer"
 
         Dim Reading() As Single
         Dim tempO() As Double : Dim Skip1() As Integer : Dim Skip2() As Boolean
@@ -49,7 +46,7 @@ Partial Public Class UserForm2
             n = 0
             ' Nall is the total channel count, the sum of nInstr(1) to nInstr(14). For example, 3+3+1
             ' instruments give Nall = 7.
-            For i = 1 To 14 : Dim k As Integer : k = nInstr(i) : For j = 1 To k : n = n + 1 : Next : Next : Nall = n
+            For i = 1 To 14 : For j = 1 To nInstr(i) : n = n + 1 : Next : Next : Nall = n
 
             ' These three loops only move the file position past the header arrays to the start of the
             ' time block. Their counts must match the writer exactly.
