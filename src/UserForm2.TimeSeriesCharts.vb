@@ -243,7 +243,7 @@ Partial Public Class UserForm2
 
     ''' <summary>
     ''' InclAngleVsDir{i}.png: each inclinometer's flow inclination against the reference direction,
-    ''' with its mean per sector. No sheet inserts these files yet.
+    ''' with its mean per sector.
     ''' </summary>
     Sub PE_InclAngleVsDir()
         Dim d() As Single = ChannelSeries(2, RefInstr(2)), x() As Single = EvenlySpaced(NT, 0, 360 / NT)
@@ -297,8 +297,8 @@ Partial Public Class UserForm2
 
     ''' <summary>
     ''' VertProf.png: the measured vertical profile of mean wind speed and the power law fitted to it.
-    ''' VertProf.txt is an engine output that nothing else reads; its layout is defined here: the
-    ''' number of heights n, then n pairs "height, mean wind speed", comma or line separated.
+    ''' VertProf.txt holds the number of heights n, then n pairs "height, mean wind speed", comma or
+    ''' line separated.
     ''' </summary>
     Sub PE_VerticalProfile()
         Dim n, i As Integer, a, b As Single, lb As String = "", h(), u() As Single
