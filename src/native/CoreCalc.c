@@ -7,7 +7,7 @@
 
 #define NQ 10 /* mean, SDV, min, max, sum, median, P5, P25, P75, P95 */
 #define DIR_UMIN 2 /* std_DIR_bin keeps speed bins >= this (2: U >= 3.75 m/s) */
-#define OK(v) (isfinite(v) && (v) < 999) /* 999.999 marks an invalid record (IEA_Module1.13) */
+#define OK(v) (isfinite(v) && (v) < 999) /* 999.999 marks an invalid record (IEA_Module1.RelShExperrorVsDir) */
 
 static int cmpf(const void *a, const void *b)
 {
