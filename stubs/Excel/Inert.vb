@@ -176,7 +176,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return Item(XlBordersIndex.xlEdgeLeft).LineStyle
             End Get
             Set(v As Object)
-                For i = 7 To 12 : Item(CType(i, XlBordersIndex)).LineStyle = v : Next
+                For i = XlBordersIndex.xlEdgeLeft To XlBordersIndex.xlInsideHorizontal : Item(i).LineStyle = v : Next
             End Set
         End Property
         Public Property Weight As Object
@@ -184,7 +184,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return Item(XlBordersIndex.xlEdgeLeft).Weight
             End Get
             Set(v As Object)
-                For i = 7 To 12 : Item(CType(i, XlBordersIndex)).Weight = v : Next
+                For i = XlBordersIndex.xlEdgeLeft To XlBordersIndex.xlInsideHorizontal : Item(i).Weight = v : Next
             End Set
         End Property
     End Class

@@ -294,8 +294,8 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Public Function BorderAround(Optional LineStyle As Object = Nothing, Optional Weight As Object = Nothing, Optional ColorIndex As Object = Nothing, Optional Color As Object = Nothing) As Object
-            For i = 7 To 10
-                With Borders(CType(i, XlBordersIndex))
+            For i = XlBordersIndex.xlEdgeLeft To XlBordersIndex.xlEdgeRight
+                With Borders(i)
                     .LineStyle = If(Xl.Given(LineStyle), LineStyle, XlLineStyle.xlContinuous)
                     If Xl.Given(Weight) Then .Weight = Weight
                     If Xl.Given(ColorIndex) Then .ColorIndex = ColorIndex
