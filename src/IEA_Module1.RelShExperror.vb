@@ -71,8 +71,7 @@ Partial Module IEA_Module1
             .Cells(1, 8) = "NumberOfHours"
             '----check support for Q-share lost-----
             .Cells(1, 9) = "P5"
-            ' nqStat equals 10, so this is column 10.
-            .Cells(1, nqStat) = "P25"
+            .Cells(1, 10) = "P25"
             .Cells(1, 11) = "Median"
             .Cells(1, 12) = "P75"
             .Cells(1, 13) = "P95"
@@ -99,7 +98,7 @@ Partial Module IEA_Module1
 
                 '----check support for Q-share lost-----
                 .Cells(i + 2, 9) = xu(6, i)
-                .Cells(i + 2, nqStat) = xu(7, i)
+                .Cells(i + 2, 10) = xu(7, i)
                 .Cells(i + 2, 11) = xu(5, i)
                 .Cells(i + 2, 12) = xu(8, i)
                 .Cells(i + 2, 13) = xu(9, i)
@@ -209,7 +208,7 @@ Partial Module IEA_Module1
             .Cells(1, 8) = "NumberOfHours"
             '----check support for Q-share lost-----
             .Cells(1, 9) = "P5"
-            .Cells(1, nqStat) = "P25"
+            .Cells(1, 10) = "P25"
             .Cells(1, 11) = "Median"
             .Cells(1, 12) = "P75"
             .Cells(1, 13) = "P95"
@@ -236,7 +235,7 @@ Partial Module IEA_Module1
 
                 '----check support for Q-share lost-----
                 .Cells(i + 2, 9) = xu(6, i)
-                .Cells(i + 2, nqStat) = xu(7, i)
+                .Cells(i + 2, 10) = xu(7, i)
                 .Cells(i + 2, 11) = xu(5, i)
                 .Cells(i + 2, 12) = xu(8, i)
                 .Cells(i + 2, 13) = xu(9, i)

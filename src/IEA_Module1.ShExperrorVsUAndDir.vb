@@ -63,7 +63,7 @@ Partial Module IEA_Module1
                 .Cells(1, 7) = "Max"
                 .Cells(1, 8) = "NumberOfHours"
                 .Cells(1, 9) = "P5"
-                .Cells(1, nqStat) = "P25"
+                .Cells(1, 10) = "P25"
                 .Cells(1, 11) = "Median"
                 .Cells(1, 12) = "P75"
                 .Cells(1, 13) = "P95"
@@ -87,7 +87,7 @@ Partial Module IEA_Module1
                     .Cells(i + 2, 7) = stats(3, i)
                     .Cells(i + 2, 8) = Nu(i) * TimeStep / 3600.0
                     .Cells(i + 2, 9) = stats(6, i)
-                    .Cells(i + 2, nqStat) = stats(7, i)
+                    .Cells(i + 2, 10) = stats(7, i)
                     .Cells(i + 2, 11) = stats(5, i)
                     .Cells(i + 2, 12) = stats(8, i)
                     .Cells(i + 2, 13) = stats(9, i)
@@ -193,7 +193,7 @@ Partial Module IEA_Module1
                 .Cells(1, 7) = "Max"
                 .Cells(1, 8) = "NumberOfHours"
                 .Cells(1, 9) = "P5"
-                .Cells(1, nqStat) = "P25"
+                .Cells(1, 10) = "P25"
                 .Cells(1, 11) = "Median"
                 .Cells(1, 12) = "P75"
                 .Cells(1, 13) = "P95"
@@ -216,7 +216,7 @@ Partial Module IEA_Module1
                     .Cells(i + 2, 7) = stats(3, i)
                     .Cells(i + 2, 8) = Nd(i) * TimeStep / 3600.0
                     .Cells(i + 2, 9) = stats(6, i)
-                    .Cells(i + 2, nqStat) = stats(7, i)
+                    .Cells(i + 2, 10) = stats(7, i)
                     .Cells(i + 2, 11) = stats(5, i)
                     .Cells(i + 2, 12) = stats(8, i)
                     .Cells(i + 2, 13) = stats(9, i)
@@ -261,7 +261,7 @@ Partial Module IEA_Module1
                 .Columns(6).NumberFormat = "0.00%"
                 .Columns(7).NumberFormat = "0.00%"
                 .Columns(9).NumberFormat = "0.00%"
-                .Columns(nqStat).NumberFormat = "0.00%"
+                .Columns(10).NumberFormat = "0.00%"
                 .Columns(11).NumberFormat = "0.00%"
                 .Columns(12).NumberFormat = "0.00%"
                 .Columns(16).NumberFormat = "0.00%"

@@ -53,9 +53,7 @@ Partial Module IEA_Module1
                 .Cells(1, 8) = "NumberOfHours"
 
                 .Cells(1, 9) = "P5"
-                ' nqStat also serves as column 10 here, so changing it moves the P25 column as
-                ' well as resizing statistic.
-                .Cells(1, nqStat) = "P25"
+                .Cells(1, 10) = "P25"
                 .Cells(1, 11) = "Median"
                 .Cells(1, 12) = "P75"
                 .Cells(1, 13) = "P95"
@@ -87,7 +85,7 @@ Partial Module IEA_Module1
                     .Cells(ir + 2, 8) = numData(ir) * TimeStep / 3600 'hours
 
                     .Cells(ir + 2, 9) = statistic(6, ir)
-                    .Cells(ir + 2, nqStat) = statistic(7, ir)
+                    .Cells(ir + 2, 10) = statistic(7, ir)
                     .Cells(ir + 2, 11) = statistic(5, ir)
                     .Cells(ir + 2, 12) = statistic(8, ir)
                     .Cells(ir + 2, 13) = statistic(9, ir)
@@ -134,7 +132,7 @@ Partial Module IEA_Module1
                 .Columns(6).NumberFormat = "0.00%"
                 .Columns(7).NumberFormat = "0.00%"
                 .Columns(9).NumberFormat = "0.00%"
-                .Columns(nqStat).NumberFormat = "0.00%"
+                .Columns(10).NumberFormat = "0.00%"
                 .Columns(11).NumberFormat = "0.00%"
                 .Columns(12).NumberFormat = "0.00%"
                 .Columns(16).NumberFormat = "0.00%"

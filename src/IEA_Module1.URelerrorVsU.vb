@@ -55,9 +55,7 @@ Partial Module IEA_Module1
                 .Cells(1, 8) = "NumberOfHours"
 
                 .Cells(1, 9) = "P5"                         '09/04/2014
-                ' nqStat is 10, so it doubles as the P25 column index. Changing nqStat moves this
-                ' header and its number format.
-                .Cells(1, nqStat) = "P25"
+                .Cells(1, 10) = "P25"
                 .Cells(1, 11) = "Median"
                 .Cells(1, 12) = "P75"
                 .Cells(1, 13) = "P95"
@@ -139,7 +137,7 @@ Partial Module IEA_Module1
                 .Columns(6).NumberFormat = "0.00%"
                 .Columns(7).NumberFormat = "0.00%"
                 .Columns(9).NumberFormat = "0.00%"
-                .Columns(nqStat).NumberFormat = "0.00%"
+                .Columns(10).NumberFormat = "0.00%"
                 .Columns(11).NumberFormat = "0.00%"
                 .Columns(12).NumberFormat = "0.00%"
                 .Columns(16).NumberFormat = "0.00%"

@@ -59,7 +59,7 @@ Partial Module IEA_Module1
             .Cells(1, 7).Value = "Max"
             .Cells(1, 8).Value = "NumberOfHours"
             .Cells(1, 9).Value = "P5"
-            .Cells(1, nqStat).Value = "P25"
+            .Cells(1, 10).Value = "P25"
             .Cells(1, 11).Value = "Median"
             .Cells(1, 12).Value = "P75"
             .Cells(1, 13).Value = "P95"
@@ -78,7 +78,7 @@ Partial Module IEA_Module1
                 .Cells(i + 2, 7).Value = Udist(3, i) 'Maximum 
                 .Cells(i + 2, 8).Value = (Udist_n(i)) * TimeStep / 3600.0# ' time in hours because TimeStep is in seconds
                 .Cells(i + 2, 9).Value = Udist(6, i) 'P5
-                .Cells(i + 2, nqStat).Value = Udist(7, i) 'P25
+                .Cells(i + 2, 10).Value = Udist(7, i) 'P25
                 .Cells(i + 2, 11).Value = Udist(5, i) 'Median
                 .Cells(i + 2, 12).Value = Udist(8, i) 'P75
                 .Cells(i + 2, 13).Value = Udist(9, i) 'P95
@@ -171,10 +171,10 @@ Partial Module IEA_Module1
             .Cells(1, 7).Value = "HoursCDF"
             .Cells(1, 8).Value = "P5"
             .Cells(1, 9).Value = "P25"
-            .Cells(1, nqStat).Value = "Median"
+            .Cells(1, 10).Value = "Median"
             .Cells(1, 11).Value = "P75"
             .Cells(1, 12).Value = "P95"
-            .Cells(1, nqStat).Value = "Median"
+            .Cells(1, 10).Value = "Median"
             .Cells(1, 11).Value = "P75"
             .Cells(1, 12).Value = "P95"
             ' 21 Jan 2014 NEW COLUMNS median-p25, p75-median, p25-p5, p95-p75
@@ -197,7 +197,7 @@ Partial Module IEA_Module1
                 .Cells(i + 2, 17).Value = Hdist_n(i) * TimeStep / 3600.0#
                 .Cells(i + 2, 8).Value = Hdist(6, i)
                 .Cells(i + 2, 9).Value = Hdist(7, i)
-                .Cells(i + 2, nqStat).Value = Hdist(5, i)
+                .Cells(i + 2, 10).Value = Hdist(5, i)
                 .Cells(i + 2, 11).Value = Hdist(8, i)
                 .Cells(i + 2, 12).Value = Hdist(9, i)
                 '21 Jan 2014 NEW COLUMNS median-p25, p75-median, p25-p5, p95-p75
@@ -309,7 +309,7 @@ Partial Module IEA_Module1
             .Cells(1, 7).Value = "ΔTImax"
             .Cells(1, 8).Value = "NumberOfHours"
             .Cells(1, 9).Value = "P5"
-            .Cells(1, nqStat).Value = "P25"
+            .Cells(1, 10).Value = "P25"
             .Cells(1, 11).Value = "Median"
             .Cells(1, 12).Value = "P75"
             .Cells(1, 13).Value = "P95"
@@ -336,7 +336,7 @@ Partial Module IEA_Module1
                 .Cells(i + 2, 7).Value = DIST(3, i) 'Maximum
                 .Cells(i + 2, 8).Value = (DIST_n(i)) * TimeStep / 3600.0# ' time in hours because TimeStep is in seconds
                 .Cells(i + 2, 9).Value = DIST(6, i) 'P5
-                .Cells(i + 2, nqStat).Value = DIST(7, i) 'P25
+                .Cells(i + 2, 10).Value = DIST(7, i) 'P25
                 .Cells(i + 2, 11).Value = DIST(5, i) 'Median
                 .Cells(i + 2, 12).Value = DIST(8, i) 'P75
                 .Cells(i + 2, 13).Value = DIST(9, i) 'P95

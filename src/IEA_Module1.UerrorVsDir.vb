@@ -96,8 +96,7 @@ Partial Module IEA_Module1
                 .Cells(1, 7) = "ΔUmax"
                 .Cells(1, 8) = "NumberOfHours"
                 .Cells(1, 9) = "P5"
-                ' nqStat is 10, so this is column 10. Changing nqStat moves the P25 column.
-                .Cells(1, nqStat) = "P25"
+                .Cells(1, 10) = "P25"
                 .Cells(1, 11) = "Median"
                 .Cells(1, 12) = "P75"
                 .Cells(1, 13) = "P95"
@@ -122,7 +121,7 @@ Partial Module IEA_Module1
                     ' Each record is 600/3600 = 1/6 hour, so 36 records give 6 hours.
                     .Cells(i + 2, 8) = nhrs(i) * TimeStep / 3600  '600 = 10 minute data in seconds
                     .Cells(i + 2, 9) = xbin(6, i)      'P5
-                    .Cells(i + 2, nqStat) = xbin(7, i) 'P25
+                    .Cells(i + 2, 10) = xbin(7, i) 'P25
                     .Cells(i + 2, 11) = xbin(5, i)     'Median
                     .Cells(i + 2, 12) = xbin(8, i)     'P75
                     .Cells(i + 2, 13) = xbin(9, i)     'P95
@@ -252,7 +251,7 @@ Partial Module IEA_Module1
                 .Cells(1, 7) = "ΔUmax"
                 .Cells(1, 8) = "NumberOfHours"
                 .Cells(1, 9) = "P5"
-                .Cells(1, nqStat) = "P25"
+                .Cells(1, 10) = "P25"
                 .Cells(1, 11) = "Median"
                 .Cells(1, 12) = "P75"
                 .Cells(1, 13) = "P95"
@@ -276,7 +275,7 @@ Partial Module IEA_Module1
                     .Cells(i + 2, 7) = xbin(3, i)
                     .Cells(i + 2, 8) = nhrs(i) * TimeStep / 3600  '600 = 10 minute data in seconds
                     .Cells(i + 2, 9) = xbin(6, i)      'P5
-                    .Cells(i + 2, nqStat) = xbin(7, i) 'P25
+                    .Cells(i + 2, 10) = xbin(7, i) 'P25
                     .Cells(i + 2, 11) = xbin(5, i)     'Median
                     .Cells(i + 2, 12) = xbin(8, i)     'P75
                     .Cells(i + 2, 13) = xbin(9, i)     'P95
@@ -315,7 +314,7 @@ Partial Module IEA_Module1
                 .Columns(6).NumberFormat = "0.00%"
                 .Columns(7).NumberFormat = "0.00%"
                 .Columns(9).NumberFormat = "0.00%"
-                .Columns(nqStat).NumberFormat = "0.00%"
+                .Columns(10).NumberFormat = "0.00%"
                 .Columns(11).NumberFormat = "0.00%"
                 .Columns(12).NumberFormat = "0.00%"
                 .Columns(16).NumberFormat = "0.00%"

@@ -91,7 +91,7 @@ Partial Module IEA_Module1
                 .Cells(1, 7) = "σURsd/√n[m/s]"
                 .Cells(1, 8) = "σURsd/√n/Uref[%]"
                 .Cells(1, 9) = "AveDev[%]"
-                .Cells(1, nqStat) = "UcupUncert[%]"
+                .Cells(1, 10) = "UcupUncert[%]"
                 .Cells(1, 11) = "RSDMountUncert[%]"
                 .Cells(1, 12) = "SiteUncert[%]"
                 .Cells(1, 13) = "UrsdUncert[%]"
@@ -150,7 +150,7 @@ Partial Module IEA_Module1
                     ' Standard error of the cup mean as a percentage, e.g. σ 0.5 m/s, n 25, mean
                     ' 10 m/s gives 1%; with CupUnc 1% the column gets √2 ≈ 1.41%.
                     StatUnc = (TCup(1, I) / Math.Sqrt(NA(I))) * 100 / TCup(0, I)
-                    .Cells(I + 2, nqStat) = Math.Sqrt((StatUnc ^ 2) + (CupUnc ^ 2))
+                    .Cells(I + 2, 10) = Math.Sqrt((StatUnc ^ 2) + (CupUnc ^ 2))
                     .Cells(I + 2, 11) = Ulidar * (1 - Math.Cos(0.01570875)) / Uref * 100
                     ' e.g. 100 m distance at 100 m height gives 0.01.
                     .Cells(I + 2, 12) = 0.01 * DistRsdMast / MeasHeight
@@ -170,7 +170,7 @@ Partial Module IEA_Module1
                 .Columns(7).NumberFormat = "General"
                 .Columns(8).NumberFormat = "General"
                 .Columns(9).NumberFormat = "General"
-                .Columns(nqStat).NumberFormat = "General"
+                .Columns(10).NumberFormat = "General"
                 .Columns(11).NumberFormat = "General"
                 .Columns(12).NumberFormat = "General"
                 .Columns(13).NumberFormat = "General"
