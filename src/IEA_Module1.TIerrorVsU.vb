@@ -35,7 +35,7 @@ Partial Module IEA_Module1
             TIcup = MyData(i, UsdvRefCupColNumber - 1) / MyData(i, UrefColNumber - 1)
             TIlidar = MyData(i, UsdvRefLidarColNumber - 1) / MyData(i, UrefLidarColNumber - 1)
             ' The TI gap is in percentage points, e.g. 0.9/8 - 0.8/8 = 0.0125, giving 1.25.
-            wrk(i) = (TIlidar - TIcup) * CSng(100)
+            wrk(i) = (TIlidar - TIcup) * 100
         Next i
 
         ReDim MyStatTIerror(0 To nqStat - 1, 0 To nUbins - 1)
@@ -113,7 +113,7 @@ Partial Module IEA_Module1
             End With
 
             ' Cumulative Distribution Function above U from
-            Dim TotUbins As Integer = CInt(0)
+            Dim TotUbins As Integer = 0
             For k = 0 To nUbins - 1
                 TotUbins = TotUbins + NumberOfData(k)
             Next k

@@ -288,7 +288,7 @@ Partial Module IEA_Module1
                     End If
                     ' The offset of 5 matches column 22. Keep the two in step.
                     .Cells(i + 2, 21) = xbin(6, i) + 5.0 'P5 + offset for graphs
-                    .Cells(i + 2, 22) = CDbl(5)
+                    .Cells(i + 2, 22) = 5.0
                 Next i
 
                 .Cells(2, 20) = -99.99

@@ -59,7 +59,7 @@ Partial Module IEA_Module1
             With oxl.Worksheets("Sheet2")
                 ' The range covers the header plus one row per bin, across 22 columns. Clearing it
                 ' removes the previous run's values.
-                rng = oxl.Range(.Cells(Tbl7Row, Tbl7Col), .Cells(CInt(Tbl7Row + nTIbins), CInt(Tbl7Col + 21)))
+                rng = oxl.Range(.Cells(Tbl7Row, Tbl7Col), .Cells(Tbl7Row + nTIbins, Tbl7Col + 21))
             End With
 
             With rng
@@ -171,8 +171,8 @@ Partial Module IEA_Module1
 
             With oxl.Worksheets("Sheet2")
                 ' The total of NumberOfData goes directly below the last bin row.
-                .Cells(CInt(Tbl7Row + nTIbins + 1), CInt(Tbl7Col + 2)).formula = "=SUM(" & NR(CInt(Tbl7Row + 1), CInt(Tbl7Col + 2), CInt(Tbl7Row + nTIbins), CInt(Tbl7Col + 2)) & ")"
-                .Cells(CInt(Tbl7Row + nTIbins + 1), CInt(Tbl7Col + 2)).font.bold = True     'bold => VİSİBLE
+                .Cells(Tbl7Row + nTIbins + 1, Tbl7Col + 2).formula = "=SUM(" & NR(Tbl7Row + 1, Tbl7Col + 2, Tbl7Row + nTIbins, Tbl7Col + 2) & ")"
+                .Cells(Tbl7Row + nTIbins + 1, Tbl7Col + 2).font.bold = True     'bold => VİSİBLE
 
             End With
 
@@ -224,7 +224,7 @@ Partial Module IEA_Module1
             Tbl7Row = 1030
             Tbl7Col = 16
             With oxl.Worksheets("Sheet2")
-                rng = oxl.Range(.Cells(Tbl7Row, Tbl7Col), .Cells(CInt(Tbl7Row + nTempbins), CInt(Tbl7Col + 21)))
+                rng = oxl.Range(.Cells(Tbl7Row, Tbl7Col), .Cells(Tbl7Row + nTempbins, Tbl7Col + 21))
             End With
 
             With rng
@@ -323,8 +323,8 @@ Partial Module IEA_Module1
             End With
 
             With oxl.Worksheets("Sheet2")
-                .Cells(CInt(Tbl7Row + nTempbins + 1), CInt(Tbl7Col + 2)).formula = "=SUM(" & NR(CInt(Tbl7Row + 1), CInt(Tbl7Col + 2), CInt(Tbl7Row + nTempbins), CInt(Tbl7Col + 2)) & ")"
-                .Cells(CInt(Tbl7Row + nTempbins + 1), CInt(Tbl7Col + 2)).font.bold = True     'bold => VİSİBLE
+                .Cells(Tbl7Row + nTempbins + 1, Tbl7Col + 2).formula = "=SUM(" & NR(Tbl7Row + 1, Tbl7Col + 2, Tbl7Row + nTempbins, Tbl7Col + 2) & ")"
+                .Cells(Tbl7Row + nTempbins + 1, Tbl7Col + 2).font.bold = True     'bold => VİSİBLE
 
             End With
 
