@@ -56,10 +56,10 @@ Partial Module IEA_Module1
         ' Write results to the spreadsheet
         Tbl12Row = 920
         Tbl12Col = 16
-        Dim wrk3 As Object
-        wrk3 = oxl.Worksheets("Sheet2")
+        Dim XLSheet2 As Object
+        XLSheet2 = oxl.Worksheets("Sheet2")
         ' Header row plus one row per bin, 22 columns wide.
-        rng = oxl.Range(wrk3.Cells(Tbl12Row, Tbl12Col), wrk3.Cells(Tbl12Row + nShExpbins, Tbl12Col + 21))
+        rng = oxl.Range(XLSheet2.Cells(Tbl12Row, Tbl12Col), XLSheet2.Cells(Tbl12Row + nShExpbins, Tbl12Col + 21))
         With rng
             .Cells.Clear()
             .Cells(1, 1).value = "ShExpfrom"
@@ -147,11 +147,11 @@ Partial Module IEA_Module1
 
         ' Totals the NumberOfData column one row below the table. That cell lies outside the range
         ' cleared above, so it is overwritten rather than cleared.
-        wrk3.Cells(Tbl12Row + nShExpbins + 1, Tbl12Col + 2).formula = "=SUM(" & NR(Tbl12Row + 1, Tbl12Col + 2, Tbl12Row + nShExpbins, Tbl12Col + 2) & ")"
-        wrk3.Cells(Tbl12Row + nShExpbins + 1, Tbl12Col + 2).font.bold = True
+        XLSheet2.Cells(Tbl12Row + nShExpbins + 1, Tbl12Col + 2).formula = "=SUM(" & NR(Tbl12Row + 1, Tbl12Col + 2, Tbl12Row + nShExpbins, Tbl12Col + 2) & ")"
+        XLSheet2.Cells(Tbl12Row + nShExpbins + 1, Tbl12Col + 2).font.bold = True
 
         ' clean up
-        wrk3 = Nothing
+        XLSheet2 = Nothing
 
         ' more clean up
         wrk = Nothing
@@ -188,8 +188,7 @@ Partial Module IEA_Module1
             If (ShExpCupIsValid And ShExpLidarIsValid And UrefIsValid And DirIsValid) Then
                 ' Relative wind speed error of lidar against cup. Example: cup 8.0 and lidar 8.4
                 ' give 0.05. The cup speed is at least 4 here, so the divisor is never zero.
-                Dim usdvref_cup As Double = (MyData(k, UrefLidarColNumber - 1) - MyData(k, UrefColNumber - 1)) / MyData(k, UrefColNumber - 1)
-                wrk(kk) = usdvref_cup
+                wrk(kk) = (MyData(k, UrefLidarColNumber - 1) - MyData(k, UrefColNumber - 1)) / MyData(k, UrefColNumber - 1)
                 wrk4(kk) = ShExpLidar
                 kk = kk + 1
             End If
@@ -208,9 +207,9 @@ Partial Module IEA_Module1
         ' Must stay 60 rows below the other table's start of 920. This table takes nShExpbins + 2
         ' rows, so nShExpbins must stay under 59 or it runs into that table.
         Tbl12Col = 16
-        Dim wrk3 As Object
-        wrk3 = oxl.Worksheets("Sheet2")
-        rng = oxl.Range(wrk3.Cells(Tbl12Row, Tbl12Col), wrk3.Cells(Tbl12Row + nShExpbins, Tbl12Col + 21))
+        Dim XLSheet2 As Object
+        XLSheet2 = oxl.Worksheets("Sheet2")
+        rng = oxl.Range(XLSheet2.Cells(Tbl12Row, Tbl12Col), XLSheet2.Cells(Tbl12Row + nShExpbins, Tbl12Col + 21))
         With rng
             .Cells.Clear()
             .Cells(1, 1).value = "ShExpfrom"
@@ -281,11 +280,11 @@ Partial Module IEA_Module1
             .Columns(15).NumberFormat = "0.00%"
         End With
 
-        wrk3.Cells(Tbl12Row + nShExpbins + 1, Tbl12Col + 2).formula = "=SUM(" & NR(Tbl12Row + 1, Tbl12Col + 2, Tbl12Row + nShExpbins, Tbl12Col + 2) & ")"
-        wrk3.Cells(Tbl12Row + nShExpbins + 1, Tbl12Col + 2).font.bold = True
+        XLSheet2.Cells(Tbl12Row + nShExpbins + 1, Tbl12Col + 2).formula = "=SUM(" & NR(Tbl12Row + 1, Tbl12Col + 2, Tbl12Row + nShExpbins, Tbl12Col + 2) & ")"
+        XLSheet2.Cells(Tbl12Row + nShExpbins + 1, Tbl12Col + 2).font.bold = True
 
         ' clean up
-        wrk3 = Nothing
+        XLSheet2 = Nothing
 
         ' more clean up
         wrk = Nothing
