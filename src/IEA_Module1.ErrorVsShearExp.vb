@@ -4,7 +4,7 @@ Imports Excel = Microsoft.Office.Interop.Excel
 Partial Module IEA_Module1
 
 
-    Public Sub UrelerrorVsShearExp(ByVal oxl As Object)
+    Public Sub TIrelerrorVsShearExp(ByVal oxl As Object)
         ' Nothing is written when a shear or SDV column it reads is not mapped.
         If (ShExpLidarColNumber <= 0 Or ShExpCupColNumber <= 0 Or UsdvRefCupColNumber <= 0 Or UsdvRefLidarColNumber <= 0) Then Return
 
@@ -163,7 +163,7 @@ Partial Module IEA_Module1
 
     End Sub
 
-    Public Sub ΤΙrelerrorVsShearExp(ByVal oxl As Object)
+    Public Sub UrelerrorVsShearExp(ByVal oxl As Object)
         ' Check to see that all required fields are there
         If (ShExpLidarColNumber <= 0 Or ShExpCupColNumber <= 0 Or UsdvRefCupColNumber <= 0 Or UsdvRefLidarColNumber <= 0 Or DIRrefColNumber <= 0) Then Return
 

@@ -308,9 +308,9 @@ Partial Module IEA_Module1
                     RelShExperrorVsU(oXL)
                     RelShExperrorVsDir(oXL)
                     RelShExperrorVsShExp(oXL)
-                    UrelerrorVsShearExp(oXL)
+                    TIrelerrorVsShearExp(oXL)
                     UrelerrorVsTI(oXL)
-                    ΤΙrelerrorVsShearExp(oXL)
+                    UrelerrorVsShearExp(oXL)
                     UrelerrorVsTemp(oXL)
                     ' The bin index arrays are released only after the last table step has run.
                     numUbin = Nothing
