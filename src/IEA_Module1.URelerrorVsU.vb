@@ -27,12 +27,12 @@ Partial Module IEA_Module1
             ' infinite or NaN value.
             wrk(j) = (MyData(j, UrefLidarColNumber - 1) - MyData(j, UrefColNumber - 1)) / MyData(j, UrefColNumber - 1)
         Next j
-        Dim g(nqStat - 1, nUbins - 1) As Single
-        Dim h(nUbins - 1) As Integer
-        ' g holds one row per statistic and one column per bin. The writes below use row 0 for
+        Dim stats(nqStat - 1, nUbins - 1) As Single
+        Dim Nu(nUbins - 1) As Integer
+        ' stats holds one row per statistic and one column per bin. The writes below use row 0 for
         ' average, 1 for SDV, 2 for min, 3 for max, 5 for median, 6 for P5, 7 for P25, 8 for P75
         ' and 9 for P95.
-        std_U_bin(wrk(0), np, nUbins, numUbin(0), g(0, 0), h(0), 6, DirOK(0))
+        std_U_bin(wrk(0), np, nUbins, numUbin(0), stats(0, 0), Nu(0), 6, DirOK(0))
 
         Tbl3Row = 130                                ' set first row of Table3 (time series statistics)
         Tbl3Col = 16                                 ' set first column of Table3
@@ -76,31 +76,31 @@ Partial Module IEA_Module1
                     .Cells(i + 2, 1) = Ubins(i)
                     ' Ubins must hold at least nUbins + 1 edges.
                     .Cells(i + 2, 2) = Ubins(i + 1)
-                    .Cells(i + 2, 3) = h(i)
-                    .Cells(i + 2, 4) = g(0, i)
-                    .Cells(i + 2, 5) = g(1, i)
-                    .Cells(i + 2, 6) = g(2, i)                         'Min                        '09/04/2014
-                    .Cells(i + 2, 7) = g(3, i)                         'Max
+                    .Cells(i + 2, 3) = Nu(i)
+                    .Cells(i + 2, 4) = stats(0, i)
+                    .Cells(i + 2, 5) = stats(1, i)
+                    .Cells(i + 2, 6) = stats(2, i)                         'Min                        '09/04/2014
+                    .Cells(i + 2, 7) = stats(3, i)                         'Max
                     ' Each record covers TimeStep seconds, so 6 records make 1 hour.
-                    .Cells(i + 2, 8) = h(i) * TimeStep / 3600.0
+                    .Cells(i + 2, 8) = Nu(i) * TimeStep / 3600.0
 
-                    .Cells(i + 2, 9) = g(6, i)                         'P5
-                    .Cells(i + 2, 10) = g(7, i)                         'P25
-                    .Cells(i + 2, 11) = g(5, i)                         'Median
-                    .Cells(i + 2, 12) = g(8, i)                         'P75
-                    .Cells(i + 2, 13) = g(9, i)                         'P95
+                    .Cells(i + 2, 9) = stats(6, i)                         'P5
+                    .Cells(i + 2, 10) = stats(7, i)                         'P25
+                    .Cells(i + 2, 11) = stats(5, i)                         'Median
+                    .Cells(i + 2, 12) = stats(8, i)                         'P75
+                    .Cells(i + 2, 13) = stats(9, i)                         'P95
                     ' Bin centre: an edge of 4 with du 1 gives 4.5.
                     .Cells(i + 2, 14) = Ubins(i) + du / 2             '09/04/2014  'ReferenceWind (for box plot) 'NEWU
                 
 
                     ' Bins with fewer than 6 records keep these box and whisker cells blank.
-                    If h(i) >= 6 Then                                'Minimum number of data in the bin to show the box-plot with whis
-                        .Cells(i + 2, 16) = g(5, i) - g(7, i)
-                        .Cells(i + 2, 17) = g(8, i) - g(5, i)
-                        .Cells(i + 2, 18) = g(7, i) - g(6, i)
-                        .Cells(i + 2, 19) = g(9, i) - g(8, i)
+                    If Nu(i) >= 6 Then                                'Minimum number of data in the bin to show the box-plot with whis
+                        .Cells(i + 2, 16) = stats(5, i) - stats(7, i)
+                        .Cells(i + 2, 17) = stats(8, i) - stats(5, i)
+                        .Cells(i + 2, 18) = stats(7, i) - stats(6, i)
+                        .Cells(i + 2, 19) = stats(9, i) - stats(8, i)
                     End If
-                    .Cells(i + 2, 21) = g(6, i) + 5.0             '09/04/2014
+                    .Cells(i + 2, 21) = stats(6, i) + 5.0             '09/04/2014
                     .Cells(i + 2, 22) = 5.0                       '09/04/2014
                 Next i
                 .Cells(2 + 1, 20) = -99.99
@@ -111,23 +111,23 @@ Partial Module IEA_Module1
                 Dim tot_1 As Integer = 0
 
                 For i As Integer = 0 To nUbins - 1
-                    tot = tot + h(i)
+                    tot = tot + Nu(i)
                 Next i
                 ' tot_1 leaves out bin 0, so the cumulative share starts at the second bin. If it
                 ' is zero, the shares become NaN or infinite.
                 For i As Integer = 1 To nUbins - 1
-                    tot_1 = tot_1 + h(i)
+                    tot_1 = tot_1 + Nu(i)
                 Next i
 
 
                 For i As Integer = 1 To nUbins - 1       '09/04/2014
                     If i = 1 Then
-                        .Cells(i + 2, 15).value = CDbl(h(i)) / CDbl(tot_1)      ' CDFaboveUfrom   
+                        .Cells(i + 2, 15).value = CDbl(Nu(i)) / CDbl(tot_1)      ' CDFaboveUfrom   
                     Else
                         ' Each share adds to the value already written one row up, so rows must be
                         ' filled in order. For example, counts 2 and 3 out of 10 give 20% and then
                         ' 50%.
-                        .Cells(i + 2, 15).value = .Cells(i + 1, 15).value + CDbl(h(i)) / CDbl(tot_1)
+                        .Cells(i + 2, 15).value = .Cells(i + 1, 15).value + CDbl(Nu(i)) / CDbl(tot_1)
                     End If
                 Next i
 
@@ -157,8 +157,8 @@ Partial Module IEA_Module1
         wrk = Nothing
         wrk2 = Nothing
          
-        g = Nothing
-        h = Nothing
+        stats = Nothing
+        Nu = Nothing
 
     End Sub
 
