@@ -21,7 +21,7 @@ Partial Module IEA_Module1
 
             Dim ii As Integer
             Dim b2, b4 As Boolean
-            Dim ws1(np - 1) As Single
+            Dim TIcup(np - 1) As Single
 
             jj = 0
             For iData = 0 To np - 1 Step 1
@@ -33,7 +33,7 @@ Partial Module IEA_Module1
                     ' 5.00% once formatted.
                     wrk(jj) = (MyData(iData, UrefLidarColNumber - 1) - MyData(iData, UrefColNumber - 1)) / MyData(iData, UrefColNumber - 1)
                     ' This is turbulence intensity. An SDV of 0.8 at 8.0 gives 0.10.
-                    ws1(jj) = MyData(iData, UsdvRefCupColNumber - 1) / MyData(iData, UrefColNumber - 1)
+                    TIcup(jj) = MyData(iData, UsdvRefCupColNumber - 1) / MyData(iData, UrefColNumber - 1)
                     jj = jj + 1
                 End If
             Next
@@ -41,7 +41,7 @@ Partial Module IEA_Module1
             ' and wrk(0) in the bin_xy call out of range, so the table is left out.
             If jj = 0 Then Exit Sub
             ReDim Preserve wrk(jj - 1)
-            ReDim Preserve ws1(jj - 1)
+            ReDim Preserve TIcup(jj - 1)
 
 
 
@@ -51,7 +51,7 @@ Partial Module IEA_Module1
 
             ' The arrays go in through their first elements, with jj as the count of valid
             ' entries.
-            bin_xy(wrk(0), ws1(0), jj, 0, TIbins(0), nTIbins, tbl(0, 0), numobs(0))
+            bin_xy(wrk(0), TIcup(0), jj, 0, TIbins(0), nTIbins, tbl(0, 0), numobs(0))
             ' The TI table must end above row 1030, where the temperature table starts. Its sum
             ' row is 980 + nTIbins + 1, so nTIbins can be at most 48.
             Tbl7Row = 980
@@ -178,7 +178,7 @@ Partial Module IEA_Module1
 
             ' wrk is module-level and shared with TestDll, so each call reallocates it.
             wrk = Nothing
-            ws1 = Nothing
+            TIcup = Nothing
             tbl = Nothing
             numobs = Nothing
 
